@@ -30,14 +30,6 @@ Imports Esc_Print
 Partial Public Class XsSetInfo
     Implements IDisposable
 
-    <System.Xml.Serialization.XmlIgnore>
-    Public XsUse As XsUseInfo
-    ''' <summary>
-    ''' GetJgVer reads price versions from this set's "JgVer" table, matching its spno and verid
-    ''' columns and returning lsj.
-    ''' </summary>
-    <System.Xml.Serialization.XmlIgnore>
-    Public OffSet As DataSet
 
     ''' <summary>
     ''' Both wrappers only forward to BeginChange and EndChange, so callers must pair them the same

@@ -334,12 +334,6 @@ Partial Public Class XsSetInfo
         End Set
     End Property
     ''' <summary>
-    ''' Kept out of XML serialization. Make_Xs_Canc reads Ny, Sc, Jqh and Sky from it, and PrintAid
-    ''' and LoadPrintAidList take their own XsUseInfo argument.
-    ''' </summary>
-    <Xml.Serialization.XmlIgnore()>
-    Public XsUse As XsUseInfo ''使用类在这里
-    ''' <summary>
     ''' The current sale line and current payment line are runtime pointers. They are not
     ''' serialized, so they are empty after deserializing until they are set again.
     ''' </summary>

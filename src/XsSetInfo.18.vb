@@ -15,20 +15,8 @@ Imports WFT_Class
 Imports smartOneLight
 Partial Public Class XsSetInfo
     Implements System.IDisposable
-    ''' <summary>
-    ''' XmlIgnore keeps XsUse out of XML serialization of XsSetInfo, so it must be set again after
-    ''' the object is deserialized before any payment method that reads XsUse.Para, XsUse.Jqh or the
-    ''' AliPay_ fields runs.
-    ''' </summary>
-    <System.Xml.Serialization.XmlIgnore>
-    Public XsUse As XsUseInfo
 
 
-    ''' <summary>
-    ''' Every payment line of the sale; SetXsFkXx appends to it and GetFkje_Can_With_3Pay totals it,
-    ''' so it must be non-null before either runs.
-    ''' </summary>
-    Public Property XsFkItems As List(Of XsfkItemInfo)
 
     '设置付款信息，还可以处理重复,(sId,付款id)，(sMs,付款描述)，(sJe，金额),(dRepeat 是否重复，如果true 同名字不修改金额，主要是用于兼容付款对话,顺序不能玩)
     Private Sub SetXsFkXx(ByVal sId As String, ByVal sMs As String, ByVal sJe As String, ByVal dRepeat As Boolean, ByVal sMode As String, ByVal oVip As XsCardItemInfo, ByVal oObj As Object)

@@ -10,12 +10,6 @@ Imports smartOneLight
 
 Partial Public Class XsSetInfo
 
-    ''' <summary>
-    ''' Kept out of XML serialization. Supplies the typed input Text, the current serial Lsh, the
-    ''' receipt keys (Ny, Sc, Jqh, Sky), the Para settings and the DisplayText message.
-    ''' </summary>
-    <System.Xml.Serialization.XmlIgnore()> _
-    Public XsUse As XsUseInfo
 
 
     ''' <summary>

@@ -22,21 +22,9 @@ Partial Public Class XsSetInfo
     Implements IDisposable
 
 
-    '''<summary>
-    ''' 支付信息
-    '''</summary>
-    '''<remarks></remarks>
-    <System.Xml.Serialization.XmlIgnore()> _
-    Public XsUse As XsUseInfo
 
     ' For message box
 
-    ''' <summary>
-    ''' When present, JZMore calls Vou_Flash_Pay and then Vou_Red_Pay, both with an empty
-    ''' string, each time the sale enters settlement mode.
-    ''' </summary>
-    <System.Xml.Serialization.XmlElement("Vou_Item", GetType(VOU_Class))> _
-    Public Vou_Item As VOU_Class
 
     ''' <summary>
     ''' Older-protocol wallet entry point: a negative amount is a refund through

@@ -21,11 +21,7 @@ Imports YLPay.Tools
 
 Partial Public Class XsSetInfo
 
-    <System.Xml.Serialization.XmlIgnore>
-    Public XsUse As XsUseInfo
 
-    Public Property XsItems As List(Of XsItemInfo)
-    Public Property XsFkItems As List(Of XsfkItemInfo)
 
 #Region "销售付款结帐..."
 

@@ -15,12 +15,6 @@ Partial Public Class XsSetInfo
 
 #Region " Fields "
 
-    ''' <summary>
-    ''' Serialized as the "Vou_Item" element; when present, ClearMe cancels its vouchers and
-    ''' then clears it.
-    ''' </summary>
-    <XmlElement("Vou_Item", GetType(VOU_Class))>
-    Public Vou_Item As VOU_Class
 
 #End Region
 

@@ -8,21 +8,10 @@ Imports System.IO
 Partial Public Class XsSetInfo
     Implements IDisposable
 
-    ''' <summary>
-    ''' AddSp appends each new item here only after its fields are filled and before XsItemAdded is
-    ''' raised, so event handlers already find the item in the list.
-    ''' </summary>
-    Public Property XsItems As List(Of XsItemInfo)
 
     '数据库访问对象
 
     '辅助行
-    <System.Xml.Serialization.XmlIgnore()>
-    Public XsUse As XsUseInfo
-    ''' <summary>
-    ''' Passed to _Critical.AddItem along with each added item.
-    ''' </summary>
-    Public Property UseTable As DataTable
     '添加销售商品事件
 
     '设置获取平台值

@@ -2,12 +2,6 @@ Imports DbFactory
 
 Partial Public Class XsSetInfo
     Implements IDisposable
-    ''' <summary>
-    ''' Excluded from XML serialization; supplies the parameters, the input text, the display text
-    ''' and the current sale context used throughout this class.
-    ''' </summary>
-    <System.Xml.Serialization.XmlIgnore>
-    Public XsUse As XsUseInfo
 #Region "检查扫入内容"
     ''' <summary>
     ''' Sends one batch of five queries and resolves the scan in priority order: a direct bz match

@@ -4,12 +4,6 @@ Imports Bralalor_WEB_Api_Class
 Partial Public Class XsSetInfo
     Implements IDisposable
 
-    ''' <summary>
-    ''' XsUse is left out of XML serialization, so a serialized XsSetInfo does not carry it. Every
-    ''' routine in this file reads input text, parameters and the display line through it.
-    ''' </summary>
-    <Xml.Serialization.XmlIgnore()> _
-    Public XsUse As XsUseInfo
 
 
     ''' <summary>

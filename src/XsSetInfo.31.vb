@@ -9,13 +9,6 @@ Imports CxCritical
 Partial Public Class XsSetInfo
     Implements IDisposable
 
-    ''' <summary>
-    ''' XmlIgnore keeps XsUse out of WriteCx and LoadCx output. XsUse holds the till's typed text,
-    ''' display text and parameters, and nearly every method here reads XsUse.Text and then clears
-    ''' it.
-    ''' </summary>
-    <System.Xml.Serialization.XmlIgnore()>
-    Public XsUse As XsUseInfo
 
     ''' <summary>
     ''' 将所指定的金额将价格覆盖

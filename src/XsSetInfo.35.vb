@@ -6,11 +6,6 @@ Imports seaPosTableInfo
 
 Partial Public Class XsSetInfo
     Implements System.IDisposable
-    ''' <summary>
-    ''' XmlIgnore keeps the shared XsUse object out of XML serialization of this class.
-    ''' </summary>
-    <System.Xml.Serialization.XmlIgnore>
-    Public XsUse As XsUseInfo
 
     ''' <summary>
     ''' Maps a status code to a message, writes it to XsUse.DisplayText and raises

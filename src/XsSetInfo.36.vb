@@ -8,20 +8,7 @@ Imports seaPosTableInfo
 Partial Public Class XsSetInfo
     Implements IDisposable
 
-    ''' <summary>
-    ''' XsUse is left out of XML serialization, so a deserialized XsSetInfo has XsUse as Nothing
-    ''' until it is assigned again, and every method below that reads input or writes
-    ''' DisplayText needs it.
-    ''' </summary>
-    <Xml.Serialization.XmlIgnore()>
-    Public XsUse As XsUseInfo
 
-    ''' <summary>
-    ''' Serialized as a "Vou_Item" element; set_Vou_Control writes into this object, so it must
-    ''' already exist when that is called.
-    ''' </summary>
-    <Xml.Serialization.XmlElement("Vou_Item", GetType(VOU_Class))>
-    Public Vou_Item As VOU_Class
 
 
     ''' <summary>

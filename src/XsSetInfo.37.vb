@@ -10,13 +10,6 @@ Imports ZipDbClass
 Partial Public Class XsSetInfo
     Implements IDisposable
     ''' <summary>
-    ''' Vou_Item holds the voucher data the service returned. The batch cancel reads its id list
-    ''' from it, the lookup reads the last ids from it, and both cancels and the lookup update
-    ''' it only after the service accepts the request.
-    ''' </summary>
-    <XmlElement("Vou_Item", GetType(VOU_Class))> _
-            Public Vou_Item As VOU_Class
-    ''' <summary>
     ''' 进行券支付
     ''' </summary>
     ''' <param name="oXsfk"></param>

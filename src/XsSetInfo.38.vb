@@ -168,20 +168,6 @@ Partial Public Class XsSetInfo
     End Enum
 
     ''' <summary>
-    ''' Values run from 0 to 6 in declaration order. Reordering or inserting members would change
-    ''' the numbers of existing ones unless the explicit values are kept.
-    ''' </summary>
-    Public Enum HjMode As Integer
-        XS = 0
-        OLDXSHJ = 1
-        ZK = 2
-        SK = 3
-        ZQ = 4
-        XJZK = 5
-        NoZkXs = 6
-    End Enum
-
-    ''' <summary>
     ''' Two screen states, 0 and 1. XsModeChangedEventHandler passes one of these together with a
     ''' separate string mode.
     ''' </summary>

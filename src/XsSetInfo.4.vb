@@ -52,11 +52,6 @@ Partial Public Class XsSetInfo
 #Disable Warning IDE1006 ' 命名样式
 #Enable Warning IDE1006 ' 命名样式
 
-    ''' <summary>
-    ''' 销售使用配置
-    ''' </summary>
-    <Xml.Serialization.XmlIgnore>
-    Public XsUse As XsUseInfo
 
     '显示vip
 

@@ -4,8 +4,6 @@ Imports System.Data
 
 Partial Public Class XsSetInfo
 
-    <System.Xml.Serialization.XmlIgnore()>
-    Public XsUse As XsUseInfo
 
 #Region "会员IC 处理"
 

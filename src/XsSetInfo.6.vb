@@ -4,11 +4,6 @@ Partial Public Class XsSetInfo
 	Implements IDisposable
 
 #Region "XsUse赋值，不用保存，XsSetInfo的赋值是XsSetInfo的成员"
-	''' <summary>
-	''' XmlIgnore keeps XsUse out of XML serialization of this class.
-	''' </summary>
-	<System.Xml.Serialization.XmlIgnore>
-	Public XsUse As XsUseInfo
 #End Region
 
 	''' <summary>

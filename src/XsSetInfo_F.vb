@@ -4,12 +4,6 @@ Imports seaPosTableInfo.Para.clsTabPara
 Partial Public Class XsSetInfo
     Implements IDisposable
 
-    ''' <summary>
-    ''' XmlIgnore keeps XsUse out of XML serialization of this class. Its Sc, Jqh, Sky and Ny values
-    ''' are printed on every slip, and DisplayText receives the status and error text.
-    ''' </summary>
-    <System.Xml.Serialization.XmlIgnore>
-    Public XsUse As XsUseInfo
 
     '是否有进行计次的VIP消费
     Private Function isJZVip() As Boolean
