@@ -312,7 +312,7 @@ Partial Public Class XsSetInfo
         oWxPay.make_out_refund_no("")
 
         Dim sGmId As String = ""
-        Dim ifrm As New frm_Get_Dynamic_Id
+        Dim ifrm As New WeiXinPayClass.frm_Get_Dynamic_Id
         With ifrm
             ' The dialog runs in refund mode and shows the amount negated back to a negative
             ' figure.
@@ -324,7 +324,7 @@ Partial Public Class XsSetInfo
 
         ' An empty id means nothing was scanned, for example because the dialog was closed.
         If sGmId = "" Then
-            WeiXinTools.showMessage("没有扫描退货码!", frm_Message.Message_Icon.不存在, "系统提示", ContentAlignment.MiddleCenter)
+            WeiXinTools.showMessage("没有扫描退货码!", WeiXinPayClass.frm_Message.Message_Icon.不存在, "系统提示", ContentAlignment.MiddleCenter)
             Return "ERR:没有扫描退货码!"
         End If
 
@@ -339,7 +339,7 @@ Partial Public Class XsSetInfo
             RaiseEvent ShowVipForm("结账", "正在查询原订单....", "", False)
             oWXOrderInfo = oWxPay.Get_WeiXinOrder_Info
             If oWXOrderInfo Is Nothing = True Then
-                WeiXinTools.showMessage("查询原订单失败!", frm_Message.Message_Icon.叉叉, "系统提示", ContentAlignment.MiddleCenter)
+                WeiXinTools.showMessage("查询原订单失败!", WeiXinPayClass.frm_Message.Message_Icon.叉叉, "系统提示", ContentAlignment.MiddleCenter)
                 Return "ERR:查询原订单失败!"
             End If
 
@@ -348,7 +348,7 @@ Partial Public Class XsSetInfo
             Dim sWrong As String = oWXOrderInfo.is_RefundSuccess
 
             If sWrong <> "OK" Then
-                WeiXinTools.showMessage(sWrong, frm_Message.Message_Icon.叉叉, "系统提示", ContentAlignment.MiddleCenter)
+                WeiXinTools.showMessage(sWrong, WeiXinPayClass.frm_Message.Message_Icon.叉叉, "系统提示", ContentAlignment.MiddleCenter)
                 Return sWrong
             End If
 
@@ -371,7 +371,7 @@ Partial Public Class XsSetInfo
         If sResult = "OK" Then
             Return "OK"
         Else
-            WeiXinTools.showMessage(sResult, frm_Message.Message_Icon.叉叉, "系统提示", ContentAlignment.MiddleCenter)
+            WeiXinTools.showMessage(sResult, WeiXinPayClass.frm_Message.Message_Icon.叉叉, "系统提示", ContentAlignment.MiddleCenter)
             Return sResult
         End If
 
@@ -613,11 +613,11 @@ Partial Public Class XsSetInfo
                 WeiXin_Show_Pay_Over(oWxPay.oReturn_Pay)
                 Return "OK"
             Else
-                WeiXinTools.showMessage(st, frm_Message.Message_Icon.叉叉, "系统提示", ContentAlignment.MiddleCenter)
+                WeiXinTools.showMessage(st, WeiXinPayClass.frm_Message.Message_Icon.叉叉, "系统提示", ContentAlignment.MiddleCenter)
                 Return st
             End If
         Else
-            WeiXinTools.showMessage(sResult, frm_Message.Message_Icon.叉叉, "系统提示", ContentAlignment.MiddleCenter)
+            WeiXinTools.showMessage(sResult, WeiXinPayClass.frm_Message.Message_Icon.叉叉, "系统提示", ContentAlignment.MiddleCenter)
             Return sResult
         End If
 

@@ -130,7 +130,7 @@ Partial Public Class XsSetInfo
     ''' </summary>
     Private Function WFT_Refund(ByVal nXsJe As Decimal, ByRef oReturn As WFT_Refund_Return) As String
         Dim sOld_od As String = ""
-        Dim nDynId As New frm_Get_Dynamic_Id
+        Dim nDynId As New WFT_Class.frm_Get_Dynamic_Id
         nDynId.ShowMode = WFT_Tools.E_Get_Id_Mode.REFUND
         ' Refunds arrive as a negative sale amount, so the dialog gets the positive value,
         ' e.g. -12.50 becomes 12.50.
@@ -139,7 +139,7 @@ Partial Public Class XsSetInfo
         sOld_od = nDynId.sDynamic_Id
         ' An empty code means the dialog closed without a scan, so no request is sent.
         If sOld_od = "" Then
-            WeiXinTools.showMessage("没有扫描退货码!", frm_Message.Message_Icon.NOMARL, "系统提示", ContentAlignment.MiddleCenter)
+            WeiXinTools.showMessage("没有扫描退货码!", WeiXinPayClass.frm_Message.Message_Icon.NOMARL, "系统提示", ContentAlignment.MiddleCenter)
             Return "ERR:没有扫描退货码!"
         End If
 
@@ -185,7 +185,7 @@ Partial Public Class XsSetInfo
         If sStr = "OK" Then
             Return "OK"
         Else
-            WeiXinTools.showMessage(sStr, frm_Message.Message_Icon.ERR, "系统提示", ContentAlignment.MiddleCenter)
+            WeiXinTools.showMessage(sStr, WeiXinPayClass.frm_Message.Message_Icon.ERR, "系统提示", ContentAlignment.MiddleCenter)
             Return sStr
         End If
     End Function
@@ -296,7 +296,7 @@ Partial Public Class XsSetInfo
             ' the payment may have gone through even though the first answer failed. If the
             ' query reports "OK", the sale counts as paid.
             If sPayResult = "" Then sPayResult = "未知错误发生,支付失败"
-            WeiXinTools.showMessage(sPayResult, frm_Message.Message_Icon.ERR, "系统提示", ContentAlignment.MiddleCenter)
+            WeiXinTools.showMessage(sPayResult, WeiXinPayClass.frm_Message.Message_Icon.ERR, "系统提示", ContentAlignment.MiddleCenter)
             If sPayResult = "OK" Then Return sPayResult
 
 
