@@ -248,7 +248,8 @@ Namespace ICCard_APP
         ''' <summary>Writes card sNew from card sFrom's data with this reader's kind, password and company.</summary>
         Sub WriteNew(ByVal sFrom As String, ByVal sNew As String, ByVal nType As E_ICType, ByVal sPassword As String, ByVal sCompanyID As String)
             For Each sKey As String In {"mid", "mc", "gm", "syje", "jf", "jfsale", "jfds", "hyj", "zk"}
-                CardFile.Write(sNew, sKey, CardFile.Read(sFrom, sKey, ""))
+                Dim sValue As String = CardFile.Read(sFrom, sKey, Nothing)
+                If sValue IsNot Nothing Then CardFile.Write(sNew, sKey, sValue)
             Next
             CardFile.Write(sNew, "type", nType.ToString)
             CardFile.Write(sNew, "password", sPassword)
