@@ -25,6 +25,7 @@ Namespace GetWcfDataSet
             Dim sSetup As String = GetS.CVT(sSetupFile)
             Dim sDir As String = If(sSetup = "", AppDomain.CurrentDomain.BaseDirectory, Path.GetDirectoryName(Path.GetFullPath(sSetup)))
             Dim sFile As String = Path.Combine(sDir, GetS.RIni(sSetup, "AccWcfData", "DataFile", "AccWcfData.db3"))
+            Directory.CreateDirectory(Path.GetDirectoryName(Path.GetFullPath(sFile)))
             Dim dNew As Boolean = Not File.Exists(sFile)
             oConn = New SqliteConnection("Data Source=" & sFile)
             oConn.Open()
@@ -128,6 +129,14 @@ Namespace GetWcfDataSet
         ''' status: NO unknown, GS/ZF/TY lost/void/stopped, GQ past its last day, NG no group, NL no lists.
         ''' </summary>
         Public Function GetZVip(ByVal sMode As String, ByVal sSc As String, ByVal sSkj As String, ByVal sSky As String, ByVal sKind As String, ByVal sId As String) As Byte()
+            Try
+                Return MemberReply(sKind, sId)
+            Catch ex As Exception
+                Return Nothing
+            End Try
+        End Function
+
+        Private Function MemberReply(ByVal sKind As String, ByVal sId As String) As Byte()
             Dim dCard As DataTable = Query("select * from card where " & If(UCase(sKind) = "TEL", "tel", "id") & "=@p0 limit 1", "CARD", GetS.CVT(sId))
             If dCard.Rows.Count = 0 Then Return Text("NO")
             Dim oRow As DataRow = dCard.Rows(0)
@@ -153,7 +162,7 @@ Namespace GetWcfDataSet
                     Case "AD_CANC_USE" : Return Text(VouCanc({s1.Split(","c)(4)}))
                     Case "AD_CANC_USE_PL" : Return Text(VouCanc(s5.Split(","c).Select(Function(s) s.Substring(s.IndexOf(":"c) + 1)).ToArray))
                 End Select
-                Return GetZVip(sMode, s1, s2, s3, s4, s5)
+                Return MemberReply(s4, s5)
             Catch ex As Exception
                 Return Nothing
             End Try
@@ -161,10 +170,14 @@ Namespace GetWcfDataSet
 
         ''' <summary>A ticket (vip_pq_lists) with its group: NO unknown, QN not valid.</summary>
         Public Function GetQVip(ByVal sMode As String, ByVal sSc As String, ByVal sSkj As String, ByVal sSky As String, ByVal sKind As String, ByVal sId As String) As Byte()
-            Dim dQ As DataTable = Query("select id, zt, pid from vip_pq_lists where id=@p0", "VIP_PQ_LISTS", GetS.CVT(sId))
-            If dQ.Rows.Count = 0 Then Return Text("NO")
-            If UCase(GetS.CVT(dQ.Rows(0)("zt"))) <> "Y" Then Return Text("QN")
-            Return GroupReply(dQ, GetS.CVT(dQ.Rows(0)("pid")))
+            Try
+                Dim dQ As DataTable = Query("select id, zt, pid from vip_pq_lists where id=@p0", "VIP_PQ_LISTS", GetS.CVT(sId))
+                If dQ.Rows.Count = 0 Then Return Text("NO")
+                If UCase(GetS.CVT(dQ.Rows(0)("zt"))) <> "Y" Then Return Text("QN")
+                Return GroupReply(dQ, GetS.CVT(dQ.Rows(0)("pid")))
+            Catch ex As Exception
+                Return Nothing
+            End Try
         End Function
 
         Private Function GroupReply(ByVal dFirst As DataTable, ByVal sPid As String) As Byte()
@@ -192,13 +205,21 @@ Namespace GetWcfDataSet
         ''' with pay_mode=… Answers "OK:before,amount,after,record id" or why not.
         ''' </summary>
         Public Function VipFill(ByVal sMode As String, ByVal sSc As String, ByVal sSkj As String, ByVal sSky As String, ByVal sId As String, ByVal sPassword As String, ByVal nJe As Double, ByVal sNy As String) As String
+            Try
+                Return Fill(sMode, sSc, sSkj, sSky, sId, sPassword, CDec(nJe), sNy)
+            Catch ex As Exception
+                Return "ERR:" & ex.Message
+            End Try
+        End Function
+
+        Private Function Fill(ByVal sMode As String, ByVal sSc As String, ByVal sSkj As String, ByVal sSky As String, ByVal sId As String, ByVal sPassword As String, ByVal nAdd As Decimal, ByVal sNy As String) As String
             Dim oCard As DataRow = FindCard(sId)
             If oCard Is Nothing Then Return "没有找到这个会员信息:" & sId
             If UCase(GetS.CVT(oCard("zf"))) <> "Y" Then Return "此会员卡不能使用:" & GetS.CVT(oCard("zf"))
             If GetS.CVT(oCard("kl")) <> "" AndAlso GetS.CVT(oCard("kl")) <> GetS.CVT(sPassword) Then Return "会员密码错误"
-            If nJe <= 0 Then Return "充值数额必须大于0"
+            If nAdd <= 0 Then Return "充值数额必须大于0"
             Dim sCol As String = If(sMode = "CS", "sycs", If(sMode = "JF", "jf", "syje"))
-            Dim nBefore As Decimal = GetS.CNT(oCard(sCol)), nAdd As Decimal = CDec(nJe)
+            Dim nBefore As Decimal = GetS.CNT(oCard(sCol))
             If sMode = "检测充值" Then Return "OK:" & nBefore.ToString & "," & nAdd.ToString & "," & (nBefore + nAdd).ToString & ","
             If sCol = "syje" AndAlso sMode <> "JE" Then Return "不能识别的充值方式:" & sMode
             Dim sParts() As String = GetS.CVT(sNy).Split(";"c)
