@@ -94,6 +94,7 @@ Namespace Esc_Print
         End Sub
 
         Friend Sub Output(ByVal sDeviceName As String, ByVal sText As String)
+            If sText = "" Then Return
             Dim sBase As String = AppDomain.CurrentDomain.BaseDirectory
             Dim sDir As String = Path.Combine(sBase, GetS.RIni(Path.Combine(sBase, "StandIn.Ini"), "Esc_Print", "OutPath", "EscOut"))
             Directory.CreateDirectory(sDir)
@@ -172,7 +173,7 @@ Namespace Esc_Print
             Public Sub PrintData(ByVal nRow As _RowAttach)
                 Dim sText As String = oPrint.Render(nRow.ToString, nRow, "")
                 If nRow = _RowAttach.OpenBox Then sText = "<OpenBox>" & Environment.NewLine & sText
-                If sText <> "" Then oPrint.Output(oPrint.sDevice, sText)
+                oPrint.Output(oPrint.sDevice, sText)
             End Sub
 
             ''' <summary>
