@@ -428,7 +428,7 @@ Partial Public Class XsSetInfo
         ' default when the key is absent; when it counts as true, get3PayType treats every scanned
         ' code as "YLPAY_ALL".
         ret = MicrocodeShared.MicrocodeStrIoClass.GetS.RIni(XsUse.Para.WcfParaSetupFile, "新版银联支付", "启用全部银联支付", "")
-        If Tools.isTrue(ret) Then Return "YLPAY_ALL"
+        If smartOneLight.Tools.isTrue(ret) Then Return "YLPAY_ALL"
         Return ""
     End Function
 

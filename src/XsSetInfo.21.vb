@@ -1,5 +1,6 @@
 Imports System.Text
 Imports smartOneLight
+Imports Tools = smartOneLight.Tools
 Imports System.Windows.Forms
 Imports ParaInfoClass
 Imports System.Data.SqlClient
@@ -22,6 +23,7 @@ Imports WanJiKA_Class
 Imports AliPayClass
 Imports QQPayClass
 Imports WeiXinPayClass
+Imports frm_Message = WeiXinPayClass.frm_Message
 Imports VipTableInfo
 Imports ProcInfoClass
 Imports IAccSqliteInterFace
@@ -312,7 +314,7 @@ Partial Public Class XsSetInfo
         oWxPay.make_out_refund_no("")
 
         Dim sGmId As String = ""
-        Dim ifrm As New frm_Get_Dynamic_Id
+        Dim ifrm As New WeiXinPayClass.frm_Get_Dynamic_Id
         With ifrm
             ' The dialog runs in refund mode and shows the amount negated back to a negative
             ' figure.
@@ -604,7 +606,7 @@ Partial Public Class XsSetInfo
             WeiXin_Show_Pay_Over(oWxPay.oReturn_Pay)
             Return "OK"
         ElseIf sResult = "等待确认" Then
-            Dim wait As New frm_wait_Pay
+            Dim wait As New WeiXinPayClass.frm_wait_Pay
             wait.WOP = oWxPay
             wait.ShowDialog()
             Dim st As String = wait.sReturn

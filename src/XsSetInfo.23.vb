@@ -6,6 +6,7 @@ Imports smartOneLight.StringHelper
 Imports smartOneLight.smartlog
 Imports ParaInfoClass
 Imports WeiXinPayClass
+Imports frm_Message = WeiXinPayClass.frm_Message
 Imports System.Text
 Imports Seapos_WEB_Api_Class
 
@@ -130,7 +131,7 @@ Partial Public Class XsSetInfo
     ''' </summary>
     Private Function WFT_Refund(ByVal nXsJe As Decimal, ByRef oReturn As WFT_Refund_Return) As String
         Dim sOld_od As String = ""
-        Dim nDynId As New frm_Get_Dynamic_Id
+        Dim nDynId As New WFT_Class.frm_Get_Dynamic_Id
         nDynId.ShowMode = WFT_Tools.E_Get_Id_Mode.REFUND
         ' Refunds arrive as a negative sale amount, so the dialog gets the positive value,
         ' e.g. -12.50 becomes 12.50.

@@ -17,6 +17,7 @@ Imports Microcode.Sql_Factory
 Imports DbFactory
 Imports Sql_Factory = DbFactory.Sql_Factory
 Imports Alipay_Class_V2
+Imports frm_Message = Alipay_Class_V2.frm_Message
 
 Partial Public Class XsSetInfo
     Implements IDisposable
@@ -513,7 +514,7 @@ Partial Public Class XsSetInfo
         ' The buyer has not confirmed yet. frm_wait_Pay runs modally, and its P_Return becomes
         ' this method's result, so only the form decides whether "OK" reaches the caller.
         If oAliReturn.Pay_Return.is_WaitPay Then
-            Dim frm As New frm_wait_Pay
+            Dim frm As New Alipay_Class_V2.frm_wait_Pay
             frm.oALI = oAliPay_V2
             frm.Je = oAliReturn.Pay_Return.alipay_trade_pay_response.total_amount
             frm.OD = oAliReturn.Pay_Return.alipay_trade_pay_response.out_trade_no
