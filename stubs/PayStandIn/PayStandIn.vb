@@ -18,13 +18,13 @@ Namespace PayStandIn
     End Class
 
     ''' <summary>
-    ''' A gateway's orders, kept in the file &lt;Dir&gt;/&lt;gateway&gt;.txt (one tab-separated order a line), so
+    ''' A gateway's orders, kept in the file &lt;sDir&gt;/&lt;gateway&gt;.txt (one tab-separated order a line), so
     ''' that a later run finds them. Each call answers Nothing when done, or the refusal as
     ''' {WeChat/QQ err_code, Alipay error code, message}.
     ''' </summary>
     Public Class PayLedger
         ''' <summary>The ledger folder; by default PayLedger under the application's base folder.</summary>
-        Public Shared Dir As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "PayLedger")
+        Public Shared sDir As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "PayLedger")
         Private Shared ReadOnly oLock As New Object
         Private Shared ReadOnly oRnd As New Random
         Private Shared ReadOnly Errs As New Dictionary(Of String, String()) From {
@@ -51,7 +51,7 @@ Namespace PayStandIn
 
         Private Function Load() As List(Of PayOrder)
             Dim oList As New List(Of PayOrder)
-            Dim sPath As String = Path.Combine(Dir, sFile)
+            Dim sPath As String = Path.Combine(sDir, sFile)
             If Not File.Exists(sPath) Then Return oList
             For Each sLine In File.ReadAllLines(sPath)
                 Dim s = sLine.Split(ControlChars.Tab)
@@ -64,8 +64,8 @@ Namespace PayStandIn
         End Function
 
         Private Sub Save(ByVal oList As List(Of PayOrder))
-            Directory.CreateDirectory(Dir)
-            File.WriteAllLines(Path.Combine(Dir, sFile), oList.Select(Function(o) String.Join(ControlChars.Tab, o.Od, o.Td, o.Code, o.Buyer,
+            Directory.CreateDirectory(sDir)
+            File.WriteAllLines(Path.Combine(sDir, sFile), oList.Select(Function(o) String.Join(ControlChars.Tab, o.Od, o.Td, o.Code, o.Buyer,
                 o.Je.ToString(CultureInfo.InvariantCulture), o.Refunded.ToString(CultureInfo.InvariantCulture),
                 If(o.Revoked, "1", "0"), o.PayTime.ToString("yyyyMMddHHmmss", CultureInfo.InvariantCulture))))
         End Sub
