@@ -1,6 +1,5 @@
 Imports System.Text
 Imports smartOneLight
-Imports Tools = smartOneLight.Tools
 Imports System.Windows.Forms
 Imports ParaInfoClass
 Imports System.Data.SqlClient
@@ -23,7 +22,6 @@ Imports WanJiKA_Class
 Imports AliPayClass
 Imports QQPayClass
 Imports WeiXinPayClass
-Imports frm_Message = WeiXinPayClass.frm_Message
 Imports VipTableInfo
 Imports ProcInfoClass
 Imports IAccSqliteInterFace
@@ -299,7 +297,7 @@ Partial Public Class XsSetInfo
 
         Dim sResult As String = ""
         Dim sAbz As String = ""
-        sAbz = Tools.RIni(XsUse.Para.WcfParaSetupFile, "WeiXinPay", "订单号区分标记", "")
+        sAbz = smartOneLight.Tools.RIni(XsUse.Para.WcfParaSetupFile, "WeiXinPay", "订单号区分标记", "")
 
         oWxPay.config.Abz = sAbz
         ' Builds the order body from the first sale line, so XsItems must hold at least one item.
@@ -361,7 +359,7 @@ Partial Public Class XsSetInfo
             sResult = oWxPay.PostWeiXin_refund(True, False)
 
         Catch ex As Exception
-            Tools.ShowErr(ex, "")
+            smartOneLight.Tools.ShowErr(ex, "")
             Return "ERR"
         Finally
             ' The Finally block also runs for the early Returns inside the Try, so the progress
@@ -528,14 +526,14 @@ Partial Public Class XsSetInfo
         Dim sMsg As String = ""
         Dim sPartner As String = ""
         Dim sAbz As String = ""
-        sPartner = Tools.RIni(XsUse.Para.WcfParaSetupFile, "WeiXinPay", "WeiXin_Class_Tag", "goods_tag=huabei")
+        sPartner = smartOneLight.Tools.RIni(XsUse.Para.WcfParaSetupFile, "WeiXinPay", "WeiXin_Class_Tag", "goods_tag=huabei")
         Dim sShowMode As String = ""
-        sShowMode = Tools.RIni(XsUse.Para.WcfParaSetupFile, "WeiXinPay", "单品打通小票", "默认小票123")
+        sShowMode = smartOneLight.Tools.RIni(XsUse.Para.WcfParaSetupFile, "WeiXinPay", "单品打通小票", "默认小票123")
 
-        sAbz = Tools.RIni(XsUse.Para.WcfParaSetupFile, "WeiXinPay", "订单号区分标记", "")
+        sAbz = smartOneLight.Tools.RIni(XsUse.Para.WcfParaSetupFile, "WeiXinPay", "订单号区分标记", "")
 
         Dim sVersion As String = ""
-        sVersion = Tools.RIni(XsUse.Para.WcfParaSetupFile, "WeiXinPay", "优惠版本号", "1.0")
+        sVersion = smartOneLight.Tools.RIni(XsUse.Para.WcfParaSetupFile, "WeiXinPay", "优惠版本号", "1.0")
 
         Dim sItemName As String = ""
         Dim sItemValue As String = ""
@@ -595,7 +593,7 @@ Partial Public Class XsSetInfo
         Try
             sResult = oWxPay.PostWeiXin_Pay(sGmId)
         Catch ex As Exception
-            Tools.ShowErr(ex, "")
+            smartOneLight.Tools.ShowErr(ex, "")
             Return "ERR"
         Finally
             RaiseEvent ShowVipForm("结账", "正在进行微信结账....", "", True)
@@ -638,12 +636,12 @@ Partial Public Class XsSetInfo
         Dim key_YHQ As String = ""
 
 
-        sQDMBXX = Tools.RIni(XsUse.Para.WcfParaSetupFile, "WeiXinPay", "启用模板消息", "N")
+        sQDMBXX = smartOneLight.Tools.RIni(XsUse.Para.WcfParaSetupFile, "WeiXinPay", "启用模板消息", "N")
         If UCase(sQDMBXX) <> "Y" Then
             Exit Sub
         End If
 
-        sUrl = Tools.RIni(XsUse.Para.WcfParaSetupFile, "WeiXinPay", "模板消息调用地址", "")
+        sUrl = smartOneLight.Tools.RIni(XsUse.Para.WcfParaSetupFile, "WeiXinPay", "模板消息调用地址", "")
         If sUrl = "" Then
             Exit Sub
         End If
@@ -668,7 +666,7 @@ Partial Public Class XsSetInfo
             ' changes the payment result.
             sResult = WeiXinTools.PostUrlData(sUrl, sData, False, 20000, False)
         Catch ex As Exception
-            Tools.WriteError(ex, "")
+            smartOneLight.Tools.WriteError(ex, "")
         End Try
         Exit Sub
 

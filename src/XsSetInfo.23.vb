@@ -6,7 +6,6 @@ Imports smartOneLight.StringHelper
 Imports smartOneLight.smartlog
 Imports ParaInfoClass
 Imports WeiXinPayClass
-Imports frm_Message = WeiXinPayClass.frm_Message
 Imports System.Text
 Imports Seapos_WEB_Api_Class
 

@@ -17,7 +17,6 @@ Imports Microcode.Sql_Factory
 Imports DbFactory
 Imports Sql_Factory = DbFactory.Sql_Factory
 Imports Alipay_Class_V2
-Imports frm_Message = Alipay_Class_V2.frm_Message
 
 Partial Public Class XsSetInfo
     Implements IDisposable
@@ -107,7 +106,7 @@ Partial Public Class XsSetInfo
         Dim sResult As String = oAliReturn.Seek_Return.is_Can_refund
 
         If sResult <> "OK" Then
-            Tools_V2.showMessage("不允许退款!" & vbNewLine & sResult, frm_Message.Message_Icon.Error_, "查询失败!!", System.Drawing.ContentAlignment.MiddleCenter)
+            Tools_V2.showMessage("不允许退款!" & vbNewLine & sResult, Alipay_Class_V2.frm_Message.Message_Icon.Error_, "查询失败!!", System.Drawing.ContentAlignment.MiddleCenter)
             Return sResult
         End If
 
@@ -115,7 +114,7 @@ Partial Public Class XsSetInfo
         ' 30. Store, till and cashier are passed to the refund call.
         oAliReturn = oAli.refund_Order(sOldOd, -nJe, XsUse.Sc, XsUse.Jqh, XsUse.Sky)
         If oAliReturn.Refund_Return.isError Then
-            Tools_V2.showMessage(oAliReturn.Refund_Return.error_String, frm_Message.Message_Icon.Error_, "退款失败!!", System.Drawing.ContentAlignment.MiddleCenter)
+            Tools_V2.showMessage(oAliReturn.Refund_Return.error_String, Alipay_Class_V2.frm_Message.Message_Icon.Error_, "退款失败!!", System.Drawing.ContentAlignment.MiddleCenter)
             Return oAliReturn.Refund_Return.error_String
         End If
         Return "OK"
@@ -494,7 +493,7 @@ Partial Public Class XsSetInfo
         ' exists, frm_Canc_Pay gets the order details, and the fixed "支付出错,撤销成功!" is returned
         ' once the dialog closes.
         If oAliReturn.Pay_Return.isError Then
-            Tools_V2.showMessage(oAliReturn.Pay_Return.error_String, frm_Message.Message_Icon.Error_, "支付错误!!", System.Drawing.ContentAlignment.MiddleCenter)
+            Tools_V2.showMessage(oAliReturn.Pay_Return.error_String, Alipay_Class_V2.frm_Message.Message_Icon.Error_, "支付错误!!", System.Drawing.ContentAlignment.MiddleCenter)
             If oAliReturn.Pay_Return.alipay_trade_pay_response.trade_no Is Nothing Then
                 Return oAliReturn.Pay_Return.error_String
             Else
