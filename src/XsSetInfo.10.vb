@@ -1,5 +1,5 @@
 Imports System.Xml.Serialization
-Imports bralaLorTableInfo
+Imports seaPosTableInfo, bralaLorTableInfo = seaPosTableInfo
 Imports CxCritical
 Partial Public Class XsSetInfo
 

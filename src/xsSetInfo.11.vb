@@ -1,4 +1,4 @@
-Imports bralaLorTableInfo
+Imports seaPosTableInfo
 Imports ProcInfoClass
 Imports System.Xml.Serialization
 Imports ParaInfoClass
