@@ -53,4 +53,17 @@ Public Class TableInfoTests
         o.Convert(o, dr)
         Assert.Equal("kept", dr("mc"))
     End Sub
+
+    <Fact>
+    Public Sub XmlSerializer_RoundTripsARow()
+        Dim o As New xsInfo
+        o.spno.value = "00000123"
+        o.xsje.value = 3.3D
+        Dim ser As New Xml.Serialization.XmlSerializer(GetType(xsInfo), "MyObj")
+        Dim sw As New IO.StringWriter
+        ser.Serialize(sw, o)
+        Dim r As xsInfo = ser.Deserialize(New IO.StringReader(sw.ToString()))
+        Assert.Equal("00000123", r.spno.value)
+        Assert.Equal(3.3D, r.xsje.value)
+    End Sub
 End Class
