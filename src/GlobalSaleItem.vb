@@ -89,6 +89,9 @@ Public Class GlobalSaleItem
         End Set
     End Property
 
+    Public Function id() As String
+        Return _CstA0.id.value
+    End Function
     Public Sub New()
         _CstA0 = New csta0Info()
         _CstA1 = New List(Of csta1Info)

@@ -119,7 +119,7 @@ Friend  Module GlobalTools
         Return cname2.Length
     End Function
 
-    Public Function CsV(ByVal o As Object) As String
+    <System.Runtime.CompilerServices.Extension()> Public Function CsV(ByVal o As String) As String
         Dim agr As String
         If o Is Nothing Then
             agr = ""

@@ -42,6 +42,7 @@ Public Module IxdeTroTools
     ''' </summary>
     Public Sub DropForm_No_Title(ByVal ptr_Handle As IntPtr)
         '放在窗体上触发
+        If Environment.OSVersion.Platform <> PlatformID.Win32NT Then Exit Sub ' user32 exists only on Windows
         ReleaseCapture()
         SendMessage(ptr_Handle, WM_SYSCOMMAND, &HF012, 0)
     End Sub

@@ -113,7 +113,7 @@ Partial Public Class XsSetInfo
     ''' <summary>
     ''' XmlIgnore on these print helpers keeps them out of SaveXML output.
     ''' </summary>
-    <Xml.Serialization.XmlIgnore()> Public PrintAidList As PrintAidList = Nothing
+    <Xml.Serialization.XmlIgnore()> Public PrintAidList As PrintList = Nothing
 #End Region
 
     ''' <summary>

@@ -251,26 +251,17 @@ next1:
     End Function
 
     ''' <summary>
-    ''' The value is written through WritePrivateProfileString to the given section and key, with a
-    ''' null character appended.
+    ''' The value is written through GetS.WIni to the given section and key.
     ''' </summary>
     Private Sub WIni(ByVal filename As String, ByVal Section As String, ByVal key As String, ByVal Value As String)
-        Dim sBuffer As String = New String(" "c, 40960)
-        sBuffer = Value & vbNullChar
-        WritePrivateProfileString(Section, key, sBuffer, filename)
+        MicrocodeStrIoClass.GetS.WIni(filename, Section, key, Value)
     End Sub
 
     ''' <summary>
-    ''' GetPrivateProfileString fills the 40960-character buffer with the value, or with idefault
-    ''' when the key is missing, followed by a null character. The text before that null is trimmed
-    ''' and returned.
+    ''' GetS.RIni gives the trimmed value, or idefault when the key is missing.
     ''' </summary>
     Private Function RIni(ByVal filename As String, ByVal Section As String, ByVal key As String, ByVal idefault As String) As String
-        Dim nPos As Long
-        Dim sBuffer As String = New String(" "c, 40960)
-        GetPrivateProfileString(Section, key, idefault, sBuffer, 40960, filename)
-        nPos = InStr(sBuffer, vbNullChar)
-        Return Trim(Mid(sBuffer, 1, CInt(nPos - 1)))
+        Return MicrocodeStrIoClass.GetS.RIni(filename, Section, key, idefault)
     End Function
 
     ''' <summary>

@@ -11,11 +11,6 @@ Partial Public Class XsSetInfo
 
 
 
-    ''' <summary>
-    ''' 销售对象,由外面赋值
-    ''' </summary>
-    ''' <remarks></remarks>
-    <System.Xml.Serialization.XmlIgnore()> Public XsUse As XsUseInfo
 
 
   

@@ -175,6 +175,9 @@ Partial Public Class XsSetInfo
         SaleMode = 0
         JzMode = 1
     End Enum
+    Public Enum XsModeType As Integer
+        销售单 = 0
+    End Enum
 
     ''' <summary>
     ''' Values 0 to 2. RightModeChangedEventHandler hands the chosen member to its handler.

@@ -319,7 +319,7 @@ Partial Public Class XsSetInfo
             ' The group total is looked up by the mode name, which is either a quantity or an
             ' amount. Below the threshold nothing is applied. At or above it, every item in the
             ' group that has not yet used this mode gets the cost change and the discount.
-            Dim dGmSl As Decimal = dGm.Item(dOst1)
+            Dim dGmSl As Decimal = dGm.Enough_Sl_Sum(dOst1)
 
             If dOst1 = "够数" Then
                 If dGmSl < dsl Then Return "" '不够数
