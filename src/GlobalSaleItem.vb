@@ -89,6 +89,7 @@ Public Class GlobalSaleItem
         End Set
     End Property
 
+    ''' <summary>The promotion's id, CstA0.id, which CanSelectInfo.GlobalId holds.</summary>
     Public Function id() As String
         Return _CstA0.id.value
     End Function

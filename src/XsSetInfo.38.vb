@@ -175,6 +175,7 @@ Partial Public Class XsSetInfo
         SaleMode = 0
         JzMode = 1
     End Enum
+    ''' <summary>XsMode as an Integer, as VOU_Class compares it: 销售单 is UiMode.SaleMode.</summary>
     Public Enum XsModeType As Integer
         销售单 = 0
     End Enum
