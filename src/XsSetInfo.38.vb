@@ -175,6 +175,10 @@ Partial Public Class XsSetInfo
         SaleMode = 0
         JzMode = 1
     End Enum
+    ''' <summary>XsMode as an Integer, as VOU_Class compares it: 销售单 is UiMode.SaleMode.</summary>
+    Public Enum XsModeType As Integer
+        销售单 = 0
+    End Enum
 
     ''' <summary>
     ''' Values 0 to 2. RightModeChangedEventHandler hands the chosen member to its handler.
