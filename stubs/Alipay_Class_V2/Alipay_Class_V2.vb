@@ -143,7 +143,7 @@ Namespace Alipay_Class_V2
         ''' <summary>Asks the cashier for an order number.</summary>
         Public ReadOnly Property Get_Od As String
             Get
-                Return frm_Code.Ask("支付宝", "请扫描或输入订单号", -1)
+                Return frm_Code.Ask("支付宝", "请扫描或输入订单号")
             End Get
         End Property
 
@@ -251,13 +251,7 @@ Namespace Alipay_Class_V2
 
     ''' <summary>Cancels the order OD at the gateway; P_Return "OK" when cancelled, else why not.</summary>
     Public Class frm_Canc_Pay
-        Inherits frm_Busy
-        Public oALI As AliPay_Order_V2
-        Public Je As Decimal
-        Public OD As String = ""
-        Public TD As String = ""
-        Public UD As String = ""
-        Public P_Return As String = ""
+        Inherits frm_wait_Pay
 
         Public Sub New()
             Text = "支付宝撤销"

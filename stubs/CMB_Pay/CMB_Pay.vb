@@ -1,5 +1,5 @@
 ' Stands in for the China Merchants Bank scan-code payment SDK (namespace CMB_Pay): pay, refund and query against its own ledger file.
-Imports StubLedger
+Imports PayStandIn
 
 Namespace CMB_Pay
 
@@ -41,14 +41,14 @@ Namespace CMB_Pay
         Public respMsg As String = ""
         Public body As New CMB_Seek_Body
 
-        Friend Sub New(ByVal sCode As String, ByVal sMsg As String, ByVal o As LedgerOrder)
+        Friend Sub New(ByVal sCode As String, ByVal sMsg As String, ByVal o As PayOrder)
             respCode = sCode
             respMsg = sMsg
             If o Is Nothing Then Return
-            body.merOrderNo = o.OutNo
-            body.cmbOrderNo = o.Id
-            body.orderDate = o.Time
-            body.totalAmt = o.Amt.ToString
+            body.merOrderNo = o.Od
+            body.cmbOrderNo = o.Td
+            body.orderDate = o.Stamp
+            body.totalAmt = o.Fen.ToString
         End Sub
 
         Public Function is_Success() As Boolean
@@ -63,46 +63,39 @@ Namespace CMB_Pay
     Public Class CMB_Pay_Class
         Public oPay_Para As New CMB_Pay_Para
         Public p_Seek_Return As CMB_Seek_Return
-        Private ReadOnly oLedger As New Ledger("CMB_Pay")
+        Private ReadOnly oLedger As New PayLedger("CMB_Pay")
 
         ''' <summary>The merchant order number of the last order taken on this till, "" if none.</summary>
         Public ReadOnly Property Get_Od As String
             Get
-                Dim o = oLedger.Last
-                Return If(o Is Nothing, "", o.OutNo)
+                Return oLedger.Last.Od
             End Get
         End Property
 
         ''' <summary>Charges oPay_Para.amount cents to sCode under a new merOrderNo; the answer is left in p_Seek_Return.</summary>
         Public Sub CMB_Pay(ByVal oGoods As goods, ByVal sCode As String)
-            Dim nAmt As Long = CLng(Val(oPay_Para.amount))
             oPay_Para.merOrderNo = oPay_Para.strNo & oPay_Para.skj & Format(Date.Now, "yyyyMMddHHmmssfff")
-            If Not Ledger.IsCode(sCode) Then
-                p_Seek_Return = New CMB_Seek_Return("AUTH_CODE_INVALID", "付款码无效", Nothing)
-            ElseIf oLedger.CodeUsed(sCode) Then
-                p_Seek_Return = New CMB_Seek_Return("AUTH_CODE_USED", "付款码已使用", Nothing)
-            ElseIf nAmt <= 0 Then
-                p_Seek_Return = New CMB_Seek_Return("AMOUNT_INVALID", "金额无效", Nothing)
-            Else
-                p_Seek_Return = New CMB_Seek_Return("SUCCESS", "支付成功", oLedger.Add("CMB", oPay_Para.merOrderNo, sCode, nAmt))
-            End If
+            Dim o As PayOrder = Nothing
+            Dim sErr = oLedger.Pay(oPay_Para.merOrderNo, sCode, PayLedger.sScanCode, CLng(Val(oPay_Para.amount)) / 100D, "CMB", "", o)
+            p_Seek_Return = If(sErr Is Nothing, New CMB_Seek_Return("SUCCESS", "支付成功", o),
+                               New CMB_Seek_Return(PayLedger.CodeOf(sErr, "AUTH_CODE_INVALID", "AUTH_CODE_USED", "AMOUNT_INVALID"), sErr(2), Nothing))
         End Sub
 
         ''' <summary>Refunds oPay_Para.refundAmt cents of oPay_Para.merOrderNo, asked for when "".</summary>
         Public Sub CMB_Refund()
             Dim sOd As String = oPay_Para.merOrderNo
-            If sOd = "" Then sOd = InputForm.Ask("招行支付", "请扫描原订单号(退货码):", oPay_Para.refundAmt / 100)
-            Dim o = oLedger.Find(sOd)
-            Dim sErr As String = oLedger.Refund(o, CLng(oPay_Para.refundAmt))
-            p_Seek_Return = If(sErr = "", New CMB_Seek_Return("SUCCESS", "退款成功", o), New CMB_Seek_Return("REFUND_FAIL", sErr, o))
+            If sOd = "" Then sOd = frm_Code.Ask("招行支付", "请扫描原订单号(退货码):", nJe:=oPay_Para.refundAmt / 100)
+            Dim o As PayOrder = Nothing
+            Dim sErr = oLedger.Refund(sOd, CLng(oPay_Para.refundAmt) / 100D, o)
+            p_Seek_Return = If(sErr Is Nothing, New CMB_Seek_Return("SUCCESS", "退款成功", o), New CMB_Seek_Return("REFUND_FAIL", sErr(2), o))
         End Sub
 
         ''' <summary>Queries sOd, or oPay_Para.merOrderNo when sOd is ""; "OK" when it is paid.</summary>
         Public Function Seek_Pay_Err(ByVal sOd As String) As String
-            Dim o = oLedger.Find(If(sOd = "", oPay_Para.merOrderNo, sOd))
-            If o Is Nothing Then
+            Dim o As PayOrder = Nothing
+            If oLedger.Seek(If(sOd = "", oPay_Para.merOrderNo, sOd), o) IsNot Nothing Then
                 p_Seek_Return = New CMB_Seek_Return("ORDER_NOT_EXIST", "订单不存在", Nothing)
-            ElseIf o.State <> "PAID" Then
+            ElseIf o.Revoked Then
                 p_Seek_Return = New CMB_Seek_Return("ORDER_CLOSED", "订单已关闭", o)
             Else
                 p_Seek_Return = New CMB_Seek_Return("SUCCESS", "支付成功", o)
@@ -114,7 +107,7 @@ Namespace CMB_Pay
 
     Public NotInheritable Class CMB_Tools
         Public Shared Sub showMessage(ByVal sMsg As String, ByVal eIcon As frm_Message.Message_Icon, ByVal sTitle As String, ByVal eAlign As ContentAlignment)
-            Ledger.ShowMsg(sMsg, sTitle)
+            Call New frm_Note().ShowNote(sMsg, sTitle, eAlign)
         End Sub
     End Class
 

@@ -1,6 +1,6 @@
 ' Stands in for the MiYa aggregated payment SDK (namespace MiYa_Pay): PayTrans takes a request string and pays, refunds or queries against its own ledger file.
 Imports System.Text
-Imports StubLedger
+Imports PayStandIn
 
 Namespace MiYa_Pay
 
@@ -42,7 +42,7 @@ Namespace MiYa_Pay
 
         ''' <summary>Writes the goods lines of the request beside the ledger.</summary>
         Public Sub make_Goods_File(ByVal sGoods As String)
-            IO.File.WriteAllText(IO.Path.Combine(Ledger.Folder, "MiYa_goods.txt"), sGoods)
+            IO.File.WriteAllText(PayLedger.InDir("MiYa_goods.txt"), sGoods)
         End Sub
     End Class
 
@@ -82,30 +82,21 @@ Namespace MiYa_Pay
         ''' </summary>
         Public Shared Function PayTrans(ByVal sIn As String, ByVal sOut As StringBuilder) As Integer
             Dim a() As String = sIn.Split("|"c)
-            Dim oLedger As New Ledger("MiYa_Pay")
-            Dim o As LedgerOrder = oLedger.Find(a(1))
-            Dim nAmt As Long = CLng(Val(a(5)))
+            Dim oLedger As New PayLedger("MiYa_Pay")
+            Dim o As PayOrder = Nothing
+            Dim nJe As Decimal = CLng(Val(a(5))) / 100D
             Dim sRet As String
             Select Case a(0)
                 Case "PAY"
-                    If Not Ledger.IsCode(a(4)) Then
-                        sRet = "100001|FAIL|付款码无效"
-                    ElseIf oLedger.CodeUsed(a(4)) Then
-                        sRet = "100002|FAIL|付款码已使用"
-                    ElseIf nAmt <= 0 Then
-                        sRet = "100003|FAIL|金额无效"
-                    ElseIf a(1) = "" Or o IsNot Nothing Then
-                        sRet = "100004|FAIL|订单号无效或重复"
-                    Else
-                        sRet = Answer("PAID", oLedger.Add("MY", a(1), a(4), nAmt))
-                    End If
+                    Dim sErr = oLedger.Pay(a(1), a(4), PayLedger.sScanCode, nJe, "MY", "", o)
+                    sRet = If(sErr Is Nothing, Answer("PAID", o), PayLedger.CodeOf(sErr, "100001", "100002", "100003", "100004") & "|FAIL|" & sErr(2))
                 Case "REFUND"
-                    Dim sErr As String = oLedger.Refund(o, nAmt)
-                    sRet = If(sErr = "", Answer("REFUND", o), "100005|FAIL|" & sErr)
+                    Dim sErr = oLedger.Refund(a(1), nJe, o)
+                    sRet = If(sErr Is Nothing, Answer("REFUND", o), "100005|FAIL|" & sErr(2))
                 Case Else
-                    If o Is Nothing Then
+                    If oLedger.Seek(a(1), o) IsNot Nothing Then
                         sRet = "100006|NOTPAY|订单不存在"
-                    ElseIf o.State <> "PAID" Then
+                    ElseIf o.Revoked Then
                         sRet = "100007|CLOSED|订单已关闭"
                     Else
                         sRet = Answer("PAID", o)
@@ -117,19 +108,19 @@ Namespace MiYa_Pay
         End Function
 
         ''' <summary>A success answer for o; the pay mode follows the code's issuer prefix.</summary>
-        Private Shared Function Answer(ByVal sState As String, ByVal o As LedgerOrder) As String
+        Private Shared Function Answer(ByVal sState As String, ByVal o As PayOrder) As String
             Dim sMode As String = "MIYA|米雅支付"
             Select Case Val(Left(o.Code, 2))
                 Case 10 To 15 : sMode = "WXPAY|微信支付"
                 Case 25 To 30 : sMode = "ALIPAY|支付宝"
                 Case 62 : sMode = "YLPAY|银联支付"
             End Select
-            Return "000000|" & sState & "|成功|" & sMode & "|" & o.Id & "|" & Ledger.Mask(o.Code)
+            Return "000000|" & sState & "|成功|" & sMode & "|" & o.Td & "|" & PayLedger.Mask(o.Code)
         End Function
     End Class
 
     Public Class frm_Get_Dynamic_Id
-        Inherits InputForm
+        Inherits frm_Code
         Public ShowMode As MiYa_Tools.E_Get_Id_Mode
         Public pay_Mode As String = ""
         Public Sub New()

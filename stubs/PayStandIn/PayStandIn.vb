@@ -1,7 +1,8 @@
-' Stand-in support shared by the stand-ins for the payment gateway SDKs AliPayClass, Alipay_Class_V2, WeiXinPayClass and QQPayClass: the gateways' order ledger and their plain dialogs.
+' Stand-in support shared by the stand-ins for the payment gateway SDKs and terminals AliPayClass, Alipay_Class_V2, WeiXinPayClass, QQPayClass, YLPay, YL_Face_Pay, CMB_Pay, China_UMS, MiYa_Pay, TonLinkPay, WFT_Class and WanJiKA_Class: the order ledger and the plain dialogs.
 Imports System.Globalization
 Imports System.IO
 Imports System.Text.RegularExpressions
+Imports MicrocodeShared.MicrocodeStrIoClass
 
 Namespace PayStandIn
 
@@ -15,16 +16,29 @@ Namespace PayStandIn
         Public Refunded As Decimal
         Public Revoked As Boolean
         Public PayTime As Date
+
+        ''' <summary>The amount in fen.</summary>
+        Public Function Fen() As Long
+            Return CLng(Je * 100)
+        End Function
+
+        ''' <summary>The time paid, yyyyMMddHHmmss.</summary>
+        Public Function Stamp() As String
+            Return PayTime.ToString("yyyyMMddHHmmss", CultureInfo.InvariantCulture)
+        End Function
     End Class
 
     ''' <summary>
-    ''' A gateway's orders, kept in the file &lt;sDir&gt;/&lt;gateway&gt;.txt (one tab-separated order a line), so
-    ''' that a later run finds them. Each call answers Nothing when done, or the refusal as
-    ''' {WeChat/QQ err_code, Alipay error code, message}.
+    ''' A gateway's orders, kept in the file &lt;folder&gt;/&lt;gateway&gt;.txt (one tab-separated order a line), so
+    ''' that a later run finds them. The folder is the key Dir of the section [PayLedger] in StandIn.Ini
+    ''' beside the program, by default PayLedger there. Each call answers Nothing when done, or the
+    ''' refusal as {WeChat/QQ err_code, Alipay error code, message}.
     ''' </summary>
     Public Class PayLedger
-        ''' <summary>The ledger folder; by default PayLedger under the application's base folder.</summary>
-        Public Shared sDir As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "PayLedger")
+        ''' <summary>A scanned pay code: 16 to 24 digits.</summary>
+        Public Const sScanCode As String = "^[0-9]{16,24}$"
+        ''' <summary>A bank card number read by a terminal: 12 to 19 digits.</summary>
+        Public Const sCardNo As String = "^[0-9]{12,19}$"
         Private Shared ReadOnly oLock As New Object
         Private Shared ReadOnly oRnd As New Random
         Private Shared ReadOnly Errs As New Dictionary(Of String, String()) From {
@@ -42,6 +56,14 @@ Namespace PayStandIn
             sFile = sGateway & ".txt"
         End Sub
 
+        ''' <summary>The path of the file sName in the ledger folder, made when missing.</summary>
+        Public Shared Function InDir(ByVal sName As String) As String
+            Dim sBase As String = AppDomain.CurrentDomain.BaseDirectory
+            Dim sDir As String = Path.Combine(sBase, GetS.RIni(Path.Combine(sBase, "StandIn.Ini"), "PayLedger", "Dir", "PayLedger"))
+            Directory.CreateDirectory(sDir)
+            Return Path.Combine(sDir, sName)
+        End Function
+
         ''' <summary>n random digits, for trade and order numbers.</summary>
         Public Shared Function Digits(ByVal n As Integer) As String
             SyncLock oRnd
@@ -49,9 +71,28 @@ Namespace PayStandIn
             End SyncLock
         End Function
 
+        ''' <summary>The refusal's message, "" when done.</summary>
+        Public Shared Function Msg(ByVal sErr As String()) As String
+            Return If(sErr Is Nothing, "", sErr(2))
+        End Function
+
+        ''' <summary>
+        ''' A gateway's own code for a refusal of Pay, from sCodes given for a bad code, a used code,
+        ''' a bad amount or order number and a used order number (the last given serves for the rest).
+        ''' </summary>
+        Public Shared Function CodeOf(ByVal sErr As String(), ByVal ParamArray sCodes() As String) As String
+            Return sCodes(Math.Min(Array.IndexOf({"AUTH_CODE_INVALID", "AUTHCODEEXPIRE", "PARAM_ERROR", "OUT_TRADE_NO_USED"}, sErr(0)), sCodes.Length - 1))
+        End Function
+
+        ''' <summary>A card number or code shown with all but its first and last four characters hidden.</summary>
+        Public Shared Function Mask(ByVal s As String) As String
+            If s.Length <= 8 Then Return s
+            Return s.Substring(0, 4) & New String("*"c, s.Length - 8) & s.Substring(s.Length - 4)
+        End Function
+
         Private Function Load() As List(Of PayOrder)
             Dim oList As New List(Of PayOrder)
-            Dim sPath As String = Path.Combine(sDir, sFile)
+            Dim sPath As String = InDir(sFile)
             If Not File.Exists(sPath) Then Return oList
             For Each sLine In File.ReadAllLines(sPath)
                 Dim s = sLine.Split(ControlChars.Tab)
@@ -64,27 +105,30 @@ Namespace PayStandIn
         End Function
 
         Private Sub Save(ByVal oList As List(Of PayOrder))
-            Directory.CreateDirectory(sDir)
-            File.WriteAllLines(Path.Combine(sDir, sFile), oList.Select(Function(o) String.Join(ControlChars.Tab, o.Od, o.Td, o.Code, o.Buyer,
+            File.WriteAllLines(InDir(sFile), oList.Select(Function(o) String.Join(ControlChars.Tab, o.Od, o.Td, o.Code, o.Buyer,
                 o.Je.ToString(CultureInfo.InvariantCulture), o.Refunded.ToString(CultureInfo.InvariantCulture),
-                If(o.Revoked, "1", "0"), o.PayTime.ToString("yyyyMMddHHmmss", CultureInfo.InvariantCulture))))
+                If(o.Revoked, "1", "0"), o.Stamp)))
         End Sub
 
         Private Shared Function FindIn(ByVal oList As List(Of PayOrder), ByVal sNo As String) As PayOrder
+            sNo = Trim(sNo)
             Return oList.Find(Function(o) sNo <> "" AndAlso (o.Od = sNo OrElse o.Td = sNo))
         End Function
 
         ''' <summary>
         ''' Records a payment of nJe under the order number sOd when sCode matches the gateway's code
-        ''' pattern and was never used; the new trade number is sTdHead, the time and eight digits.
+        ''' pattern and, for a one-time code (bOnce), was never used; the new trade number is sTdHead,
+        ''' the time and eight digits. A terminal gives sOd Nothing: the order then gets the next
+        ''' six-digit voucher number of the ledger.
         ''' </summary>
         Public Function Pay(ByVal sOd As String, ByVal sCode As String, ByVal sCodePattern As String, ByVal nJe As Decimal,
-                            ByVal sTdHead As String, ByVal sBuyerHead As String, ByRef oOrder As PayOrder) As String()
+                            ByVal sTdHead As String, ByVal sBuyerHead As String, ByRef oOrder As PayOrder, Optional ByVal bOnce As Boolean = True) As String()
             SyncLock oLock
                 Dim oList = Load()
+                If sOd Is Nothing Then sOd = (oList.Count + 1).ToString("000000")
                 If Not Regex.IsMatch(If(sCode, ""), sCodePattern) Then Return Errs("AUTH_CODE_INVALID")
-                If oList.Exists(Function(o) o.Code = sCode) Then Return Errs("AUTH_CODE_USED")
-                If nJe <= 0 OrElse String.IsNullOrEmpty(sOd) Then Return Errs("PARAM_ERROR")
+                If bOnce AndAlso oList.Exists(Function(o) o.Code = sCode) Then Return Errs("AUTH_CODE_USED")
+                If nJe <= 0 OrElse sOd = "" Then Return Errs("PARAM_ERROR")
                 If oList.Exists(Function(o) o.Od = sOd) Then Return Errs("OUT_TRADE_NO_USED")
                 oOrder = New PayOrder With {.Od = sOd, .Code = sCode, .Je = nJe, .PayTime = Date.Now,
                     .Td = sTdHead & Format(Date.Now, "yyyyMMddHHmmss") & Digits(8), .Buyer = sBuyerHead & Right(sCode, 12)}
@@ -99,6 +143,13 @@ Namespace PayStandIn
             SyncLock oLock
                 oOrder = FindIn(Load(), sNo)
                 Return If(oOrder Is Nothing, Errs("ORDER_NOT_EXIST"), Nothing)
+            End SyncLock
+        End Function
+
+        ''' <summary>The last order taken; an empty one when there is none.</summary>
+        Public Function Last() As PayOrder
+            SyncLock oLock
+                Return If(Load().LastOrDefault, New PayOrder)
             End SyncLock
         End Function
 
@@ -132,13 +183,16 @@ Namespace PayStandIn
     End Class
 
     ''' <summary>
-    ''' Plain dialog reading a code typed or scanned (a scanner types the digits and Enter): Enter or
-    ''' 确定 accepts it; Esc, 取消 or the caller's cancel key (a key code) gives "".
+    ''' Plain dialog reading a code typed or scanned (a scanner types the digits and Enter) under Prompt
+    ''' and the amount Je (none when 0): Enter or 确定 accepts it; Esc, 取消 or the caller's cancel key
+    ''' (a key code) gives "".
     ''' </summary>
     Public Class frm_Code
         Inherits Form
         Public nCancKey As Integer = -1
-        Protected ReadOnly lab_Show As New Label With {.Location = New Point(12, 9), .Size = New Size(336, 40)}
+        Public Je As Decimal
+        Public Prompt As String = "请扫描或输入:"
+        Private ReadOnly lab_Show As New Label With {.Location = New Point(12, 9), .Size = New Size(336, 40)}
         Private ReadOnly text_Code As New TextBox With {.Location = New Point(12, 52), .Width = 336}
 
         Public Sub New()
@@ -156,22 +210,26 @@ Namespace PayStandIn
         End Sub
 
         ''' <summary>The code entered; "" when cancelled.</summary>
-        Public ReadOnly Property sCode As String
+        Public ReadOnly Property sDynamic_Id As String
             Get
                 Return If(DialogResult = DialogResult.OK, text_Code.Text.Trim, "")
             End Get
         End Property
+
+        Protected Overrides Sub OnLoad(ByVal e As EventArgs)
+            lab_Show.Text = Prompt & If(Je = 0, "", vbCrLf & "金额: " & Format(Je, "0.00"))
+            MyBase.OnLoad(e)
+        End Sub
 
         Protected Overrides Sub OnKeyDown(ByVal e As KeyEventArgs)
             If CInt(e.KeyCode) = nCancKey Then DialogResult = DialogResult.Cancel
             MyBase.OnKeyDown(e)
         End Sub
 
-        Public Shared Function Ask(ByVal sTitle As String, ByVal sPrompt As String, ByVal nCancKey As Integer) As String
-            Using f As New frm_Code With {.Text = sTitle, .nCancKey = nCancKey}
-                f.lab_Show.Text = sPrompt
+        Public Shared Function Ask(ByVal sTitle As String, ByVal sPrompt As String, Optional ByVal nCancKey As Integer = -1, Optional ByVal nJe As Decimal = 0) As String
+            Using f As New frm_Code With {.Text = sTitle, .Prompt = sPrompt, .nCancKey = nCancKey, .Je = nJe}
                 f.ShowDialog()
-                Return f.sCode
+                Return f.sDynamic_Id
             End Using
         End Function
     End Class

@@ -59,7 +59,7 @@ Namespace QQPayClass
         ''' types it. nTotal_fee, the order's total, may be 0.
         ''' </summary>
         Public Function QQ_refund(ByVal sOut_trade_no As String, ByVal nTotal_fee As Integer) As String
-            If sOut_trade_no = "" Then sOut_trade_no = frm_Code.Ask("QQ钱包退款", "请扫描或输入原订单号", -1)
+            If sOut_trade_no = "" Then sOut_trade_no = frm_Code.Ask("QQ钱包退款", "请扫描或输入原订单号")
             If sOut_trade_no = "" Then Return "没有输入原订单号"
             Dim o As PayOrder = Nothing
             Return Answer(oLedger.Refund(sOut_trade_no, orderInfo.refund_fee / 100D, o), o, "R" & Format(Date.Now, "yyyyMMddHHmmssfff"))

@@ -1,5 +1,5 @@
 ' Stands in for the TonLink scan-code payment SDK (namespace TonLinkPay): pay, refund and query against its own ledger file.
-Imports StubLedger
+Imports PayStandIn
 
 Namespace TonLinkPay
 
@@ -28,17 +28,17 @@ Namespace TonLinkPay
         Public fintime As String = ""
         Public trxamt As String = "0"
 
-        Friend Sub New(ByVal sStatus As String, ByVal sErr As String, ByVal o As LedgerOrder)
+        Friend Sub New(ByVal sStatus As String, ByVal sErr As String, ByVal o As PayOrder)
             retcode = "SUCCESS"
             trxstatus = sStatus
             errmsg = sErr
             If o Is Nothing Then Return
-            trxid = o.Id
-            reqsn = o.OutNo
-            acct = Ledger.Mask(o.Code)
-            chnltrxid = o.Time & o.Id
-            fintime = o.Time
-            trxamt = o.Amt.ToString
+            trxid = o.Td
+            reqsn = o.Od
+            acct = PayLedger.Mask(o.Code)
+            chnltrxid = o.Stamp & o.Td
+            fintime = o.Stamp
+            trxamt = o.Fen.ToString
         End Sub
     End Class
 
@@ -50,37 +50,34 @@ Namespace TonLinkPay
         Public authcode As String = ""
         Public trxamt As String = ""
         Private sLastReqsn As String = ""
-        Private ReadOnly oLedger As New Ledger("TonLinkPay")
+        Private ReadOnly oLedger As New PayLedger("TonLinkPay")
 
         ''' <summary>The trxid of the last order taken on this till, "" if none.</summary>
         Public ReadOnly Property Get_Od As String
             Get
-                Dim o = oLedger.Last
-                Return If(o Is Nothing, "", o.Id)
+                Return oLedger.Last.Td
             End Get
         End Property
 
         ''' <summary>Charges trxamt cents to authcode under a new request number.</summary>
         Public Function Pay(ByVal oGoods As TonLink_Goods, ByVal bShow As Boolean) As TonLink_Return
-            Dim nAmt As Long = CLng(Val(trxamt))
             sLastReqsn = cusid & Format(Date.Now, "yyyyMMddHHmmssfff")
-            If Not Ledger.IsCode(authcode) Then Return New TonLink_Return("3045", "付款码无效", Nothing)
-            If oLedger.CodeUsed(authcode) Then Return New TonLink_Return("3045", "付款码已使用", Nothing)
-            If nAmt <= 0 Then Return New TonLink_Return("3999", "金额无效", Nothing)
-            Return New TonLink_Return("0000", "", oLedger.Add("TL", sLastReqsn, authcode, nAmt))
+            Dim o As PayOrder = Nothing
+            Dim sErr = oLedger.Pay(sLastReqsn, authcode, PayLedger.sScanCode, CLng(Val(trxamt)) / 100D, "TL", "", o)
+            Return New TonLink_Return(If(sErr Is Nothing, "0000", PayLedger.CodeOf(sErr, "3045", "3045", "3999")), PayLedger.Msg(sErr), o)
         End Function
 
         ''' <summary>Refunds trxamt cents of the order sOd (its trxid or request number).</summary>
         Public Function refund(ByVal sOd As String, ByVal oOld As Object, ByVal bShow As Boolean) As TonLink_Return
-            Dim o = oLedger.Find(sOd)
-            Dim sErr As String = oLedger.Refund(o, CLng(Val(trxamt)))
-            Return New TonLink_Return(If(sErr = "", "0000", "3999"), sErr, o)
+            Dim o As PayOrder = Nothing
+            Dim sErr = oLedger.Refund(sOd, CLng(Val(trxamt)) / 100D, o)
+            Return New TonLink_Return(If(sErr Is Nothing, "0000", "3999"), PayLedger.Msg(sErr), o)
         End Function
 
         Public Function seek(ByVal sOd As String, ByVal bShow As Boolean) As TonLink_Return
-            Dim o = oLedger.Find(sOd)
-            If o Is Nothing Then Return New TonLink_Return("3888", "订单不存在", Nothing)
-            If o.State <> "PAID" Then Return New TonLink_Return("3999", "订单已撤销", o)
+            Dim o As PayOrder = Nothing
+            If oLedger.Seek(sOd, o) IsNot Nothing Then Return New TonLink_Return("3888", "订单不存在", Nothing)
+            If o.Revoked Then Return New TonLink_Return("3999", "订单已撤销", o)
             Return New TonLink_Return("0000", "", o)
         End Function
 
@@ -103,7 +100,7 @@ Namespace TonLinkPay
         End Function
 
         Public Shared Sub showMessage(ByVal sMsg As String, ByVal eIcon As frm_TL_Message.Message_Icon, ByVal sTitle As String, ByVal eAlign As ContentAlignment)
-            Ledger.ShowMsg(sMsg, sTitle)
+            Call New frm_Note().ShowNote(sMsg, sTitle, eAlign)
         End Sub
     End Class
 
@@ -115,7 +112,7 @@ Namespace TonLinkPay
     End Class
 
     Public Class frm_Get_Dynamic_Id
-        Inherits InputForm
+        Inherits frm_Code
         Public ShowMode As TonLink_Tools.E_Get_Id_Mode
         Public Sub New()
             Text = "通联支付"

@@ -1,5 +1,5 @@
 ' Stands in for the WFT (SwiftPass) scan-code payment SDK (namespace WFT_Class): pay, refund and query against its own ledger file.
-Imports StubLedger
+Imports PayStandIn
 
 Namespace WFT_Class
 
@@ -28,19 +28,19 @@ Namespace WFT_Class
         Public Sub New()
         End Sub
 
-        Friend Sub New(ByVal sErrCode As String, ByVal sErr As String, ByVal o As LedgerOrder, ByVal bSeek As Boolean)
+        Friend Sub New(ByVal sErrCode As String, ByVal sErr As String, ByVal o As PayOrder, ByVal bSeek As Boolean)
             status = "0"
             result_code = If(sErrCode = "", "0", "1")
             err_code = sErrCode
             err_msg = sErr
             is_Seek = bSeek
             If o Is Nothing Then Return
-            transaction_id = o.Id
-            out_transaction_id = o.Time & o.Id
-            out_trade_no = o.OutNo
-            openid = Ledger.Mask(o.Code)
-            time_end = o.Time
-            total_fee = o.Amt.ToString
+            transaction_id = o.Td
+            out_transaction_id = o.Stamp & o.Td
+            out_trade_no = o.Od
+            openid = PayLedger.Mask(o.Code)
+            time_end = o.Stamp
+            total_fee = o.Fen.ToString
         End Sub
     End Class
 
@@ -68,32 +68,28 @@ Namespace WFT_Class
         Public total_fee As String = ""
         Public goods_detail As String = ""
         Public p_Seek_Return As WFT_Pay_Return
-        Private ReadOnly oLedger As New Ledger("WFT_Class")
+        Private ReadOnly oLedger As New PayLedger("WFT_Class")
 
         ''' <summary>The transaction_id of the last order taken on this till, "" if none.</summary>
         Public ReadOnly Property Get_Od As String
             Get
-                Dim o = oLedger.Last
-                Return If(o Is Nothing, "", o.Id)
+                Return oLedger.Last.Td
             End Get
         End Property
 
         ''' <summary>Charges total_fee cents to auth_code under out_trade_no.</summary>
         Public Function WFT_Pay() As WFT_Pay_Return
-            Dim nAmt As Long = CLng(Val(total_fee))
-            If Not Ledger.IsCode(auth_code) Then Return New WFT_Pay_Return("AUTH_CODE_INVALID", "付款码无效", Nothing, False)
-            If oLedger.CodeUsed(auth_code) Then Return New WFT_Pay_Return("AUTH_CODE_USED", "付款码已使用", Nothing, False)
-            If nAmt <= 0 Then Return New WFT_Pay_Return("TOTAL_FEE_INVALID", "金额无效", Nothing, False)
-            If out_trade_no = "" OrElse oLedger.Find(out_trade_no) IsNot Nothing Then Return New WFT_Pay_Return("OUT_TRADE_NO_USED", "商户订单号无效或重复", Nothing, False)
-            Return New WFT_Pay_Return("", "", oLedger.Add("WFT", out_trade_no, auth_code, nAmt), False)
+            Dim o As PayOrder = Nothing
+            Dim sErr = oLedger.Pay(out_trade_no, auth_code, PayLedger.sScanCode, CLng(Val(total_fee)) / 100D, "WFT", "", o)
+            Return New WFT_Pay_Return(If(sErr Is Nothing, "", PayLedger.CodeOf(sErr, "AUTH_CODE_INVALID", "AUTH_CODE_USED", "TOTAL_FEE_INVALID", "OUT_TRADE_NO_USED")), PayLedger.Msg(sErr), o, False)
         End Function
 
         ''' <summary>Queries out_trade_no (or sOd when given) into p_Seek_Return; "OK" when it is paid.</summary>
         Public Function Seek_Pay_Err(ByVal sMode As String, ByVal sOd As String) As String
-            Dim o = oLedger.Find(If(sOd = "", out_trade_no, sOd))
-            If o Is Nothing Then
+            Dim o As PayOrder = Nothing
+            If oLedger.Seek(If(sOd = "", out_trade_no, sOd), o) IsNot Nothing Then
                 p_Seek_Return = New WFT_Pay_Return("ORDERNOTEXIST", "订单不存在", Nothing, True)
-            ElseIf o.State <> "PAID" Then
+            ElseIf o.Revoked Then
                 p_Seek_Return = New WFT_Pay_Return("ORDERCLOSED", "订单已关闭", o, True)
             Else
                 p_Seek_Return = New WFT_Pay_Return("", "", o, True)
@@ -112,13 +108,13 @@ Namespace WFT_Class
         Public refund_fee As Integer = 0
         Public nonce_str As String = ""
         Public op_user_id As String = ""
-        Private ReadOnly oLedger As New Ledger("WFT_Class")
+        Private ReadOnly oLedger As New PayLedger("WFT_Class")
 
         ''' <summary>Refunds refund_fee cents of the order transaction_id (its own or the merchant's number).</summary>
         Public Function Refund() As WFT_Refund_Return
-            Dim sErr As String = oLedger.Refund(oLedger.Find(transaction_id), refund_fee)
-            Return New WFT_Refund_Return With {.status = "0", .result_code = If(sErr = "", "0", "1"), .err_code = If(sErr = "", "", "REFUND_FAIL"),
-                                               .err_msg = sErr, .out_refund_no = out_refund_no, .refund_fee = refund_fee.ToString}
+            Dim sErr = oLedger.Refund(transaction_id, refund_fee / 100D, Nothing)
+            Return New WFT_Refund_Return With {.status = "0", .result_code = If(sErr Is Nothing, "0", "1"), .err_code = If(sErr Is Nothing, "", "REFUND_FAIL"),
+                                               .err_msg = PayLedger.Msg(sErr), .out_refund_no = out_refund_no, .refund_fee = refund_fee.ToString}
         End Function
     End Class
 
@@ -147,7 +143,7 @@ Namespace WFT_Class
     End Class
 
     Public Class frm_Get_Dynamic_Id
-        Inherits InputForm
+        Inherits frm_Code
         Public ShowMode As WFT_Tools.E_Get_Id_Mode
         Public Sub New()
             Text = "威富通"

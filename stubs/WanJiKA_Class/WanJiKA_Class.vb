@@ -1,5 +1,5 @@
 ' Stands in for the WanJiKA card payment service client (namespace WanJiKA_Class): pay and refund against its own ledger file.
-Imports StubLedger
+Imports PayStandIn
 
 Namespace WanJiKA_Class
 
@@ -35,29 +35,27 @@ Namespace WanJiKA_Class
     Public Class WanJiKa_Pay
         Public Config As New WanJiKA_Config
         Public pay_Return As WanJiKA_Return
-        Private ReadOnly oLedger As New Ledger("WanJiKA_Class")
+        Private ReadOnly oLedger As New PayLedger("WanJiKA_Class")
 
         ''' <summary>Charges Config.je to the card code Config.payCode; "OK" or the reason.</summary>
         Public Function Pay() As String
-            Dim nAmt As Long = CLng(Config.je * 100)
-            If Not Ledger.IsCode(Config.payCode) Then Return Answer("1", "付款码无效", Nothing)
-            If oLedger.CodeUsed(Config.payCode) Then Return Answer("2", "付款码已使用", Nothing)
-            If nAmt <= 0 Then Return Answer("3", "金额无效", Nothing)
-            Return Answer("0", "OK", oLedger.Add(Config.Abz & Config.Sc, "", Config.payCode, nAmt))
+            Dim o As PayOrder = Nothing
+            Dim sErr = oLedger.Pay(Nothing, Config.payCode, PayLedger.sScanCode, Config.je, Config.Abz & Config.Sc, "", o)
+            Return If(sErr Is Nothing, Answer("0", "OK", o), Answer(PayLedger.CodeOf(sErr, "1", "2", "3"), sErr(2), Nothing))
         End Function
 
         ''' <summary>Refunds Config.je of the order Config.order_no; "OK" or the reason.</summary>
         Public Function refund_Pay() As String
-            Dim o = oLedger.Find(Config.order_no)
-            Dim sErr As String = oLedger.Refund(o, CLng(Config.je * 100))
-            Return If(sErr = "", Answer("0", "OK", o), Answer("4", sErr, o))
+            Dim o As PayOrder = Nothing
+            Dim sErr = oLedger.Refund(Config.order_no, Config.je, o)
+            Return If(sErr Is Nothing, Answer("0", "OK", o), Answer("4", sErr(2), o))
         End Function
 
-        Private Function Answer(ByVal sCode As String, ByVal sMsg As String, ByVal o As LedgerOrder) As String
+        Private Function Answer(ByVal sCode As String, ByVal sMsg As String, ByVal o As PayOrder) As String
             pay_Return = New WanJiKA_Return With {.code = sCode, .msg = sMsg}
             If o IsNot Nothing Then
-                pay_Return.Val.Paymentno = o.Id
-                pay_Return.Val.ConsumerId = Ledger.Mask(o.Code)
+                pay_Return.Val.Paymentno = o.Td
+                pay_Return.Val.ConsumerId = PayLedger.Mask(o.Code)
             End If
             Return If(sCode = "0", "OK", "万集卡:" & sMsg)
         End Function

@@ -81,7 +81,7 @@ Namespace WeiXinPayClass
         ''' <summary>Asks the cashier for an order number.</summary>
         Public ReadOnly Property Get_Od As String
             Get
-                Return frm_Code.Ask("微信支付", "请扫描或输入订单号", -1)
+                Return frm_Code.Ask("微信支付", "请扫描或输入订单号")
             End Get
         End Property
 
@@ -142,8 +142,8 @@ Namespace WeiXinPayClass
                 .transaction_id = o.Td
                 .openid = o.Buyer
                 If config.sub_appId <> "" Then .sub_openid = o.Buyer
-                .total_fee = CInt(o.Je * 100)
-                .time_end = Format(o.PayTime, "yyyyMMddHHmmss")
+                .total_fee = CInt(o.Fen)
+                .time_end = o.Stamp
                 .trade_state = If(o.Revoked, "REVOKED", If(o.Refunded > 0, "REFUND", "SUCCESS"))
             End With
             Return "OK"
@@ -228,17 +228,10 @@ Namespace WeiXinPayClass
     Public Class frm_Get_Dynamic_Id
         Inherits frm_Code
         Public ShowMode As WeiXinTools.E_Get_Id_Mode
-        Public Je As Decimal
-
-        Public ReadOnly Property sDynamic_Id As String
-            Get
-                Return sCode
-            End Get
-        End Property
 
         Protected Overrides Sub OnLoad(ByVal e As EventArgs)
             Text = "微信支付:" & ShowMode.ToString
-            lab_Show.Text = "金额 " & Format(Je, "0.00") & " 元  请扫描或输入" & If(ShowMode = WeiXinTools.E_Get_Id_Mode.退款编号, "订单编号", "原订单号(退货码)")
+            Prompt = "请扫描或输入" & If(ShowMode = WeiXinTools.E_Get_Id_Mode.退款编号, "订单编号", "原订单号(退货码)")
             MyBase.OnLoad(e)
         End Sub
     End Class

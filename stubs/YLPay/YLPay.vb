@@ -1,5 +1,5 @@
 ' Stands in for the UnionPay (YL) scan-code payment SDK (namespace YLPay): pay, refund and query against its own ledger file.
-Imports StubLedger
+Imports PayStandIn
 
 Namespace YLPay
 
@@ -30,14 +30,14 @@ Namespace YLPay
         Public amount As String = "0"
         Public originalTransactionTime As String = ""
 
-        Friend Sub New(ByVal sCode As String, ByVal sInfo As String, ByVal o As LedgerOrder)
+        Friend Sub New(ByVal sCode As String, ByVal sInfo As String, ByVal o As PayOrder)
             errCode = sCode
             errInfo = sInfo
             If o Is Nothing Then Return
-            orderId = o.Id
-            merchantOrderId = o.OutNo
-            amount = o.Amt.ToString
-            originalTransactionTime = o.Time
+            orderId = o.Td
+            merchantOrderId = o.Od
+            amount = o.Fen.ToString
+            originalTransactionTime = o.Stamp
         End Sub
 
         Public Function is_Success(ByVal sMode As String) As Boolean
@@ -63,39 +63,34 @@ Namespace YLPay
         Public Seek_Para As New YL_Pay_Para
         Public Seek_Err_Return As YL_Return
         Private sLastOd As String = ""
-        Private ReadOnly oLedger As New Ledger("YLPay")
+        Private ReadOnly oLedger As New PayLedger("YLPay")
 
         ''' <summary>The order number of the last order taken on this till, "" if none.</summary>
         Public ReadOnly Property Get_Od As String
             Get
-                Dim o = oLedger.Last
-                Return If(o Is Nothing, "", o.Id)
+                Return oLedger.Last.Td
             End Get
         End Property
 
         Public Function Pay(ByVal goods As List(Of YL_Pay_Goods)) As YL_Return
-            Dim p = Pay_Para
-            sLastOd = ""
-            If Not Ledger.IsCode(p.payCode) Then Return New YL_Return("01", "付款码无效", Nothing)
-            If oLedger.CodeUsed(p.payCode) Then Return New YL_Return("02", "付款码已使用", Nothing)
-            If p.transactionAmount <= 0 Then Return New YL_Return("03", "交易金额无效", Nothing)
-            Dim o = oLedger.Add("YL", "", p.payCode, p.transactionAmount)
-            sLastOd = o.Id
+            Dim o As PayOrder = Nothing
+            Dim sErr = oLedger.Pay(Nothing, Pay_Para.payCode, PayLedger.sScanCode, Pay_Para.transactionAmount / 100D, "YL", "", o)
+            sLastOd = If(o Is Nothing, "", o.Td)
+            If sErr IsNot Nothing Then Return New YL_Return(PayLedger.CodeOf(sErr, "01", "02", "03"), sErr(2), Nothing)
             Return New YL_Return("00", "支付成功", o)
         End Function
 
         Public Function Refund() As YL_Return
-            Dim o = oLedger.Find(Refund_Para.originalOrderId)
-            Dim sErr As String = oLedger.Refund(o, Refund_Para.transactionAmount)
-            If sErr <> "" Then Return New YL_Return("04", sErr, o)
-            Return New YL_Return("00", "退款成功", o)
+            Dim o As PayOrder = Nothing
+            Dim sErr = oLedger.Refund(Refund_Para.originalOrderId, Refund_Para.transactionAmount / 100D, o)
+            Return New YL_Return(If(sErr Is Nothing, "00", "04"), If(sErr Is Nothing, "退款成功", sErr(2)), o)
         End Function
 
         ''' <summary>Queries an order by its number; sKind names which number it is.</summary>
         Public Function Seek(ByVal sKind As String, ByVal sOd As String) As YL_Return
-            Dim o = oLedger.Find(sOd)
-            If o Is Nothing Then Return New YL_Return("05", "订单不存在", Nothing)
-            If o.State <> "PAID" Then Return New YL_Return("06", "订单已撤销", o)
+            Dim o As PayOrder = Nothing
+            If oLedger.Seek(sOd, o) IsNot Nothing Then Return New YL_Return("05", "订单不存在", Nothing)
+            If o.Revoked Then Return New YL_Return("06", "订单已撤销", o)
             Return New YL_Return("00", "支付成功", o)
         End Function
 
@@ -112,7 +107,7 @@ Namespace YLPay
         End Enum
 
         Public Shared Sub showMessage(ByVal sMsg As String, ByVal eIcon As frm_YL_Message.Message_Icon, ByVal sTitle As String, ByVal eAlign As ContentAlignment)
-            Ledger.ShowMsg(sMsg, sTitle)
+            Call New frm_Note().ShowNote(sMsg, sTitle, eAlign)
         End Sub
     End Class
 
@@ -123,7 +118,7 @@ Namespace YLPay
     End Class
 
     Public Class frm_Get_Dynamic_Id
-        Inherits InputForm
+        Inherits frm_Code
         Public ShowMode As YL_Tools.E_Get_Id_Mode
         Public Sub New()
             Text = "银联支付"

@@ -1,5 +1,5 @@
 ' Stands in for the UnionPay face-pay terminal on a serial port (namespace YL_Face_Pay): the face, card or code read comes from its own input dialog; orders go to its ledger file.
-Imports StubLedger
+Imports PayStandIn
 
 Namespace YL_Face_Pay
 
@@ -29,45 +29,44 @@ Namespace YL_Face_Pay
     Public Class YL_Face_Pay_Return_Class
         Public param As New YL_Face_Param
 
-        Friend Sub New(ByVal sCode As String, ByVal sRspCd As String, ByVal sDesc As String, ByVal o As LedgerOrder)
+        Friend Sub New(ByVal sCode As String, ByVal sRspCd As String, ByVal sDesc As String, ByVal o As PayOrder)
             param.code = sCode
             With param.unionpayAppData
                 .RspCd = sRspCd
                 .RspDesc = sDesc
                 If o Is Nothing Then Return
-                .PayVchrCd = o.OutNo
-                .OrderId = o.Id
-                .QueryId = o.Time & o.OutNo
-                .RealAccNo = Ledger.Mask(o.Code)
+                .PayVchrCd = o.Od
+                .OrderId = o.Td
+                .QueryId = o.Stamp & o.Od
+                .RealAccNo = PayLedger.Mask(o.Code)
                 .CardEnd = Right(o.Code, 4)
             End With
         End Sub
     End Class
 
     Public Class YL_Face_Pay
-        Private ReadOnly oLedger As New Ledger("YL_Face_Pay")
+        Private ReadOnly oLedger As New PayLedger("YL_Face_Pay")
 
         Public Function Pay(ByVal sCom As String, ByVal nBaudRate As Integer, ByVal sSc As String, ByVal nJe As Decimal, ByVal nTimeOut As Integer) As YL_Face_Pay_Return_Class
-            Return Take("请刷脸(人脸识别号):", nJe, Function(s) s.Length >= 6 And s.Length <= 32 And s.All(Function(c) Char.IsLetterOrDigit(c)))
+            Return Take("请刷脸(人脸识别号):", nJe, "^[\p{L}\p{Nd}]{6,32}$", False)
         End Function
 
         Public Function Pay_Card(ByVal sCom As String, ByVal nBaudRate As Integer, ByVal sSc As String, ByVal nJe As Decimal, ByVal nTimeOut As Integer) As YL_Face_Pay_Return_Class
-            Return Take("请刷卡(卡号):", nJe, AddressOf Ledger.IsCard)
+            Return Take("请刷卡(卡号):", nJe, PayLedger.sCardNo, False)
         End Function
 
         Public Function Pay_Sacn_Barcode(ByVal sCom As String, ByVal nBaudRate As Integer, ByVal sSc As String, ByVal nJe As Decimal, ByVal nTimeOut As Integer) As YL_Face_Pay_Return_Class
-            Return Take("请扫描付款码:", nJe, Function(s) Ledger.IsCode(s) AndAlso Not oLedger.CodeUsed(s))
+            Return Take("请扫描付款码:", nJe, PayLedger.sScanCode, True)
         End Function
 
         Public Function Refund(ByVal sCom As String, ByVal nBaudRate As Integer, ByVal sOrder_Id As String, ByVal sSc As String, ByVal nJe As Decimal, ByVal nTimeOut As Integer) As YL_Face_Pay_Return_Class
-            Dim o = oLedger.Find(sOrder_Id)
-            If o Is Nothing Then
-                Dim sId As String = InputForm.Ask("银联终端", "请输入原交易凭证号或订单号:", nJe)
-                If sId = "" Then Return New YL_Face_Pay_Return_Class("-1", "", "用户取消", Nothing)
-                o = oLedger.Find(sId)
+            Dim o As PayOrder = Nothing
+            If oLedger.Seek(sOrder_Id, o) IsNot Nothing Then
+                sOrder_Id = frm_Code.Ask("银联终端", "请输入原交易凭证号或订单号:", nJe:=nJe)
+                If sOrder_Id = "" Then Return New YL_Face_Pay_Return_Class("-1", "", "用户取消", Nothing)
             End If
-            Dim sErr As String = oLedger.Refund(o, CLng(Math.Abs(nJe) * 100))
-            If sErr <> "" Then Return New YL_Face_Pay_Return_Class("0", If(o Is Nothing, "25", "64"), sErr, o)
+            Dim sErr = oLedger.Refund(sOrder_Id, Math.Abs(nJe), o)
+            If sErr IsNot Nothing Then Return New YL_Face_Pay_Return_Class("0", If(o Is Nothing, "25", "64"), sErr(2), o)
             Return New YL_Face_Pay_Return_Class("0", "00", "退货成功", o)
         End Function
 
@@ -84,12 +83,12 @@ Namespace YL_Face_Pay
         End Sub
 
         ''' <summary>Reads from the terminal's dialog and books the payment when the read is good.</summary>
-        Private Function Take(ByVal sPrompt As String, ByVal nJe As Decimal, ByVal fGood As Func(Of String, Boolean)) As YL_Face_Pay_Return_Class
+        Private Function Take(ByVal sPrompt As String, ByVal nJe As Decimal, ByVal sPattern As String, ByVal bOnce As Boolean) As YL_Face_Pay_Return_Class
             If nJe <= 0 Then Return New YL_Face_Pay_Return_Class("0", "13", "金额无效", Nothing)
-            Dim sRead As String = InputForm.Ask("银联终端", sPrompt, nJe)
+            Dim sRead As String = frm_Code.Ask("银联终端", sPrompt, nJe:=nJe)
             If sRead = "" Then Return New YL_Face_Pay_Return_Class("-1", "", "用户取消", Nothing)
-            If Not fGood(sRead) Then Return New YL_Face_Pay_Return_Class("0", "14", "无效的卡号或付款码", Nothing)
-            Dim o = oLedger.Add("UP", (oLedger.Orders.Count + 1).ToString("000000"), sRead, CLng(nJe * 100))
+            Dim o As PayOrder = Nothing
+            If oLedger.Pay(Nothing, sRead, sPattern, nJe, "UP", "", o, bOnce) IsNot Nothing Then Return New YL_Face_Pay_Return_Class("0", "14", "无效的卡号或付款码", Nothing)
             Return New YL_Face_Pay_Return_Class("0", "00", "交易成功", o)
         End Function
     End Class
