@@ -66,20 +66,32 @@ Namespace VipTableInfo
         End Function
     End Class
 
-    ''' <summary>A VIP_LW_LISTS row of the member data; no caller reads a column of it.</summary>
+    ''' <summary>
+    ''' An exception of the member's group (VIP_LW_LISTS): the items it names (spno item codes,
+    ''' flno categories, comma lists) may not take business entry id ("" = every entry).
+    ''' </summary>
     <Serializable()> Public Class Vip_Lw_ListsInfo
         Inherits TableInfoBase
         Public Sub New()
             MyBase.New("vip_lw_lists", "")
         End Sub
+        Public Property id As seaPosTableInfo.InfoBase
+        Public Property spno As seaPosTableInfo.InfoBase
+        Public Property flno As seaPosTableInfo.InfoBase
     End Class
 
-    ''' <summary>A VIP_XZ_LISTS row of the member data; no caller reads a column of it.</summary>
+    ''' <summary>
+    ''' A restriction of the member's group (VIP_XZ_LISTS): business entry id ("" = every entry) is
+    ''' kept to the items its rows name (spno, flno as in Vip_Lw_ListsInfo).
+    ''' </summary>
     <Serializable()> Public Class Vip_Xz_ListsInfo
         Inherits TableInfoBase
         Public Sub New()
             MyBase.New("vip_xz_lists", "")
         End Sub
+        Public Property id As seaPosTableInfo.InfoBase
+        Public Property spno As seaPosTableInfo.InfoBase
+        Public Property flno As seaPosTableInfo.InfoBase
     End Class
 
 End Namespace

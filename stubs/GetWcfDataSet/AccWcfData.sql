@@ -8,13 +8,17 @@ CREATE TABLE IF NOT EXISTS card (id TEXT PRIMARY KEY, mid TEXT NOT NULL DEFAULT 
   jf NUMERIC NOT NULL DEFAULT 0, sycs NUMERIC NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS yw_group (id TEXT PRIMARY KEY, name TEXT NOT NULL DEFAULT '');
 -- The business of a group. type names the kind before an optional ".": 积分 (valuefield spent earns valuemain points),
--- 支付/现金卡/代金 (pays from syje), 计次/领用/套餐 (uses sycs), 会员价, 折扣 ...
+-- 支付/现金卡/代金 (pays from syje), 计次/领用/套餐 (package valuemain, one use of sycs), 价格 (the item's price column
+-- valuemain, '' = hyj), 折扣 (valuemain: percent kept), 模式.结账模式 (pays at once); other1 Y: 价格/折扣 apply again.
 CREATE TABLE IF NOT EXISTS yw_lists (pid TEXT NOT NULL, id TEXT NOT NULL, type TEXT NOT NULL DEFAULT '',
   je1 NUMERIC NOT NULL DEFAULT 0, value1 NUMERIC NOT NULL DEFAULT 0, valuefield NUMERIC NOT NULL DEFAULT 0,
   valuemain TEXT NOT NULL DEFAULT '', other1 TEXT NOT NULL DEFAULT '', PRIMARY KEY (pid, id));
--- Items excepted from (lw) or limited to (xz) a group's business.
-CREATE TABLE IF NOT EXISTS vip_lw_lists (pid TEXT NOT NULL, id TEXT NOT NULL DEFAULT '', spno TEXT NOT NULL DEFAULT '');
-CREATE TABLE IF NOT EXISTS vip_xz_lists (pid TEXT NOT NULL, id TEXT NOT NULL DEFAULT '', spno TEXT NOT NULL DEFAULT '');
+-- Items excepted from (lw) or limited to (xz) the group's business entry id ('' = every entry): spno item codes,
+-- flno categories (comma lists).
+CREATE TABLE IF NOT EXISTS vip_lw_lists (pid TEXT NOT NULL, id TEXT NOT NULL DEFAULT '', spno TEXT NOT NULL DEFAULT '',
+  flno TEXT NOT NULL DEFAULT '');
+CREATE TABLE IF NOT EXISTS vip_xz_lists (pid TEXT NOT NULL, id TEXT NOT NULL DEFAULT '', spno TEXT NOT NULL DEFAULT '',
+  flno TEXT NOT NULL DEFAULT '');
 -- Tickets (scanned as Q/O followed by the id): zt Y valid, N invalid; pid: their business group.
 CREATE TABLE IF NOT EXISTS vip_pq_lists (id TEXT PRIMARY KEY, zt TEXT NOT NULL DEFAULT 'Y', pid TEXT NOT NULL DEFAULT '');
 -- Top-ups: No1 store, ny business date, sx pay mode, xz kind (JE/CS/JF), syje/bcje/bchje before/amount/after,

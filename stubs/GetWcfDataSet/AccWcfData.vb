@@ -294,7 +294,7 @@ Namespace GetWcfDataSet
 
         ''' <summary>
         ''' Posts a member checkout (sOnlyId the sale's id, once only: HV): per row, mode XS with a 积分 list
-        ''' adds je1 points, JZ takes je off the money, LY takes je off the uses, "?" only asks. The reply
+        ''' adds je1 points, JZ takes je off the money, LY takes one use off, "?" only asks. The reply
         ''' is a table named OK with each card's money (J), points (F) and uses (C) before (QH Q) and after
         ''' (H), or named ERR when a balance would go below zero (nothing is posted then).
         ''' </summary>
@@ -322,7 +322,7 @@ Namespace GetWcfDataSet
                         Select Case UCase(GetS.CVT(oRow("mode")))
                             Case "XS" : If sGroup = "积分" Then sSet = "jf=jf+" & nJe1.ToString(Globalization.CultureInfo.InvariantCulture)
                             Case "JZ" : If sGroup = "积分" Then sSet = "jf=jf+" & nJe1.ToString(Globalization.CultureInfo.InvariantCulture) Else sSet = "syje=syje-" & nJe.ToString(Globalization.CultureInfo.InvariantCulture)
-                            Case "LY" : sSet = "sycs=sycs-" & nJe.ToString(Globalization.CultureInfo.InvariantCulture)
+                            Case "LY" : sSet = "sycs=sycs-1"
                         End Select
                         If sSet <> "" Then Exec("update card set " & sSet & " where id=@p0", GetS.CVT(oRow("vipid")))
                         Exec("insert into vip_jz_sub values(@p0,@p1,@p2,@p3,@p4,@p5,@p6,@p7,@p8,@p9,@p10,@p11,@p12,@p13)", sOnlyId, sSc, sSkj, sSky, sNy, sLsh,
