@@ -58,10 +58,15 @@ CREATE TABLE csttime (
   pid TEXT, spno TEXT, lwspno TEXT, ny1 TEXT, ny2 TEXT, mdz TEXT, lwno1 TEXT, t1 TEXT, t2 TEXT,
   spnomarkbz TEXT, ost1 TEXT, ost2 TEXT, ost3 TEXT, oje1 TEXT, je NUMERIC DEFAULT 0,
   cb NUMERIC DEFAULT 0, cbmode TEXT, jemode TEXT);
--- cst0/cst1: item promotions of CxCritical.Criticals, header and item rows (lx 0: items that
--- start the promotion, lx 1: items it discounts or gives).
+-- cst0/cst1: item promotions of CxCritical.Criticals. cst0 is the header: cxmode the mode
+-- (本身降价, 其他降价, 整体优惠, 赠送, 第N个降价, 够数全降价, 够数变金额), cxlx its type, no1 the
+-- stores (comma list, ''/ALL every store), ifvip 'Y' members only, isonce 'Y' the first group is one
+-- pool of selectspz items per set. cst1 are its items: lx '0' the first group (cxsl per set starts
+-- it), lx '1' the second group (discounted or given); cxjg the price (or amount), xpoint the unit
+-- position a price belongs to.
 CREATE TABLE cst0 (
-  id TEXT, no1 TEXT, ny1 TEXT, ny2 TEXT, time1 TEXT, time2 TEXT, cxmode TEXT, isonce TEXT,
-  selectspz NUMERIC DEFAULT 0);
+  id TEXT, no1 TEXT, ny1 TEXT, ny2 TEXT, time1 TEXT, time2 TEXT, cxmode TEXT, cxlx TEXT,
+  ifvip TEXT, isonce TEXT, selectspz NUMERIC DEFAULT 0);
 CREATE TABLE cst1 (
-  id TEXT, lx TEXT, spno TEXT, cxsl NUMERIC DEFAULT 0, cxjg NUMERIC DEFAULT 0);
+  id TEXT, lx TEXT, spno TEXT, cxsl NUMERIC DEFAULT 0, cxjg NUMERIC DEFAULT 0,
+  xpoint NUMERIC DEFAULT 0);
