@@ -283,7 +283,7 @@ Imports China_UMS
     ''' <remarks></remarks>
     Public Event JzError As JzErrorEventHandler
     Private _HaveVipJz As Boolean
-    Private _isDelOk As Boolean
+    Private _isDelOk As Boolean = True
 
     Public getPlatBySpxx As D_getPlatformValueBySpxx
     Public Event ShowVipForm As ShowVipFormEventHandler
