@@ -89,7 +89,7 @@ Public Class CxCriticalTests
     End Sub
 
     <Fact>
-    Public Sub APromotionLinesHoldOutlivesItsQuantity_AndIsSavedInOrder()
+    Public Sub APromotionLinesHoldStaysOpen_AndIsSavedInOrder()
         Sell("B", 2)
         Sell("A", 1)
         oCxs.Items(1).MakeCxOk("A", 1)
