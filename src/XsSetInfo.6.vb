@@ -274,7 +274,7 @@ Partial Public Class XsSetInfo
 				End If
 			Case "CARD"
 			Case "XJZK"
-				GetForNum = XjZkItems.Count
+				GetForNum = XjZkItems.Count - 1
 		End Select
 	End Function
 
