@@ -78,4 +78,22 @@ Public Class DialogKeyTests
             f.Close()
         Next
     End Sub
+
+    <Fact>
+    Public Sub GetVouId_SlowTypingIsCleared_UnlessTheScanCheckIsOff()
+        For Each sCheck As String In {"True", "False"}
+            Dim f As New frm_Get_VOU_Id With {.Para = New ParaInfoClass.ParaInfo}
+            f.Para.vipScanMode.Value = sCheck
+            f.Show()
+            f.text_DId.Text = "V1"
+            GetType(Control).GetMethod("OnKeyPress", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f.text_DId, {New KeyPressEventArgs("1"c)})
+            Dim w As Stopwatch = Stopwatch.StartNew()
+            While w.ElapsedMilliseconds < 800 AndAlso f.text_DId.Text <> ""
+                Application.DoEvents()
+                Threading.Thread.Sleep(10)
+            End While
+            Assert.Equal(sCheck = "False", f.text_DId.Text = "V1")
+            f.Close()
+        Next
+    End Sub
 End Class

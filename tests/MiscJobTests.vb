@@ -113,4 +113,76 @@ Public Class MiscJobTests
         oXs.mc.value = "Cola"
         Assert.Equal("spno=A1,mc=Cola", IxdeTroTools.GetSaveString(oXs, "spno,mc"))
     End Sub
+
+    <Fact>
+    Public Sub Logs_ErrorAndAlipayTracesGoToTheDaysFiles()
+        Dim sId As String = Guid.NewGuid().ToString("N"), sDay As String = Format(Date.Now, "yyyyMMdd")
+        XsSetInfo.WriteError(New ApplicationException("outer " & sId, New IOException("inner " & sId)), "ctx " & sId)
+        XsSetInfo.WriteAliPay("pay " & sId)
+        Dim sApp As String = AppDomain.CurrentDomain.SetupInformation.ApplicationBase
+        Dim sLog As String = File.ReadAllText(Path.GetFullPath(sApp & "Log\" & sDay & "\" & sDay & ".Log"), Encoding.Default)
+        Assert.Contains("ctx " & sId & vbCrLf & "[Error:]", sLog)
+        Assert.Contains("[1级错误描述]outer " & sId & vbCrLf & "[2级错误描述]inner " & sId, sLog)
+        Assert.Contains(":pay " & sId, File.ReadAllText(Path.GetFullPath(sApp & "Alipay\" & sDay & "\" & sDay & "_AliPay.Log"), Encoding.Default))
+    End Sub
+
+    <Fact>
+    Public Sub CancelAudit_WritesTheRowLocallyAndToTheSharedStore_BadAmountWritesNone()
+        oSet.Make_Xs_Canc("删除商品", "Cola 330ml", " 1,234.50 ")
+        Assert.Throws(Of FormatException)(Sub() oSet.Make_Xs_Canc("删除商品", "Chips", "abc"))
+        For Each eMode In {IAccSqliteInterFace.E_SetMode.Local_M, IAccSqliteInterFace.E_SetMode.Cloud_M}
+            oSet.AccXs.SetMode(eMode)
+            Assert.Equal("0001|01|删除商品|Cola 330ml|1234.5|@CHGDATE@", String.Join("|", oSet.AccXs.GetDataTable("select sc, jqh, canc_mode, canc_ms, je, server_date from xs_canc", "t").Rows.Cast(Of DataRow).Single.ItemArray))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub Speech_SpeaksTheSaleOnlyBetweenInitAndKill()
+        Dim sLog As String = Path.Combine(sBase, "Speech.Log")
+        Dim nOld As Integer = If(File.Exists(sLog), File.ReadAllText(sLog).Length, 0)
+        XsSetInfo.Init_Speech()
+        Sell("00000001")
+        XsSetInfo.Kill_Reader()
+        Sell("00000002")
+        Assert.EndsWith(" (1种商品,合计:3.5元" & Environment.NewLine, File.ReadAllText(sLog).Substring(nOld))
+    End Sub
+
+    <Fact>
+    Public Sub WebAppCommand_PostsTheTillsContextAndSellsTheReturnedItems_ElseShowsTheMessage()
+        File.WriteAllText(oSet.XsUse.Para.WcfParaSetupFile, "[WebApi]" & vbLf & "AppId=A1" & vbLf & "AppSecret=S")
+        Dim oTcp As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        oTcp.Start()
+        Dim sUrl As String = "http://127.0.0.1:" & CType(oTcp.LocalEndpoint, IPEndPoint).Port & "/app/"
+        oTcp.Stop()
+        Dim sPosted As String = "", sShown As String = ""
+        AddHandler oSet.ShowVipFormFix, Sub(sTitle, sShow, sMode, dClose) sShown = sTitle & ":" & sShow
+        Using oListener As New HttpListener()
+            oListener.Prefixes.Add(sUrl)
+            oListener.Start()
+            For Each sReply As String In {"{""r_code"":""OK"",""tag_data"":""[{\""order_sl\"":2,\""spno\"":\""00000002\""}]""}", "{""r_code"":""ERR"",""r_msg"":""no order""}"}
+                Dim oServe = Threading.Tasks.Task.Run(Sub()
+                                                          Dim oCtx As HttpListenerContext = oListener.GetContext()
+                                                          sPosted = New StreamReader(oCtx.Request.InputStream).ReadToEnd()
+                                                          Dim b() As Byte = Encoding.UTF8.GetBytes(sReply)
+                                                          oCtx.Response.OutputStream.Write(b, 0, b.Length)
+                                                          oCtx.Response.Close()
+                                                      End Sub)
+                oSet.Run_Public_Do("", sUrl & "?c=G_SCNB_O&od=7")
+                Assert.True(oServe.Wait(5000))
+            Next
+        End Using
+        Assert.StartsWith("c=G_SCNB_O&od=7&Appid=A1&DeviceId=&TimeStamp=", sPosted)
+        Assert.EndsWith("&WhoCall=POS&no1=0001&jqh=01&sky=001&lsh=" & oSet.XsUse.Lsh & "&ny=" & oSet.XsUse.Ny & "&userId=SEAPOS", sPosted)
+        Assert.Equal("00000002 2", String.Join(",", oSet.XsItems.Select(Function(x) x.Xs.spno.value & " " & CDec(x.Xs.xssl.value))))
+        Assert.Equal("辅助销售:no order", sShown)
+    End Sub
+
+    <Fact>
+    Public Sub MarginCheck_RefusesAnItemSoldBelowItsMargin()
+        oSet.Acc.RunSqlIud("update sc0 set ifjczk = 'Y', mlldq = 2")
+        oSet.XsUse.Text = "00000001"
+        Assert.NotEqual("OK", oSet.AddSp())
+        Sell("00000002")
+        Assert.Equal(1, oSet.XsItems.Count)
+    End Sub
 End Class
