@@ -31,6 +31,10 @@ CREATE TABLE IF NOT EXISTS bccard (No1 TEXT NOT NULL DEFAULT '', ny TEXT NOT NUL
 -- Items a member can take for points (jf points each, sl in stock).
 CREATE TABLE IF NOT EXISTS vip_jfdh (spno TEXT PRIMARY KEY, mc TEXT NOT NULL DEFAULT '', jf NUMERIC NOT NULL DEFAULT 0,
   sl NUMERIC NOT NULL DEFAULT 0);
+-- Redemption documents made at head office, scanned at the till: member vipid gives jf points for sl of item spno
+-- (mc); zt N open, Y redeemed.
+CREATE TABLE IF NOT EXISTS vip_jfdh_dj (id TEXT PRIMARY KEY, vipid TEXT NOT NULL DEFAULT '', spno TEXT NOT NULL DEFAULT '',
+  mc TEXT NOT NULL DEFAULT '', sl NUMERIC NOT NULL DEFAULT 1, jf NUMERIC NOT NULL DEFAULT 0, zt TEXT NOT NULL DEFAULT 'N');
 -- Points redeemed (VipSubJfDh) and the card movements of member checkouts (VipJzSub), by request id.
 CREATE TABLE IF NOT EXISTS vip_jfdh_log (onlyid TEXT NOT NULL, sc TEXT, skj TEXT, sky TEXT, ny TEXT, vipid TEXT,
   spno TEXT, usesl NUMERIC, usejf NUMERIC);

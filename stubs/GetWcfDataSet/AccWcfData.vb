@@ -5,6 +5,7 @@ Imports System.Runtime.Serialization.Formatters.Binary
 Imports System.Text
 Imports System.Text.RegularExpressions
 Imports Mono.Data.Sqlite
+Imports Newtonsoft.Json.Linq
 Imports MicrocodeShared.MicrocodeStrIoClass
 
 Namespace GetWcfDataSet
@@ -269,10 +270,12 @@ Namespace GetWcfDataSet
         ''' <summary>
         ''' Redeems the rows of the packed table (vipid, spno, usesl, usejf) under request id sCheck: the
         ''' points come off each member's card and the items off stock (spno ________ is no item).
-        ''' "OK", or why nothing was redeemed.
+        ''' "OK", or why nothing was redeemed. sCheck "JFDH_DJ:id" redeems the head office's document
+        ''' id instead (JfdhDj).
         ''' </summary>
         Public Function VipSubJfDh(ByVal sSc As String, ByVal sSkj As String, ByVal sSky As String, ByVal sNy As String, ByVal sCheck As String, ByVal o6 As Object, ByVal bData As Byte()) As String
             Try
+                If GetS.CVT(sCheck).StartsWith("JFDH_DJ:") Then Return JfdhDj(sSc, sSkj, sSky, sNy, sCheck.Substring(8))
                 If bData Is Nothing Then Return "没有兑换数据:" & sCheck
                 If Query("select 1 from vip_jfdh_log where onlyid=@p0", "T", sCheck).Rows.Count > 0 Then Return "此兑换已经提交过:" & sCheck
                 Dim dTab As DataTable = UnZipDataTable(bData)
@@ -290,6 +293,35 @@ Namespace GetWcfDataSet
             Catch ex As Exception
                 Return "ERR:" & ex.Message
             End Try
+        End Function
+
+        ''' <summary>
+        ''' Redeems document sId of vip_jfdh_dj once: its points come off the member's card. The reply
+        ''' is a JSON object: r_code OK with the slip in print_string, or r_code NO with why in r_msg.
+        ''' </summary>
+        Private Function JfdhDj(ByVal sSc As String, ByVal sSkj As String, ByVal sSky As String, ByVal sNy As String, ByVal sId As String) As String
+            Dim dDj As DataTable = Query("select d.*, c.mc as vipmc from vip_jfdh_dj d left join card c on c.id=d.vipid where d.id=@p0", "T", sId)
+            Dim sMsg As String = "没有找到兑换单据:" & sId
+            If dDj.Rows.Count > 0 Then
+                Dim oDj As DataRow = dDj.Rows(0)
+                sMsg = "此兑换单据已经兑换过:" & sId
+                If GetS.CVT(oDj("zt")) <> "Y" Then
+                    Using oTr As SqliteTransaction = oConn.BeginTransaction
+                        sMsg = "会员积分不足或没有此会员:" & GetS.CVT(oDj("vipid"))
+                        If Exec("update card set jf=jf-@p0 where id=@p1 and jf>=@p0", oDj("jf"), oDj("vipid")) > 0 Then
+                            Exec("update vip_jfdh_dj set zt='Y' where id=@p0", sId)
+                            Exec("insert into vip_jfdh_log values(@p0,@p1,@p2,@p3,@p4,@p5,@p6,@p7,@p8)", "JFDH_DJ:" & sId, sSc, sSkj, sSky, sNy, oDj("vipid"), oDj("spno"), oDj("sl"), oDj("jf"))
+                            oTr.Commit()
+                            Dim sSlip As String = "积分兑换单:" & sId & vbCrLf & "会员:" & GetS.CVT(oDj("vipid")) & " " & GetS.CVT(oDj("vipmc")) & vbCrLf &
+                                "兑换:" & GetS.CVT(oDj("spno")) & " " & GetS.CVT(oDj("mc")) & " x " & GetS.CVT(oDj("sl")) & vbCrLf &
+                                "扣减积分:" & GetS.CVT(oDj("jf")) & vbCrLf & "剩余积分:" & GetS.CVT(FindCard(GetS.CVT(oDj("vipid")))("jf")) & vbCrLf &
+                                "门店:" & sSc & " 收款机:" & sSkj & " 收款员:" & sSky & " 日结日期:" & sNy & vbCrLf
+                            Return New JObject From {{"r_code", "OK"}, {"r_msg", ""}, {"print_string", sSlip}}.ToString
+                        End If
+                    End Using
+                End If
+            End If
+            Return New JObject From {{"r_code", "NO"}, {"r_msg", sMsg}}.ToString
         End Function
 
         ''' <summary>

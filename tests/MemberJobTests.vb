@@ -1,0 +1,198 @@
+Imports System.IO
+Imports System.Windows.Forms
+Imports Xunit
+Imports MicrocodeShared.MicrocodeStrIoClass
+
+''' <summary>
+''' Member (I) and IC card (J) jobs, F20/F21: a till from the example's setup over a fresh folder,
+''' its data server holding card C1 (Ann, group G, 50 on account, 100 points) and its reader the
+''' card IC1 (M1, company Q, 30 stored, 10 points), which lies on the reader.
+''' </summary>
+Public Class MemberJobTests
+    Private ReadOnly sWork As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
+    Private ReadOnly sCards As String = Path.Combine(sWork, "ICCards.Ini")
+    Private ReadOnly oSet As XsSetInfo
+    Private ReadOnly oSrv As DbFactory.DbFactory
+
+    Public Sub New()
+        Directory.CreateDirectory(sWork)
+        oSet = Example.Program.MakeTill(sWork)
+        oSet.GetPassword = Nothing
+        With oSet.XsUse.Para
+            .WcfSetupFile = Path.Combine(sWork, "WcfSetup.Ini")
+            .ICCardType.Value = "M1"
+            .ICCardQyId.Value = "Q"
+        End With
+        Call New GetWcfDataSet.AccWcfData(oSet.XsUse.Para.WcfSetupFile).Dispose()
+        oSrv = New DbFactory.DbFactory(sWork, "AccWcfData.db3")
+        oSrv.RunSqlIud("insert into card(id, mc, pid, syje, jf) values('C1', 'Ann', 'G', 50, 100); insert into yw_group values('G', 'Gold')")
+        Dim sStandIn As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "StandIn.Ini")
+        GetS.WIni(sStandIn, "ICCard", "CardFile", sCards)
+        GetS.WIni(sStandIn, "ICCard", "OnReader", "IC1")
+        For Each s As String In {"type=M1", "qyid=Q", "mc=Bob", "gm=CH", "syje=30", "jf=10", "jfsale=1", "jfds=1", "hyj=Y"}
+            GetS.WIni(sCards, "IC1", s.Split("="c)(0), s.Split("="c)(1))
+        Next
+    End Sub
+
+    Private Function Card(ByVal sCol As String) As Decimal
+        Return CDec(Val(oSrv.RunOneOne("select " & sCol & " from card where id = 'C1'", "card")))
+    End Function
+
+    Private Sub Sell(ByVal sCode As String)
+        oSet.XsUse.Xssl = 1
+        oSet.XsUse.Text = sCode
+        oSet.AddSp()
+    End Sub
+
+    <Fact>
+    Public Sub F20_VipCheckout_ServerTakesTheBalanceOnce_AfterThePassword()
+        oSrv.RunSqlIud("insert into yw_lists(pid, id, type) values('G', 'S', '支付.储值'); update card set kl = '7'")
+        Sell("00000001")
+        oSet.JZMore()
+        oSet.ScanVip("JZ", "C1")
+        oSet.GetPassword = Function(s) "8"
+        oSet.JzOk()
+        Assert.Equal(50D, Card("syje"))
+        oSet.GetPassword = Function(s) "7"
+        oSet.JzOk()
+        Assert.Equal(46.5D, Card("syje"))
+    End Sub
+
+    <Fact>
+    Public Sub I2_SeekVip_ShowsTheMember_SaleUntouched()
+        oSrv.RunSqlIud("insert into yw_lists(pid, id, type) values('G', 'P', '价格.会员价')")
+        Dim oSeen As XsCardItemInfo = Nothing
+        AddHandler oSet.ShowSeekVip, Sub(a, b, o, s) oSeen = o
+        oSet.SeekVip("C1")
+        Assert.Equal("Ann", oSeen.Card.mc.value)
+        Assert.False(oSet.XsUse.VipMode)
+    End Sub
+
+    <Fact>
+    Public Sub I6_VipChangePassword()
+        Assert.True(oSet.VipChangePassword("C1", "42"))
+        Assert.Equal("42", oSrv.RunOneOne("select kl from card", "card"))
+        Assert.False(oSet.VipChangePassword("C9", "42"))
+    End Sub
+
+    <Fact>
+    Public Sub I5_Redeem_PointsOffTheCard()
+        oSrv.RunSqlIud("insert into vip_jfdh values('G1', 'Gift', 30, 5)")
+        Dim ds As DataSet = oSet.VipJfdh("C1")
+        Dim dTab As DataTable = ds.Tables("JFDH")
+        dTab.Rows(0)("usesl") = 2 : dTab.Rows(0)("usejf") = 60
+        Assert.Equal("OK", oSet.VipSubJfdh("C1", 100, 60, 40, dTab))
+        Assert.Equal(40D, Card("jf"))
+    End Sub
+
+    <Fact>
+    Public Sub J1_ICCardSale_MemberPriceOnLinesAlreadySold()
+        oSet.Acc.RunSqlIud("update sc0 set hyj = 3 where spno = '00000001'")
+        Sell("00000001")
+        Dim oShown As ICCard_APP.ICProperty = Nothing
+        AddHandler oSet.XsUse.E_Show_ICCardInfo, Sub(o) oShown = o
+        oSet.ICCard_Sale()
+        Assert.Equal("Bob", oShown.vipInfo.vipMc)
+        Assert.Equal(3D, CDec(oSet.XsItems(0).Xs.xsje.value))
+    End Sub
+
+    <Fact>
+    Public Sub F21_J3_ICPayment_WrittenOnTheCardAtCheckout()
+        oSet.Acc.RunSqlIud("update sc0 set ifdel = 'N'")
+        Sell("00000001")
+        oSet.JZMore()
+        oSet.ICCard_Sale_Jz()
+        Dim oFk As XsfkItemInfo = Assert.Single(oSet.XsFkItems)
+        Assert.Equal("IC卡支付 3.5", oFk.Xsfk.fkfs.value & " " & oFk.Xsfk.fkje.value)
+        oSet.JsIC_JF(oSet.Xs_IC_Card)
+        oSet.JzOk()
+        Assert.Equal("26.5", GetS.RIni(sCards, "IC1", "syje", ""))
+        Assert.Equal("13", GetS.RIni(sCards, "IC1", "jf", ""))
+        Dim oXs As New DbFactory.DbFactory(sWork, "XsNy.db")
+        Assert.Equal("2", oXs.RunOneOne("select count(*) from XsVipSub_u where vipid = 'IC1'", "t"))
+    End Sub
+
+    <Fact>
+    Public Sub J4_SeekICVip()
+        Dim oSeen As ICCard_APP.ICProperty = Nothing
+        AddHandler oSet.ShowSeekICVip, Sub(a, b, o, s) oSeen = o
+        oSet.SeekICVip()
+        Assert.Equal(30D, oSeen.XFSyje)
+    End Sub
+
+    <Fact>
+    Public Sub I3_VipFill_ByCashOnceConfirmed()
+        Answer(Sub(f) Key(f, "2"c), Sub(f) f.DialogResult = DialogResult.Yes)
+        Assert.StartsWith("OK:50,20,70,", oSet.VipFill("JE", "C1", "Ann", "", "20", "", "", "138"))
+        Assert.Equal(70D, Card("syje"))
+    End Sub
+
+    <Fact>
+    Public Sub I5_RedeemDocument_PointsOffOnce()
+        oSrv.RunSqlIud("insert into vip_jfdh_dj(id, vipid, spno, mc, jf) values('D1', 'C1', 'G1', 'Gift', 30)")
+        Assert.Equal("OK", oSet.VipSubJfdh_Dj("D1"))
+        Assert.Equal(70D, Card("jf"))
+    End Sub
+
+    <Fact>
+    Public Sub I7_ActivateKargo()
+        oSrv.RunSqlIud("insert into kargo(id, ms) values('K123456789012345', 'Card {id} active')")
+        Answer(Sub(f)
+                   DirectCast(f, frm_Get_Kargo_Id).text_DId.Text = "K123456789012345"
+                   DirectCast(f, frm_Get_Kargo_Id).OK_Button.PerformClick()
+               End Sub, Sub(f) f.Close(), Sub(f) f.Close())
+        oSet.active_KarGo()
+        Assert.Equal("Y", oSrv.RunOneOne("select zt from kargo", "kargo"))
+    End Sub
+
+    <Fact>
+    Public Sub J5_VipICFill_ServerThenCard()
+        oSrv.RunSqlIud("insert into card(id, mc) values('IC1', 'Bob')")
+        Dim oIC As New ICCard_APP.ICProperty
+        Assert.True(oSet.ScanIC_Card(oIC))
+        Assert.StartsWith("OK:0,20,20,", oSet.VipICFill("JE", oIC, "", "20"))
+        Assert.Equal("50", GetS.RIni(sCards, "IC1", "syje", ""))
+    End Sub
+
+    <Fact>
+    Public Sub J6_ICRedeem_CardGivenBackWhenTheServerRefuses()
+        oSrv.RunSqlIud("insert into card(id, mc, jf) values('IC1', 'Bob', 5); insert into vip_jfdh values('G1', 'Gift', 6, 5)")
+        Dim oIC As ICCard_APP.ICProperty = Nothing
+        Dim dTab As DataTable = oSet.VipJfdh_IC("", oIC).Tables("JFDH")
+        dTab.Rows(0)("usesl") = 1 : dTab.Rows(0)("usejf") = 6
+        Assert.StartsWith("会员积分不足", oSet.VipSubJfdh_IC(oIC, 10, 6, 4, dTab))
+        Assert.Equal("10", GetS.RIni(sCards, "IC1", "jf", ""))
+        oSrv.RunSqlIud("update card set jf = 10")
+        Assert.Equal("OK", oSet.VipSubJfdh_IC(oIC, 10, 6, 4, dTab))
+        Assert.Equal("4", GetS.RIni(sCards, "IC1", "jf", ""))
+        Assert.Equal(4D, CDec(Val(oSrv.RunOneOne("select jf from card where id = 'IC1'", "card"))))
+    End Sub
+
+    <Fact>
+    Public Sub J7_UpgradeOtherCompanysM1()
+        GetS.WIni(sCards, "IC1", "qyid", "Z")
+        oSet.OtherM1_Update()
+        Assert.Equal("Q U", GetS.RIni(sCards, "IC1", "qyid", "") & " " & GetS.RIni(sCards, "IC1", "up", ""))
+        Dim oXs As New DbFactory.DbFactory(sWork, "XsNy.db")
+        Assert.Equal("30", oXs.RunOneOne("select je from XsVipSub_u where mode = 'UP'", "t"))
+    End Sub
+
+    ''' <summary>Answers the modal dialogs the job opens next, one action each, in order.</summary>
+    Private Shared Sub Answer(ParamArray aDo() As Action(Of Form))
+        Dim n As Integer = 0, oLast As Form = Nothing
+        Dim t As New Timer With {.Interval = 30}
+        AddHandler t.Tick, Sub()
+                               Dim f As Form = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(x) x.Visible)
+                               If f Is Nothing OrElse f Is oLast Then Return
+                               oLast = f
+                               aDo(n)(f)
+                               n += 1
+                               If n = aDo.Length Then t.Stop()
+                           End Sub
+        t.Start()
+    End Sub
+
+    Private Shared Sub Key(ByVal f As Form, ByVal c As Char)
+        GetType(Control).GetMethod("OnKeyPress", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(f, {New KeyPressEventArgs(c)})
+    End Sub
+End Class
