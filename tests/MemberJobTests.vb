@@ -59,6 +59,28 @@ Public Class MemberJobTests
     End Sub
 
     <Fact>
+    Public Sub I1_Package_LinesAtItsPrice_OneUseTakenAtCheckout()
+        oSrv.RunSqlIud("insert into yw_lists(pid, id, type, valuemain) values('G', 'T', '套餐.午餐', 'T1'); update card set sycs = 3;" &
+                       "insert into vip_spgroupmx(parentid, id, spno, jg) values('T1', 'R1', '00000002', 4)")
+        oSet.ScanVip("XS", "C1")
+        Assert.Equal(4D, CDec(Assert.Single(oSet.XsItems).Xs.xsje.value))
+        oSet.JZMore()
+        oSet.ScanVip("JZ", "C1")
+        oSet.JzOk()
+        Assert.Equal(2D, Card("sycs"))
+    End Sub
+
+    <Fact>
+    Public Sub I4_PointsPostedAtCheckout()
+        oSrv.RunSqlIud("insert into yw_lists(pid, id, type, valuefield, valuemain) values('G', 'J', '积分.消费', 1, '2')")
+        Sell("00000002")
+        oSet.ScanVip("XS", "C1")
+        oSet.GetVipJf()
+        Example.Program.Checkout(oSet, sWork)
+        Assert.Equal(112D, Card("jf"))
+    End Sub
+
+    <Fact>
     Public Sub I2_SeekVip_ShowsTheMember_SaleUntouched()
         oSrv.RunSqlIud("insert into yw_lists(pid, id, type) values('G', 'P', '价格.会员价')")
         Dim oSeen As XsCardItemInfo = Nothing
@@ -110,6 +132,20 @@ Public Class MemberJobTests
         Assert.Equal("13", GetS.RIni(sCards, "IC1", "jf", ""))
         Dim oXs As New DbFactory.DbFactory(sWork, "XsNy.db")
         Assert.Equal("2", oXs.RunOneOne("select count(*) from XsVipSub_u where vipid = 'IC1'", "t"))
+    End Sub
+
+    <Fact>
+    Public Sub J1_J2_LostCardRefused_MemberRangeGoesToTheServer()
+        oSet.Acc.RunSqlIud("insert into card(id, zf) values('IC1', 'GS')")
+        oSet.ICCard_Sale()
+        Assert.Null(oSet.Xs_IC_Card)
+        oSrv.RunSqlIud("update card set id = '77770001'; insert into yw_lists(pid, id, type) values('G', 'P', '价格.会员价')")
+        GetS.WIni(sCards, "77770001", "type", "M1")
+        GetS.WIni(sCards, "77770001", "qyid", "Q")
+        GetS.WIni(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "StandIn.Ini"), "ICCard", "OnReader", "77770001")
+        oSet.ICCard_Sale()
+        Assert.Null(oSet.Xs_IC_Card)
+        Assert.True(oSet.XsUse.VipMode)
     End Sub
 
     <Fact>

@@ -19,6 +19,11 @@ CREATE TABLE IF NOT EXISTS vip_lw_lists (pid TEXT NOT NULL, id TEXT NOT NULL DEF
   flno TEXT NOT NULL DEFAULT '');
 CREATE TABLE IF NOT EXISTS vip_xz_lists (pid TEXT NOT NULL, id TEXT NOT NULL DEFAULT '', spno TEXT NOT NULL DEFAULT '',
   flno TEXT NOT NULL DEFAULT '');
+-- Packages: a 领用/计次/套餐 entry names one in valuemain (parentid); row id gives item spno at price jg; ishaveson Y:
+-- the row may be swapped for one of its vip_spgroupmx2 rows (pid = that row's id).
+CREATE TABLE IF NOT EXISTS vip_spgroupmx (parentid TEXT NOT NULL, id TEXT NOT NULL, spno TEXT NOT NULL DEFAULT '',
+  jg NUMERIC NOT NULL DEFAULT 0, ishaveson TEXT NOT NULL DEFAULT 'N', PRIMARY KEY (parentid, id));
+CREATE TABLE IF NOT EXISTS vip_spgroupmx2 (pid TEXT NOT NULL, spno TEXT NOT NULL DEFAULT '', jg NUMERIC NOT NULL DEFAULT 0);
 -- Tickets (scanned as Q/O followed by the id): zt Y valid, N invalid; pid: their business group.
 CREATE TABLE IF NOT EXISTS vip_pq_lists (id TEXT PRIMARY KEY, zt TEXT NOT NULL DEFAULT 'Y', pid TEXT NOT NULL DEFAULT '');
 -- Top-ups: No1 store, ny business date, sx pay mode, xz kind (JE/CS/JF), syje/bcje/bchje before/amount/after,

@@ -192,6 +192,9 @@ Namespace GetWcfDataSet
             ds.Tables.Add(dLists)
             ds.Tables.Add(Query("select * from vip_lw_lists where pid=@p0", "VIP_LW_LISTS", sPid))
             ds.Tables.Add(Query("select * from vip_xz_lists where pid=@p0", "VIP_XZ_LISTS", sPid))
+            Const sTc As String = "(select valuemain from yw_lists where pid=@p0)"
+            ds.Tables.Add(Query("select * from vip_spgroupmx where parentid in " & sTc, "SPGROUPMX", sPid))
+            ds.Tables.Add(Query("select * from vip_spgroupmx2 where pid in (select id from vip_spgroupmx where parentid in " & sTc & ")", "SPGROUPMX2", sPid))
             Return Pack(ds)
         End Function
 
