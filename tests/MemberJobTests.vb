@@ -48,10 +48,9 @@ Public Class MemberJobTests
     Public Sub F20_VipCheckout_ServerTakesTheBalanceOnce_AfterThePassword()
         oSrv.RunSqlIud("insert into yw_lists(pid, id, type) values('G', 'S', '支付.储值'); update card set kl = '7'")
         Sell("00000001")
-        oSet.JZMore()
-        oSet.ScanVip("JZ", "C1")
         oSet.GetPassword = Function(s) "8"
-        oSet.JzOk()
+        oSet.ScanVip("XS", "C1") ' a paying card settles the sale at once
+        Assert.Equal("VIP", Assert.Single(oSet.XsFkItems).Xsfk.fkid.value)
         Assert.Equal(50D, Card("syje"))
         oSet.GetPassword = Function(s) "7"
         oSet.JzOk()
@@ -78,6 +77,17 @@ Public Class MemberJobTests
         oSet.GetVipJf()
         Example.Program.Checkout(oSet, sWork)
         Assert.Equal(112D, Card("jf"))
+    End Sub
+
+    <Fact>
+    Public Sub I1_Ticket_MemberPrice_UsedUpAtCheckout()
+        oSrv.RunSqlIud("insert into vip_pq_lists(id, pid) values('123', 'G'); insert into yw_lists(pid, id, type) values('G', 'P', '价格.会员价')")
+        oSet.Acc.RunSqlIud("update sc0 set hyj = 3")
+        Sell("00000001")
+        oSet.ScanVip("XS", "Q123")
+        Assert.Equal(3D, CDec(oSet.XsItems(0).Xs.xsje.value))
+        Example.Program.Checkout(oSet, sWork)
+        Assert.Equal("N", oSrv.RunOneOne("select zt from vip_pq_lists", "t"))
     End Sub
 
     <Fact>
@@ -188,6 +198,12 @@ Public Class MemberJobTests
         Assert.True(oSet.ScanIC_Card(oIC))
         Assert.StartsWith("OK:0,20,20,", oSet.VipICFill("JE", oIC, "", "20"))
         Assert.Equal("50", GetS.RIni(sCards, "IC1", "syje", ""))
+        ' VipICFillV2: the card first, then the top-up as a sale row.
+        oIC = New ICCard_APP.ICProperty
+        oSet.ScanIC_Card(oIC)
+        Assert.Equal("OK:", oSet.VipICFillV2("JE", oIC, "", "5"))
+        Assert.Equal("55", GetS.RIni(sCards, "IC1", "syje", ""))
+        Assert.Equal("5", New DbFactory.DbFactory(sWork, "XsNy.db").RunOneOne("select xsje from xs where bz = 'FILL'", "xs"))
     End Sub
 
     <Fact>
@@ -211,6 +227,12 @@ Public Class MemberJobTests
         Assert.Equal("Q U", GetS.RIni(sCards, "IC1", "qyid", "") & " " & GetS.RIni(sCards, "IC1", "up", ""))
         Dim oXs As New DbFactory.DbFactory(sWork, "XsNy.db")
         Assert.Equal("30", oXs.RunOneOne("select je from XsVipSub_u where mode = 'UP'", "t"))
+        ' An old SLE4442 card moves onto the new card IC2.
+        GetS.WIni(sCards, "IC1", "type", "SLE4442")
+        GetS.WIni(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "StandIn.Ini"), "ICCard", "NewCard", "IC2")
+        oSet.Old4442_Update()
+        Assert.Equal("X M1 30", GetS.RIni(sCards, "IC1", "up", "") & " " & GetS.RIni(sCards, "IC2", "type", "") & " " & GetS.RIni(sCards, "IC2", "syje", ""))
+        Assert.Equal("2", oXs.RunOneOne("select count(*) from XsVipSub_u where mode = 'UP'", "t"))
     End Sub
 
     ''' <summary>Answers the modal dialogs the job opens next, one action each, in order.</summary>

@@ -331,16 +331,18 @@ Namespace GetWcfDataSet
         ''' Posts a member checkout (sOnlyId the sale's id, once only: HV): per row, mode XS with a 积分 list
         ''' adds je1 points, JZ takes je off the money, LY takes one use off, "?" only asks. The reply
         ''' is a table named OK with each card's money (J), points (F) and uses (C) before (QH Q) and after
-        ''' (H), or named ERR when a balance would go below zero (nothing is posted then).
+        ''' (H), or named ERR when a balance would go below zero (nothing is posted then). A ticket's row
+        ''' (tag O, vipid the ticket) uses the ticket up once (vip_pq_lists zt N); NO when it is not valid.
         ''' </summary>
         Public Function VipJzSub(ByVal sSc As String, ByVal sSkj As String, ByVal sSky As String, ByVal sNy As String, ByVal sLsh As String, ByVal sOnlyId As String, ByVal bMode As Byte(), ByVal bData As Byte()) As Byte()
             Try
                 If Query("select 1 from vip_jz_sub where onlyid=@p0", "T", sOnlyId).Rows.Count > 0 Then Return Text("HV")
                 Dim dTab As DataTable = UnZipDataTable(bData)
                 Dim dBefore As New Dictionary(Of String, DataRow)
+                Dim sTickets As List(Of String) = dTab.Rows.Cast(Of DataRow).Where(Function(r) GetS.CVT(r("tag")) = "O").Select(Function(r) GetS.CVT(r("vipid"))).ToList
                 For Each oRow As DataRow In dTab.Rows
                     Dim sVip As String = GetS.CVT(oRow("vipid"))
-                    If dBefore.ContainsKey(sVip) Then Continue For
+                    If dBefore.ContainsKey(sVip) OrElse sTickets.Contains(sVip) Then Continue For
                     Dim oCard As DataRow = FindCard(sVip)
                     If oCard Is Nothing Then Return Text("NO")
                     dBefore(sVip) = oCard
@@ -349,6 +351,7 @@ Namespace GetWcfDataSet
                 For Each sCol As String In {"mode", "je", "id", "QH"}
                     dReply.Columns.Add(sCol, GetType(String))
                 Next
+                Dim sUsed As New HashSet(Of String)
                 Using oTr As SqliteTransaction = oConn.BeginTransaction
                     For Each oRow As DataRow In dTab.Rows
                         Dim sGroup As String = GetS.CVT(oRow("viptype")).Split("."c)(0)
@@ -359,7 +362,12 @@ Namespace GetWcfDataSet
                             Case "JZ" : If sGroup = "积分" Then sSet = "jf=jf+" & nJe1.ToString(Globalization.CultureInfo.InvariantCulture) Else sSet = "syje=syje-" & nJe.ToString(Globalization.CultureInfo.InvariantCulture)
                             Case "LY" : sSet = "sycs=sycs-1"
                         End Select
-                        If sSet <> "" Then Exec("update card set " & sSet & " where id=@p0", GetS.CVT(oRow("vipid")))
+                        Dim sVip As String = GetS.CVT(oRow("vipid"))
+                        If sTickets.Contains(sVip) Then
+                            If sUsed.Add(sVip) AndAlso Exec("update vip_pq_lists set zt='N' where id=@p0 and zt='Y'", sVip) = 0 Then Return Text("NO")
+                        ElseIf sSet <> "" Then
+                            Exec("update card set " & sSet & " where id=@p0", sVip)
+                        End If
                         Exec("insert into vip_jz_sub values(@p0,@p1,@p2,@p3,@p4,@p5,@p6,@p7,@p8,@p9,@p10,@p11,@p12,@p13)", sOnlyId, sSc, sSkj, sSky, sNy, sLsh,
                              oRow("mode"), oRow("tag"), oRow("pid"), oRow("ywlistid"), oRow("vipid"), oRow("viptype"), nJe, nJe1)
                     Next
