@@ -91,6 +91,19 @@ Public Class MemberJobTests
     End Sub
 
     <Fact>
+    Public Sub I4_AdvancedRules_ExceptionEarnsNothing_RuleDoubled()
+        oSrv.RunSqlIud("insert into yw_lists(pid, id, type) values('G', 'J', '积分.消费');" &
+            "insert into vip_jf_use(pid, id, jf_type, jf_type_check, jfds, mdz_use) values('G', 'A', 'ALL', 'U', 3, '0001');" &
+            "insert into vip_jf_lw(pid, id, jf_type, jf_type_check, bh_lists) values('G', 'L', 'SPNO', 'F', '00000001');" &
+            "insert into vip_jf_fb(pid, id, jffb) values('G', 'A', 2)")
+        Sell("00000001")
+        Sell("00000002")
+        oSet.ScanVip("XS", "C1")
+        Assert.Equal({"1:36"}, oSet.GetVipJf().ToArray())
+        Assert.Equal(36D, oSet.XsUse.VipNowJf)
+    End Sub
+
+    <Fact>
     Public Sub I2_SeekVip_ShowsTheMember_SaleUntouched()
         oSrv.RunSqlIud("insert into yw_lists(pid, id, type) values('G', 'P', '价格.会员价')")
         Dim oSeen As XsCardItemInfo = Nothing

@@ -24,6 +24,21 @@ CREATE TABLE IF NOT EXISTS vip_xz_lists (pid TEXT NOT NULL, id TEXT NOT NULL DEF
 CREATE TABLE IF NOT EXISTS vip_spgroupmx (parentid TEXT NOT NULL, id TEXT NOT NULL, spno TEXT NOT NULL DEFAULT '',
   jg NUMERIC NOT NULL DEFAULT 0, ishaveson TEXT NOT NULL DEFAULT 'N', PRIMARY KEY (parentid, id));
 CREATE TABLE IF NOT EXISTS vip_spgroupmx2 (pid TEXT NOT NULL, spno TEXT NOT NULL DEFAULT '', jg NUMERIC NOT NULL DEFAULT 0);
+-- Advanced points of a group (used instead of its 积分 entry's rate when it has any rule): rule id earns jfds points for
+-- each jfje spent on the items it takes, from day ny1 to ny2 (yyyy-MM-dd) between time1 and time2 (HH:mm:ss) while
+-- stop is 'run', in the stores of mdz_use but not of mdz_lw. jf_type_check says how items are taken: F by the item
+-- field jf_type (SPNO, NO1, MRCS, GZ, FLNO) in bh_lists, U by kind (jf_type ALL, FLNO2 …), GROUP by the item group
+-- bh_lists, ZF/USER by payment. vip_jf_lw: rules whose items earn nothing; vip_jf_fb: rule id earns jffb times.
+CREATE TABLE IF NOT EXISTS vip_jf_use (pid TEXT NOT NULL, id TEXT NOT NULL, jf_type TEXT NOT NULL DEFAULT '',
+  jf_type_check TEXT NOT NULL DEFAULT '', bh_lists TEXT NOT NULL DEFAULT '', jfje NUMERIC NOT NULL DEFAULT 1,
+  jfds NUMERIC NOT NULL DEFAULT 0, ny1 TEXT NOT NULL DEFAULT '', ny2 TEXT NOT NULL DEFAULT '9999-12-31',
+  time1 TEXT NOT NULL DEFAULT '00:00:00', time2 TEXT NOT NULL DEFAULT '23:59:59', stop TEXT NOT NULL DEFAULT 'run',
+  mdz_use TEXT NOT NULL DEFAULT '', mdz_lw TEXT NOT NULL DEFAULT '');
+CREATE TABLE IF NOT EXISTS vip_jf_lw (pid TEXT NOT NULL, id TEXT NOT NULL, jf_type TEXT NOT NULL DEFAULT '',
+  jf_type_check TEXT NOT NULL DEFAULT '', bh_lists TEXT NOT NULL DEFAULT '', ny1 TEXT NOT NULL DEFAULT '',
+  ny2 TEXT NOT NULL DEFAULT '9999-12-31', time1 TEXT NOT NULL DEFAULT '00:00:00', time2 TEXT NOT NULL DEFAULT '23:59:59',
+  stop TEXT NOT NULL DEFAULT 'run', mdz_use TEXT NOT NULL DEFAULT '', mdz_lw TEXT NOT NULL DEFAULT '');
+CREATE TABLE IF NOT EXISTS vip_jf_fb (pid TEXT NOT NULL, id TEXT NOT NULL, jffb NUMERIC NOT NULL DEFAULT 1);
 -- Tickets (scanned as Q/O followed by the id): zt Y valid, N invalid; pid: their business group.
 CREATE TABLE IF NOT EXISTS vip_pq_lists (id TEXT PRIMARY KEY, zt TEXT NOT NULL DEFAULT 'Y', pid TEXT NOT NULL DEFAULT '');
 -- Top-ups: No1 store, ny business date, sx pay mode, xz kind (JE/CS/JF), syje/bcje/bchje before/amount/after,

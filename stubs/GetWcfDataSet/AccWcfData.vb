@@ -195,6 +195,11 @@ Namespace GetWcfDataSet
             Const sTc As String = "(select valuemain from yw_lists where pid=@p0)"
             ds.Tables.Add(Query("select * from vip_spgroupmx where parentid in " & sTc, "SPGROUPMX", sPid))
             ds.Tables.Add(Query("select * from vip_spgroupmx2 where pid in (select id from vip_spgroupmx where parentid in " & sTc & ")", "SPGROUPMX2", sPid))
+            If Query("select 1 from vip_jf_use where pid=@p0", "T", sPid).Rows.Count > 0 Then
+                For Each sJf As String In {"vip_jf_use", "vip_jf_lw", "vip_jf_fb"}
+                    ds.Tables.Add(Query("select * from " & sJf & " where pid=@p0", sJf.ToUpper, sPid))
+                Next
+            End If
             Return Pack(ds)
         End Function
 
