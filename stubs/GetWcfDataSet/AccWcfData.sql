@@ -73,3 +73,8 @@ CREATE TABLE IF NOT EXISTS vou_tj (pid TEXT NOT NULL, mode TEXT NOT NULL DEFAULT
 -- Kargo cards to activate: zt N waiting, Y active; ms: the slip printed on activation ({id} = the card).
 CREATE TABLE IF NOT EXISTS kargo (id TEXT PRIMARY KEY, zt TEXT NOT NULL DEFAULT 'N', ms TEXT NOT NULL DEFAULT '',
   sc TEXT NOT NULL DEFAULT '', ny TEXT NOT NULL DEFAULT '', ctime TEXT NOT NULL DEFAULT '');
+-- Controlled discounts (GetSeekZVip 折扣控制): store sc ('' = every store) may give discounts of mode zk_mode (the sale
+-- state's name, e.g. DPBFBZK).
+CREATE TABLE IF NOT EXISTS zk_kz (sc TEXT NOT NULL DEFAULT '', zk_mode TEXT NOT NULL);
+-- Third-party payments the head office holds (GetSeekZVip 3PAY.SEEK_OD_HAVE): business date ny, order code od.
+CREATE TABLE IF NOT EXISTS pay_od (ny TEXT NOT NULL, od TEXT NOT NULL, sc TEXT NOT NULL DEFAULT '', je NUMERIC NOT NULL DEFAULT 0);

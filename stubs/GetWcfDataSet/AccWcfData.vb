@@ -151,7 +151,8 @@ Namespace GetWcfDataSet
         ''' <summary>
         ''' A member lookup, or by sMode one of the server's commands whose request text comes in s1:
         ''' KarGo (activate), vouchers_get, VOU_PAY, VOU_PAY_PL (records in s5), AD_CANC_USE, AD_CANC_USE_PL
-        ''' (pid:id list in s5).
+        ''' (pid:id list in s5); 折扣控制 and 3PAY.SEEK_OD_HAVE (key=value lists in s4 and s5) answer an
+        ''' r_class (RClass).
         ''' </summary>
         Public Function GetSeekZVip(ByVal sMode As String, ByVal s1 As String, ByVal s2 As String, ByVal s3 As String, ByVal s4 As String, ByVal s5 As String) As Byte()
             Try
@@ -162,6 +163,8 @@ Namespace GetWcfDataSet
                     Case "VOU_PAY_PL" : Return Text(VouPay(s1.Split(","c), s5.Split(","c).Select(Function(s) s.Split(":"c)(0)).ToArray))
                     Case "AD_CANC_USE" : Return Text(VouCanc({s1.Split(","c)(4)}))
                     Case "AD_CANC_USE_PL" : Return Text(VouCanc(s5.Split(","c).Select(Function(s) s.Substring(s.IndexOf(":"c) + 1)).ToArray))
+                    Case "折扣控制" : Return ZkKz(Fields(s4))
+                    Case "3PAY.SEEK_OD_HAVE" : Return RClass("OK", "", If(Query("select 1 from pay_od where ny=@p0 and od=@p1", "T", Fields(s5)("xsny"), Fields(s5)("od")).Rows.Count > 0, "Have", "No_Have"))
                 End Select
                 Return MemberReply(s4, s5)
             Catch ex As Exception
@@ -438,6 +441,32 @@ Namespace GetWcfDataSet
                 Exec("update vou_list set zt='Y', sc='', skj='' where id=@p0 and zt='L'", sId)
             Next
             Return "OK"
+        End Function
+
+        ''' <summary>"k=v,k=v" as a lookup; a key that is not there reads "".</summary>
+        Private Shared Function Fields(ByVal s As String) As Dictionary(Of String, String)
+            Dim d As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+            For Each sPair As String In GetS.CVT(s).Split(","c)
+                If sPair.Contains("=") Then d(sPair.Substring(0, sPair.IndexOf("="c))) = sPair.Substring(sPair.IndexOf("="c) + 1)
+            Next
+            For Each sKey As String In {"sc", "zk_mode", "xsny", "od"}
+                If Not d.ContainsKey(sKey) Then d(sKey) = ""
+            Next
+            Return d
+        End Function
+
+        ''' <summary>An r_class reply as the server sends one: BinaryFormatter bytes, not compressed.</summary>
+        Private Shared Function RClass(ByVal sCode As String, ByVal sMsg As String, ByVal sV As String) As Byte()
+            Using ms As New MemoryStream
+                Call New BinaryFormatter().Serialize(ms, New smartOneLight.r_class With {.r_code = sCode, .r_msg = sMsg, .r_v = sV})
+                Return ms.ToArray
+            End Using
+        End Function
+
+        ''' <summary>Whether the store (sc) may give a controlled discount of mode zk_mode: a zk_kz row for it or for every store.</summary>
+        Private Function ZkKz(ByVal dReq As Dictionary(Of String, String)) As Byte()
+            If Query("select 1 from zk_kz where (sc=@p0 or sc='') and zk_mode=@p1", "T", dReq("sc"), dReq("zk_mode")).Rows.Count > 0 Then Return RClass("OK", "", "")
+            Return RClass("NO", "门店【" & dReq("sc") & "】没有【" & dReq("zk_mode") & "】的折扣权限", "")
         End Function
 
         ''' <summary>Request fields: 0 store, 1 till, 2 cashier, 3 card code, 4 business date, 5 date, 6 time …</summary>
