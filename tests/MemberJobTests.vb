@@ -9,10 +9,13 @@ Imports MicrocodeShared.MicrocodeStrIoClass
 ''' card IC1 (M1, company Q, 30 stored, 10 points), which lies on the reader.
 ''' </summary>
 Public Class MemberJobTests
+    Implements IDisposable
+    Private ReadOnly sStandIn As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "StandIn.Ini")
     Private ReadOnly sWork As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
     Private ReadOnly sCards As String = Path.Combine(sWork, "ICCards.Ini")
     Private ReadOnly oSet As XsSetInfo
     Private ReadOnly oSrv As DbFactory.DbFactory
+    Private ReadOnly oTimer As New Timer With {.Interval = 30}
 
     Public Sub New()
         Directory.CreateDirectory(sWork)
@@ -26,11 +29,18 @@ Public Class MemberJobTests
         Call New GetWcfDataSet.AccWcfData(oSet.XsUse.Para.WcfSetupFile).Dispose()
         oSrv = New DbFactory.DbFactory(sWork, "AccWcfData.db3")
         oSrv.RunSqlIud("insert into card(id, mc, pid, syje, jf) values('C1', 'Ann', 'G', 50, 100); insert into yw_group values('G', 'Gold')")
-        Dim sStandIn As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "StandIn.Ini")
         GetS.WIni(sStandIn, "ICCard", "CardFile", sCards)
         GetS.WIni(sStandIn, "ICCard", "OnReader", "IC1")
         For Each s As String In {"type=M1", "qyid=Q", "mc=Bob", "gm=CH", "syje=30", "jf=10", "jfsale=1", "jfds=1", "hyj=Y"}
             GetS.WIni(sCards, "IC1", s.Split("="c)(0), s.Split("="c)(1))
+        Next
+    End Sub
+
+    ''' <summary>The reader is left as other tests expect it: its own card file, no card on it.</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        oTimer.Dispose()
+        For Each s As String In {"CardFile=ICCards.Ini", "OnReader=", "NewCard="}
+            GetS.WIni(sStandIn, "ICCard", s.Split("="c)(0), s.Split("="c)(1))
         Next
     End Sub
 
@@ -158,14 +168,18 @@ Public Class MemberJobTests
     End Sub
 
     <Fact>
-    Public Sub J1_J2_LostCardRefused_MemberRangeGoesToTheServer()
+    Public Sub J1_J2_WrongPasswordAndLostCardRefused_MemberRangeGoesToTheServer()
+        oSet.XsUse.Para.ICCardPassword.Value = "x"
+        oSet.ICCard_Sale()
+        Assert.Equal("此IC卡:密码错误", oSet.XsUse.DisplayText)
+        oSet.XsUse.Para.ICCardPassword.Value = ""
         oSet.Acc.RunSqlIud("insert into card(id, zf) values('IC1', 'GS')")
         oSet.ICCard_Sale()
         Assert.Null(oSet.Xs_IC_Card)
         oSrv.RunSqlIud("update card set id = '77770001'; insert into yw_lists(pid, id, type) values('G', 'P', '价格.会员价')")
         GetS.WIni(sCards, "77770001", "type", "M1")
         GetS.WIni(sCards, "77770001", "qyid", "Q")
-        GetS.WIni(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "StandIn.Ini"), "ICCard", "OnReader", "77770001")
+        GetS.WIni(sStandIn, "ICCard", "OnReader", "77770001")
         oSet.ICCard_Sale()
         Assert.Null(oSet.Xs_IC_Card)
         Assert.True(oSet.XsUse.VipMode)
@@ -242,25 +256,24 @@ Public Class MemberJobTests
         Assert.Equal("30", oXs.RunOneOne("select je from XsVipSub_u where mode = 'UP'", "t"))
         ' An old SLE4442 card moves onto the new card IC2.
         GetS.WIni(sCards, "IC1", "type", "SLE4442")
-        GetS.WIni(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "StandIn.Ini"), "ICCard", "NewCard", "IC2")
+        GetS.WIni(sStandIn, "ICCard", "NewCard", "IC2")
         oSet.Old4442_Update()
         Assert.Equal("X M1 30", GetS.RIni(sCards, "IC1", "up", "") & " " & GetS.RIni(sCards, "IC2", "type", "") & " " & GetS.RIni(sCards, "IC2", "syje", ""))
         Assert.Equal("2", oXs.RunOneOne("select count(*) from XsVipSub_u where mode = 'UP'", "t"))
     End Sub
 
     ''' <summary>Answers the modal dialogs the job opens next, one action each, in order.</summary>
-    Private Shared Sub Answer(ParamArray aDo() As Action(Of Form))
+    Private Sub Answer(ParamArray aDo() As Action(Of Form))
         Dim n As Integer = 0, oLast As Form = Nothing
-        Dim t As New Timer With {.Interval = 30}
-        AddHandler t.Tick, Sub()
+        AddHandler oTimer.Tick, Sub()
                                Dim f As Form = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(x) x.Visible)
                                If f Is Nothing OrElse f Is oLast Then Return
                                oLast = f
                                aDo(n)(f)
                                n += 1
-                               If n = aDo.Length Then t.Stop()
+                               If n = aDo.Length Then oTimer.Stop()
                            End Sub
-        t.Start()
+        oTimer.Start()
     End Sub
 
     Private Shared Sub Key(ByVal f As Form, ByVal c As Char)
