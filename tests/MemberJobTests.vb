@@ -55,7 +55,7 @@ Public Class MemberJobTests
     End Sub
 
     <Fact>
-    Public Sub F20_VipCheckout_ServerTakesTheBalanceOnce_AfterThePassword()
+    Public Sub F20_PayingCardSettlesTheSale_ServerTakesTheBalanceOnlyWithThePassword()
         oSrv.RunSqlIud("insert into yw_lists(pid, id, type) values('G', 'S', '支付.储值'); update card set kl = '7'")
         Sell("00000001")
         oSet.GetPassword = Function(s) "8"
@@ -141,14 +141,18 @@ Public Class MemberJobTests
     End Sub
 
     <Fact>
-    Public Sub J1_ICCardSale_MemberPriceOnLinesAlreadySold()
+    Public Sub J1_ICCardSale_MemberPrice_DiscountFromItsTier()
         oSet.Acc.RunSqlIud("update sc0 set hyj = 3 where spno = '00000001'")
-        Sell("00000001")
+        GetS.WIni(sCards, "IC1", "gm", "CHD")
+        GetS.WIni(sCards, "IC1", "zk", "5:9")
         Dim oShown As ICCard_APP.ICProperty = Nothing
         AddHandler oSet.XsUse.E_Show_ICCardInfo, Sub(o) oShown = o
         oSet.ICCard_Sale()
         Assert.Equal("Bob", oShown.vipInfo.vipMc)
-        Assert.Equal(3D, CDec(oSet.XsItems(0).Xs.xsje.value))
+        Sell("00000001")
+        Sell("00000002")
+        ' 3 is below the tier of 5; with 9 sold the second line gets 9折.
+        Assert.Equal({3D, 5.4D}, oSet.XsItems.Select(Function(o) CDec(o.Xs.xsje.value)).ToArray())
     End Sub
 
     <Fact>
