@@ -5,6 +5,7 @@ Imports System.Runtime.Serialization.Formatters.Binary
 Imports System.Text
 Imports System.Text.RegularExpressions
 Imports Mono.Data.Sqlite
+Imports Newtonsoft.Json.Linq
 Imports MicrocodeShared.MicrocodeStrIoClass
 
 Namespace GetWcfDataSet
@@ -150,7 +151,8 @@ Namespace GetWcfDataSet
         ''' <summary>
         ''' A member lookup, or by sMode one of the server's commands whose request text comes in s1:
         ''' KarGo (activate), vouchers_get, VOU_PAY, VOU_PAY_PL (records in s5), AD_CANC_USE, AD_CANC_USE_PL
-        ''' (pid:id list in s5).
+        ''' (pid:id list in s5); 折扣控制 and 3PAY.SEEK_OD_HAVE (key=value lists in s4 and s5) answer an
+        ''' r_class (RClass).
         ''' </summary>
         Public Function GetSeekZVip(ByVal sMode As String, ByVal s1 As String, ByVal s2 As String, ByVal s3 As String, ByVal s4 As String, ByVal s5 As String) As Byte()
             Try
@@ -161,6 +163,8 @@ Namespace GetWcfDataSet
                     Case "VOU_PAY_PL" : Return Text(VouPay(s1.Split(","c), s5.Split(","c).Select(Function(s) s.Split(":"c)(0)).ToArray))
                     Case "AD_CANC_USE" : Return Text(VouCanc({s1.Split(","c)(4)}))
                     Case "AD_CANC_USE_PL" : Return Text(VouCanc(s5.Split(","c).Select(Function(s) s.Substring(s.IndexOf(":"c) + 1)).ToArray))
+                    Case "折扣控制" : Return ZkKz(Fields(s4))
+                    Case "3PAY.SEEK_OD_HAVE" : Return RClass("OK", "", If(Query("select 1 from pay_od where ny=@p0 and od=@p1", "T", Fields(s5)("xsny"), Fields(s5)("od")).Rows.Count > 0, "Have", "No_Have"))
                 End Select
                 Return MemberReply(s4, s5)
             Catch ex As Exception
@@ -191,6 +195,14 @@ Namespace GetWcfDataSet
             ds.Tables.Add(dLists)
             ds.Tables.Add(Query("select * from vip_lw_lists where pid=@p0", "VIP_LW_LISTS", sPid))
             ds.Tables.Add(Query("select * from vip_xz_lists where pid=@p0", "VIP_XZ_LISTS", sPid))
+            Const sTc As String = "(select valuemain from yw_lists where pid=@p0)"
+            ds.Tables.Add(Query("select * from vip_spgroupmx where parentid in " & sTc, "SPGROUPMX", sPid))
+            ds.Tables.Add(Query("select * from vip_spgroupmx2 where pid in (select id from vip_spgroupmx where parentid in " & sTc & ")", "SPGROUPMX2", sPid))
+            If Query("select 1 from vip_jf_use where pid=@p0", "T", sPid).Rows.Count > 0 Then
+                For Each sJf As String In {"vip_jf_use", "vip_jf_lw", "vip_jf_fb"}
+                    ds.Tables.Add(Query("select * from " & sJf & " where pid=@p0", sJf.ToUpper, sPid))
+                Next
+            End If
             Return Pack(ds)
         End Function
 
@@ -269,10 +281,12 @@ Namespace GetWcfDataSet
         ''' <summary>
         ''' Redeems the rows of the packed table (vipid, spno, usesl, usejf) under request id sCheck: the
         ''' points come off each member's card and the items off stock (spno ________ is no item).
-        ''' "OK", or why nothing was redeemed.
+        ''' "OK", or why nothing was redeemed. sCheck "JFDH_DJ:id" redeems the head office's document
+        ''' id instead (JfdhDj).
         ''' </summary>
         Public Function VipSubJfDh(ByVal sSc As String, ByVal sSkj As String, ByVal sSky As String, ByVal sNy As String, ByVal sCheck As String, ByVal o6 As Object, ByVal bData As Byte()) As String
             Try
+                If GetS.CVT(sCheck).StartsWith("JFDH_DJ:") Then Return JfdhDj(sSc, sSkj, sSky, sNy, sCheck.Substring(8))
                 If bData Is Nothing Then Return "没有兑换数据:" & sCheck
                 If Query("select 1 from vip_jfdh_log where onlyid=@p0", "T", sCheck).Rows.Count > 0 Then Return "此兑换已经提交过:" & sCheck
                 Dim dTab As DataTable = UnZipDataTable(bData)
@@ -293,19 +307,50 @@ Namespace GetWcfDataSet
         End Function
 
         ''' <summary>
+        ''' Redeems document sId of vip_jfdh_dj once: its points come off the member's card. The reply
+        ''' is a JSON object: r_code OK with the slip in print_string, or r_code NO with why in r_msg.
+        ''' </summary>
+        Private Function JfdhDj(ByVal sSc As String, ByVal sSkj As String, ByVal sSky As String, ByVal sNy As String, ByVal sId As String) As String
+            Dim dDj As DataTable = Query("select d.*, c.mc as vipmc from vip_jfdh_dj d left join card c on c.id=d.vipid where d.id=@p0", "T", sId)
+            Dim sMsg As String = "没有找到兑换单据:" & sId
+            If dDj.Rows.Count > 0 Then
+                Dim oDj As DataRow = dDj.Rows(0)
+                sMsg = "此兑换单据已经兑换过:" & sId
+                If GetS.CVT(oDj("zt")) <> "Y" Then
+                    Using oTr As SqliteTransaction = oConn.BeginTransaction
+                        sMsg = "会员积分不足或没有此会员:" & GetS.CVT(oDj("vipid"))
+                        If Exec("update card set jf=jf-@p0 where id=@p1 and jf>=@p0", oDj("jf"), oDj("vipid")) > 0 Then
+                            Exec("update vip_jfdh_dj set zt='Y' where id=@p0", sId)
+                            Exec("insert into vip_jfdh_log values(@p0,@p1,@p2,@p3,@p4,@p5,@p6,@p7,@p8)", "JFDH_DJ:" & sId, sSc, sSkj, sSky, sNy, oDj("vipid"), oDj("spno"), oDj("sl"), oDj("jf"))
+                            oTr.Commit()
+                            Dim sSlip As String = "积分兑换单:" & sId & vbCrLf & "会员:" & GetS.CVT(oDj("vipid")) & " " & GetS.CVT(oDj("vipmc")) & vbCrLf &
+                                "兑换:" & GetS.CVT(oDj("spno")) & " " & GetS.CVT(oDj("mc")) & " x " & GetS.CVT(oDj("sl")) & vbCrLf &
+                                "扣减积分:" & GetS.CVT(oDj("jf")) & vbCrLf & "剩余积分:" & GetS.CVT(FindCard(GetS.CVT(oDj("vipid")))("jf")) & vbCrLf &
+                                "门店:" & sSc & " 收款机:" & sSkj & " 收款员:" & sSky & " 日结日期:" & sNy & vbCrLf
+                            Return New JObject From {{"r_code", "OK"}, {"r_msg", ""}, {"print_string", sSlip}}.ToString
+                        End If
+                    End Using
+                End If
+            End If
+            Return New JObject From {{"r_code", "NO"}, {"r_msg", sMsg}}.ToString
+        End Function
+
+        ''' <summary>
         ''' Posts a member checkout (sOnlyId the sale's id, once only: HV): per row, mode XS with a 积分 list
         ''' adds je1 points, JZ takes je off the money, LY takes one use off, "?" only asks. The reply
         ''' is a table named OK with each card's money (J), points (F) and uses (C) before (QH Q) and after
-        ''' (H), or named ERR when a balance would go below zero (nothing is posted then).
+        ''' (H), or named ERR when a balance would go below zero (nothing is posted then). A ticket's row
+        ''' (tag O, vipid the ticket) uses the ticket up once (vip_pq_lists zt N); NO when it is not valid.
         ''' </summary>
         Public Function VipJzSub(ByVal sSc As String, ByVal sSkj As String, ByVal sSky As String, ByVal sNy As String, ByVal sLsh As String, ByVal sOnlyId As String, ByVal bMode As Byte(), ByVal bData As Byte()) As Byte()
             Try
                 If Query("select 1 from vip_jz_sub where onlyid=@p0", "T", sOnlyId).Rows.Count > 0 Then Return Text("HV")
                 Dim dTab As DataTable = UnZipDataTable(bData)
                 Dim dBefore As New Dictionary(Of String, DataRow)
+                Dim sTickets As List(Of String) = dTab.Rows.Cast(Of DataRow).Where(Function(r) GetS.CVT(r("tag")) = "O").Select(Function(r) GetS.CVT(r("vipid"))).ToList
                 For Each oRow As DataRow In dTab.Rows
                     Dim sVip As String = GetS.CVT(oRow("vipid"))
-                    If dBefore.ContainsKey(sVip) Then Continue For
+                    If dBefore.ContainsKey(sVip) OrElse sTickets.Contains(sVip) Then Continue For
                     Dim oCard As DataRow = FindCard(sVip)
                     If oCard Is Nothing Then Return Text("NO")
                     dBefore(sVip) = oCard
@@ -314,6 +359,7 @@ Namespace GetWcfDataSet
                 For Each sCol As String In {"mode", "je", "id", "QH"}
                     dReply.Columns.Add(sCol, GetType(String))
                 Next
+                Dim sUsed As New HashSet(Of String)
                 Using oTr As SqliteTransaction = oConn.BeginTransaction
                     For Each oRow As DataRow In dTab.Rows
                         Dim sGroup As String = GetS.CVT(oRow("viptype")).Split("."c)(0)
@@ -324,7 +370,12 @@ Namespace GetWcfDataSet
                             Case "JZ" : If sGroup = "积分" Then sSet = "jf=jf+" & nJe1.ToString(Globalization.CultureInfo.InvariantCulture) Else sSet = "syje=syje-" & nJe.ToString(Globalization.CultureInfo.InvariantCulture)
                             Case "LY" : sSet = "sycs=sycs-1"
                         End Select
-                        If sSet <> "" Then Exec("update card set " & sSet & " where id=@p0", GetS.CVT(oRow("vipid")))
+                        Dim sVip As String = GetS.CVT(oRow("vipid"))
+                        If sTickets.Contains(sVip) Then
+                            If sUsed.Add(sVip) AndAlso Exec("update vip_pq_lists set zt='N' where id=@p0 and zt='Y'", sVip) = 0 Then Return Text("NO")
+                        ElseIf sSet <> "" Then
+                            Exec("update card set " & sSet & " where id=@p0", sVip)
+                        End If
                         Exec("insert into vip_jz_sub values(@p0,@p1,@p2,@p3,@p4,@p5,@p6,@p7,@p8,@p9,@p10,@p11,@p12,@p13)", sOnlyId, sSc, sSkj, sSky, sNy, sLsh,
                              oRow("mode"), oRow("tag"), oRow("pid"), oRow("ywlistid"), oRow("vipid"), oRow("viptype"), nJe, nJe1)
                     Next
@@ -390,6 +441,32 @@ Namespace GetWcfDataSet
                 Exec("update vou_list set zt='Y', sc='', skj='' where id=@p0 and zt='L'", sId)
             Next
             Return "OK"
+        End Function
+
+        ''' <summary>"k=v,k=v" as a lookup; a key that is not there reads "".</summary>
+        Private Shared Function Fields(ByVal s As String) As Dictionary(Of String, String)
+            Dim d As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+            For Each sPair As String In GetS.CVT(s).Split(","c)
+                If sPair.Contains("=") Then d(sPair.Substring(0, sPair.IndexOf("="c))) = sPair.Substring(sPair.IndexOf("="c) + 1)
+            Next
+            For Each sKey As String In {"sc", "zk_mode", "xsny", "od"}
+                If Not d.ContainsKey(sKey) Then d(sKey) = ""
+            Next
+            Return d
+        End Function
+
+        ''' <summary>An r_class reply as the server sends one: BinaryFormatter bytes, not compressed.</summary>
+        Private Shared Function RClass(ByVal sCode As String, ByVal sMsg As String, ByVal sV As String) As Byte()
+            Using ms As New MemoryStream
+                Call New BinaryFormatter().Serialize(ms, New smartOneLight.r_class With {.r_code = sCode, .r_msg = sMsg, .r_v = sV})
+                Return ms.ToArray
+            End Using
+        End Function
+
+        ''' <summary>Whether the store (sc) may give a controlled discount of mode zk_mode: a zk_kz row for it or for every store.</summary>
+        Private Function ZkKz(ByVal dReq As Dictionary(Of String, String)) As Byte()
+            If Query("select 1 from zk_kz where (sc=@p0 or sc='') and zk_mode=@p1", "T", dReq("sc"), dReq("zk_mode")).Rows.Count > 0 Then Return RClass("OK", "", "")
+            Return RClass("NO", "门店【" & dReq("sc") & "】没有【" & dReq("zk_mode") & "】的折扣权限", "")
         End Function
 
         ''' <summary>Request fields: 0 store, 1 till, 2 cashier, 3 card code, 4 business date, 5 date, 6 time …</summary>
