@@ -1,0 +1,114 @@
+Imports System.IO
+Imports System.Reflection
+Imports System.Security.Cryptography
+Imports System.Windows.Forms
+Imports IxdeTro
+Imports MicrocodeShared.MicrocodeStrIoClass
+Imports Xunit
+
+''' <summary>
+''' Answers the dialogs a payment opens, one answer each, as the cashier and the scanner do:
+''' a code typed plus Enter (scan dialogs), a digit key (frm_Select3Pay); messages are closed
+''' and their text kept in Notes.
+''' </summary>
+Friend Class Cashier
+    Implements IDisposable
+    Private WithEvents oTimer As New Timer With {.Interval = 20}
+    Private ReadOnly oAnswers As Queue(Of String)
+    Private ReadOnly oSeen As New HashSet(Of Form)
+    Public ReadOnly Notes As New List(Of String)
+
+    Sub New(ParamArray sAnswers() As String)
+        oAnswers = New Queue(Of String)(sAnswers)
+        oTimer.Start()
+    End Sub
+
+    Private Sub Tick(sender As Object, e As EventArgs) Handles oTimer.Tick
+        For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
+            If Not f.Visible OrElse oSeen.Contains(f) OrElse TypeOf f Is PayStandIn.frm_Busy Then Continue For
+            oSeen.Add(f)
+            If TypeOf f Is PayStandIn.frm_Note Then
+                Notes.Add(f.Controls.OfType(Of Label).First.Text)
+                f.Close()
+            ElseIf TypeOf f Is frm_Select3Pay Then
+                Key(f, f, New KeyEventArgs(Keys.D0 + CInt(oAnswers.Dequeue())))
+            Else
+                Dim t As TextBox = If(TypeOf f Is frm_Get_3Pay_Id, CType(f, frm_Get_3Pay_Id).text_DId, f.Controls.OfType(Of TextBox).First)
+                t.Text = oAnswers.Dequeue()
+                If TypeOf f Is frm_Get_3Pay_Id Then Key(f, t, New KeyEventArgs(Keys.Enter)) Else f.DialogResult = DialogResult.OK
+            End If
+        Next
+    End Sub
+
+    Private Shared Sub Key(f As Form, c As Control, k As KeyEventArgs)
+        GetType(Control).GetMethod("OnKeyDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, {k})
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        oTimer.Dispose()
+    End Sub
+End Class
+
+''' <summary>Payments (F) and the cancel/refund jobs (G), through the example's till and the gateway stand-ins.</summary>
+Public Class PayJobTests
+    Private ReadOnly sWork As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
+    Private ReadOnly oSet As XsSetInfo
+    Private ReadOnly sIni As String
+    Private ReadOnly oFix As New List(Of String)
+
+    Sub New()
+        Directory.CreateDirectory(sWork)
+        oSet = Example.Program.MakeTill(sWork)
+        sIni = Path.Combine(sWork, "parasetup.Ini")
+        oSet.XsUse.Para.WcfParaSetupFile = sIni
+        AddHandler oSet.ShowVipFormFix, Sub(sTitle, sShow, sMode, bClose) oFix.Add(sShow)
+    End Sub
+
+    ''' <summary>Store 0001's WeChat merchant, with its settings encrypted as the engine reads them.</summary>
+    Private Sub WeiXinMerchant()
+        GetS.WIni(sIni, "WeiXinPay", "WeiXinPay_1_md", "0001")
+        GetS.WIni(sIni, "WeiXinPay", "WeiXinPay_AppId_1", Enc("wxapp", "Belsatra_WeiXinPay_P"))
+        GetS.WIni(sIni, "WeiXinPay", "WeiXinPay_Key_1", Enc("key", "Belsatra_WeiXinPay_K"))
+        GetS.WIni(sIni, "WeiXinPay", "WeiXinPay_MchId_1", Enc("1900", "Belsatra_WeiXinPay_Mch_id"))
+    End Sub
+
+    Private Shared Function Enc(s As String, sKey As String) As String
+        Dim k = Text.Encoding.UTF8.GetBytes(sKey), b = Text.Encoding.UTF8.GetBytes(s)
+        Using a = Aes.Create(), h = SHA256.Create(), m = MD5.Create()
+            a.Key = h.ComputeHash(k) : a.IV = m.ComputeHash(k)
+            Return Convert.ToBase64String(a.CreateEncryptor().TransformFinalBlock(b, 0, b.Length))
+        End Using
+    End Function
+
+    Private Shared Function Code(sHead As String, nLen As Integer) As String
+        Return sHead & PayStandIn.PayLedger.Digits(nLen - sHead.Length)
+    End Function
+
+    Private Sub Sell(sCode As String, Optional nQty As Decimal = 1)
+        oSet.XsUse.Xssl = nQty
+        oSet.XsUse.Text = sCode
+        oSet.AddSp()
+    End Sub
+
+    Private Function Xsfk(sField As String, sWhere As String) As String
+        oSet.AccXs.SetMode(IAccSqliteInterFace.E_SetMode.XsNy)
+        Return oSet.AccXs.RunOneOne("select " & sField & " from xsfk where " & sWhere, "xsfk")
+    End Function
+
+    <Fact>
+    Public Sub F4F5_ScannedWeChatCode_PaysTheBalance_BooksTradeNo_ChecksOut()
+        WeiXinMerchant()
+        Sell("00000001", 2)
+        Dim sCode As String = Code("13", 18)
+        Using New Cashier(sCode)
+            oSet.JzFs("3PAY", "")
+        End Using
+        Dim o As PayStandIn.PayOrder = Nothing
+        Assert.Null(New PayStandIn.PayLedger("weixin").Seek(Xsfk("out_trade_no", "fkid = 'WXPAY'"), o))
+        Assert.Equal(sCode, o.Code)
+        Assert.Equal(7D, o.Je)
+        Assert.Equal(o.Td, Xsfk("trade_no", "fkfs = '微信支付'"))
+        Assert.Equal(7.0, Val(Xsfk("fkje", "fkid = 'WXPAY'")))
+        Assert.Equal("1", oSet.AccXs.RunOneOne("select count(*) from xs, xsfk where xs.lsh = xsfk.lsh", "xs"))
+    End Sub
+End Class
