@@ -84,6 +84,12 @@ Public Class PayJobTests
         Return sHead & PayStandIn.PayLedger.Digits(nLen - sHead.Length)
     End Function
 
+    Private Shared Function Order(sGateway As String, sNo As String) As PayStandIn.PayOrder
+        Dim o As PayStandIn.PayOrder = Nothing
+        Assert.Null(New PayStandIn.PayLedger(sGateway).Seek(sNo, o))
+        Return o
+    End Function
+
     Private Sub Sell(sCode As String, Optional nQty As Decimal = 1)
         oSet.XsUse.Xssl = nQty
         oSet.XsUse.Text = sCode
@@ -103,12 +109,43 @@ Public Class PayJobTests
         Using New Cashier(sCode)
             oSet.JzFs("3PAY", "")
         End Using
-        Dim o As PayStandIn.PayOrder = Nothing
-        Assert.Null(New PayStandIn.PayLedger("weixin").Seek(Xsfk("out_trade_no", "fkid = 'WXPAY'"), o))
+        Dim o As PayStandIn.PayOrder = Order("weixin", Xsfk("out_trade_no", "fkid = 'WXPAY'"))
         Assert.Equal(sCode, o.Code)
         Assert.Equal(7D, o.Je)
         Assert.Equal(o.Td, Xsfk("trade_no", "fkfs = '微信支付'"))
         Assert.Equal(7.0, Val(Xsfk("fkje", "fkid = 'WXPAY'")))
         Assert.Equal("1", oSet.AccXs.RunOneOne("select count(*) from xs, xsfk where xs.lsh = xsfk.lsh", "xs"))
+    End Sub
+
+    ''' <summary>A WeChat order of nJe paid earlier at the gateway; its order number.</summary>
+    Private Shared Function PaidWeiXin(nJe As Decimal) As String
+        Dim o As New WeiXinPayClass.WeiXin_Order_Pay
+        o.orderInfo.total_fee = CInt(nJe * 100)
+        o.Make_out_trade_no(Code("T", 20))
+        Assert.Equal("OK", o.PostWeiXin_Pay(Code("14", 18)))
+        Return o.orderInfo.out_trade_no
+    End Function
+
+    <Fact>
+    Public Sub G1_ReturnSale_3PayRefundsTheChosenWeChatOrder_AboveWhatWasPaidIsRefused()
+        WeiXinMerchant()
+        Dim sOd As String = PaidWeiXin(5)
+        Sell("00000001")
+        oSet.SpTh()
+        Using New Cashier("2", sOd)
+            oSet.JzFs("3PAY", "")
+        End Using
+        Assert.Equal(3.5D, Order("weixin", sOd).Refunded)
+        Assert.Equal(-3.5, Val(Xsfk("fkje", "fkid = 'WXPAY' and out_trade_no = '" & sOd & "'")))
+
+        oSet.ClearMe()
+        Sell("00000002")
+        oSet.SpTh()
+        Using c As New Cashier("2", sOd)
+            oSet.JzFs("3PAY", "")
+            Assert.Contains("超过可退金额", c.Notes.Single)
+        End Using
+        Assert.Empty(oSet.XsFkItems)
+        Assert.Equal(3.5D, Order("weixin", sOd).Refunded)
     End Sub
 End Class
