@@ -148,4 +148,42 @@ Public Class PayJobTests
         Assert.Empty(oSet.XsFkItems)
         Assert.Equal(3.5D, Order("weixin", sOd).Refunded)
     End Sub
+
+    <Fact>
+    Public Sub F4_CodePrefixPicksTheProvider_FromDefaultsOrIniRanges_NonNumericScanIsReported()
+        Dim oWant As New Dictionary(Of String, String) From {{"62355", "CMBPAY"}, {"63", "YLPAY"}, {"13", "WXPAY"},
+            {"28", "ALIPAY"}, {"87", "WANJIKA"}, {"91", "QQPAY"}, {"51", "EPAY"}, {"42", "JDPAY"}, {"70", ""}}
+        For Each p In oWant
+            Assert.Equal(p.Value, oSet.check_More_Pay_Type(Code(p.Key, 18)))
+        Next
+        GetS.WIni(sIni, "WEIXINPAY", "bz_ok", "70-71")
+        GetS.WIni(sIni, "QQPAY", "bz_substring_first", "3")
+        Assert.Equal("WXPAY", oSet.check_More_Pay_Type(Code("70", 18)))
+        Assert.Equal("QQPAY", oSet.check_More_Pay_Type("1095" & PayStandIn.PayLedger.Digits(14)))
+        GetS.WIni(sIni, "新版银联支付", "启用全部银联支付", "Y")
+        Assert.Equal("YLPAY_ALL", oSet.check_All_Yl())
+
+        Sell("00000001")
+        Using New Cashier("12A")
+            oSet.JzFs("3PAY", "")
+        End Using
+        Assert.Equal("ERR:扫描的支付码不正确!!!->[12A]", oFix.Single)
+        Assert.Empty(oSet.XsFkItems)
+    End Sub
+
+    <Fact>
+    Public Sub F1F2_CashGivesChange_CustomTendersTakeTheirName_UnknownTenderIsRefused()
+        oSet.XsUse.Para.User1.Value = "Shop card"
+        Sell("00000002")
+        oSet.XsUse.Text = "2"
+        oSet.JzFs("USER1", "")
+        oSet.JzFs("NOPAY", "")
+        Assert.Equal("使用的支付方式没有设置", oFix.Single)
+        oSet.XsUse.Text = "10"
+        oSet.JzFs("XJJZ", "")
+        oSet.JzOk()
+        Assert.Equal(2.0, Val(Xsfk("fkje", "fkfs = 'Shop card'")))
+        Assert.Equal(6.0, Val(Xsfk("zqje", "fkid = 'XJJZ'")))
+        Assert.Equal(10.0, Val(Xsfk("fkje", "fkid = 'XJJZ'")))
+    End Sub
 End Class
