@@ -186,4 +186,22 @@ Public Class PayJobTests
         Assert.Equal(6.0, Val(Xsfk("zqje", "fkid = 'XJJZ'")))
         Assert.Equal(10.0, Val(Xsfk("fkje", "fkid = 'XJJZ'")))
     End Sub
+
+    <Fact>
+    Public Sub F6F7_AlipayAndQQCodes_PayThroughTheirOwnGateways()
+        For Each s In {"alipay_1_md=0001", "alipay_partner_1=" & Enc("2088", "Belsatra_AliPay_P"), "alipay_Key_1=" & Enc("k", "Belsatra_AliPay_K"),
+                       "QQPay_1_md=0001", "QQPay_AppId_1=qq", "QQPay_Key_1=" & Enc("k", "Belsatra_WeiXinPay_K"), "QQPay_MchId_1=" & Enc("1300", "Belsatra_WeiXinPay_Mch_id")}
+            GetS.WIni(sIni, If(s.StartsWith("QQ"), "QQPay", "alipay"), s.Split("="c)(0), s.Substring(s.IndexOf("="c) + 1))
+        Next
+        For Each p In {({Code("28", 16), "ALIPAY", "alipay"}), ({Code("91", 18), "QQPAY", "qqpay"})}
+            oSet.ClearMe()
+            Sell("00000002")
+            Using New Cashier(p(0))
+                oSet.JzFs("3PAY", "")
+            End Using
+            Dim o As PayStandIn.PayOrder = Order(p(2), oSet.XsFkItems.Single.Xsfk.out_trade_no.value)
+            Assert.Equal({p(0), "6", p(1)}, {o.Code, o.Je.ToString("0"), oSet.XsFkItems.Single.Xsfk.fkid.value})
+            Assert.Equal(o.Od, Xsfk("out_trade_no", "fkid = '" & p(1) & "'"))
+        Next
+    End Sub
 End Class
