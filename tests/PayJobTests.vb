@@ -204,4 +204,21 @@ Public Class PayJobTests
             Assert.Equal(o.Od, Xsfk("out_trade_no", "fkid = '" & p(1) & "'"))
         Next
     End Sub
+
+    <Fact>
+    Public Sub G2_Canc3Pay_RevokesTheWeChatOrder_LogsAndPrintsIt_OnlyOnce()
+        WeiXinMerchant()
+        Dim sOd As String = PaidWeiXin(4)
+        Using New Cashier("2", sOd)
+            oSet.Canc_3Pay()
+        End Using
+        Assert.True(Order("weixin", sOd).Revoked)
+        oSet.AccXs.SetMode(IAccSqliteInterFace.E_SetMode.Local_M)
+        Assert.Equal("WXPAY|OK:" & sOd, oSet.AccXs.RunOneOne("select canc_ms from xs_canc", "xs_canc"))
+        Assert.Contains("已撤销->OK:" & sOd, File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "EscOut", "Receipt.txt")))
+        Using New Cashier("2", sOd)
+            oSet.Canc_3Pay()
+        End Using
+        Assert.Equal("订单已经撤销!不允许多次撤销!!", oFix.Single)
+    End Sub
 End Class
