@@ -8,8 +8,8 @@ Imports Xunit
 
 ''' <summary>
 ''' Answers the dialogs a payment opens, one answer each, as the cashier and the scanner do:
-''' a code typed plus Enter (scan dialogs), a digit key (frm_Select3Pay); messages are closed
-''' and their text kept in Notes.
+''' a code typed plus Enter (scan dialogs), a digit key (frm_Select3Pay); messages (and message
+''' boxes, so that none blocks a run) are closed and their text kept in Notes.
 ''' </summary>
 Friend Class Cashier
     Implements IDisposable
@@ -27,8 +27,8 @@ Friend Class Cashier
         For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
             If Not f.Visible OrElse oSeen.Contains(f) OrElse TypeOf f Is PayStandIn.frm_Busy Then Continue For
             oSeen.Add(f)
-            If TypeOf f Is PayStandIn.frm_Note Then
-                Notes.Add(f.Controls.OfType(Of Label).First.Text)
+            If TypeOf f Is PayStandIn.frm_Note OrElse f.GetType.Name = "MessageBoxForm" Then
+                Notes.Add(If(f.Controls.OfType(Of Label).FirstOrDefault()?.Text, f.Text))
                 f.Close()
             ElseIf TypeOf f Is frm_Select3Pay Then
                 Key(f, f, New KeyEventArgs(Keys.D0 + CInt(oAnswers.Dequeue())))
@@ -220,5 +220,28 @@ Public Class PayJobTests
             oSet.Canc_3Pay()
         End Using
         Assert.Equal("订单已经撤销!不允许多次撤销!!", oFix.Single)
+    End Sub
+
+    <Fact>
+    Public Sub G3G4_PaidButUnrecordedWeChatOrder_SettlesTheSale_UnlessUsedHereOrAtHeadOffice_OrOfAnotherAmount()
+        WeiXinMerchant()
+        oSet.XsUse.Para.WcfSetupFile = Path.Combine(sWork, "WcfSetup.Ini")
+        Dim sOd As String = PaidWeiXin(3.5D), sOd2 As String = PaidWeiXin(3.5D)
+        Xsfk("count(*)", "1") ' the sales database is made first by its own DbFactory, as on a till in use
+        For Each sTry In {sOd, sOd, sOd2, PaidWeiXin(2)}
+            If sTry = sOd2 Then
+                Using c As New Mono.Data.Sqlite.SqliteConnection("Data Source=" & Path.Combine(sWork, "AccWcfData.db3"))
+                    c.Open()
+                    Call New Mono.Data.Sqlite.SqliteCommand("insert into xsfk values ('" & oSet.XsUse.Ny & "', '" & sOd2 & "')", c).ExecuteNonQuery()
+                End Using
+            End If
+            oSet.ClearMe()
+            Sell("00000001")
+            Using New Cashier("2", sTry)
+                oSet.check_3Pay_Cods_Have()
+            End Using
+        Next
+        Assert.Equal(sOd, Xsfk("out_trade_no", "fkid = 'WXPAY' and fkje = 3.5"))
+        Assert.Equal({"输入的OD码,在[本地数据库]已经被使用!", "输入的OD码,在[公司服务器]已经被使用!", "支付的金额不一致"}, oFix)
     End Sub
 End Class

@@ -49,3 +49,5 @@ CREATE TABLE IF NOT EXISTS vou_tj (pid TEXT NOT NULL, mode TEXT NOT NULL DEFAULT
 -- Kargo cards to activate: zt N waiting, Y active; ms: the slip printed on activation ({id} = the card).
 CREATE TABLE IF NOT EXISTS kargo (id TEXT PRIMARY KEY, zt TEXT NOT NULL DEFAULT 'N', ms TEXT NOT NULL DEFAULT '',
   sc TEXT NOT NULL DEFAULT '', ny TEXT NOT NULL DEFAULT '', ctime TEXT NOT NULL DEFAULT '');
+-- Payment lines the tills have sent (ny business date, out_trade_no the gateway's order number), asked by 3PAY.SEEK_OD_HAVE.
+CREATE TABLE IF NOT EXISTS xsfk (ny TEXT NOT NULL DEFAULT '', out_trade_no TEXT NOT NULL DEFAULT '');

@@ -161,11 +161,22 @@ Namespace GetWcfDataSet
                     Case "VOU_PAY_PL" : Return Text(VouPay(s1.Split(","c), s5.Split(","c).Select(Function(s) s.Split(":"c)(0)).ToArray))
                     Case "AD_CANC_USE" : Return Text(VouCanc({s1.Split(","c)(4)}))
                     Case "AD_CANC_USE_PL" : Return Text(VouCanc(s5.Split(","c).Select(Function(s) s.Substring(s.IndexOf(":"c) + 1)).ToArray))
+                    Case "3PAY.SEEK_OD_HAVE" : Return OdHave(Regex.Match(s5, "xsny=([^,]*)").Groups(1).Value, Regex.Match(s5, ",od=(.*)$").Groups(1).Value)
                 End Select
                 Return MemberReply(s4, s5)
             Catch ex As Exception
                 Return Nothing
             End Try
+        End Function
+
+        ''' <summary>Whether a payment order number of the business day sNy is on a payment the tills have sent
+        ''' (xsfk): an r_class, not packed, with r_v Have or No_Have.</summary>
+        Private Function OdHave(ByVal sNy As String, ByVal sOd As String) As Byte()
+            Dim n As Integer = Query("select 1 from xsfk where ny=@p0 and out_trade_no=@p1", "xsfk", sNy, sOd).Rows.Count
+            Using ms As New MemoryStream
+                Call New BinaryFormatter().Serialize(ms, New smartOneLight.r_class With {.r_code = "OK", .r_v = If(n > 0, "Have", "No_Have")})
+                Return ms.ToArray
+            End Using
         End Function
 
         ''' <summary>A ticket (vip_pq_lists) with its group: NO unknown, QN not valid.</summary>
