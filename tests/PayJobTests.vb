@@ -244,4 +244,20 @@ Public Class PayJobTests
         Assert.Equal(sOd, Xsfk("out_trade_no", "fkid = 'WXPAY' and fkje = 3.5"))
         Assert.Equal({"输入的OD码,在[本地数据库]已经被使用!", "输入的OD码,在[公司服务器]已经被使用!", "支付的金额不一致"}, oFix)
     End Sub
+
+    <Fact>
+    Public Sub F3_UmsTerminal_ChargesWhatTheLineBooks_AfterCash_ChecksOut()
+        oSet.XsUse.Para.Xyk_Interface.Value = "银联商务"
+        Sell("00000002")
+        oSet.XsUse.Text = "2"
+        oSet.JzFs("XJJZ", "")
+        Dim sCard As String = Code("6222", 16)
+        Using New Cashier(sCard)
+            oSet.JzFs("XYK", "")
+        End Using
+        Dim o As PayStandIn.PayOrder = Order("China_UMS", Xsfk("out_trade_no", "fkid = 'XYK'"))
+        Assert.Equal(sCard, o.Code)
+        Assert.Equal(4.0, Val(Xsfk("fkje", "fkfs = '银联商务'")))
+        Assert.Equal(4D, o.Je)
+    End Sub
 End Class
