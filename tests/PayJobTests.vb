@@ -260,4 +260,32 @@ Public Class PayJobTests
         Assert.Equal(4.0, Val(Xsfk("fkje", "fkfs = '银联商务'")))
         Assert.Equal(4D, o.Je)
     End Sub
+
+    ''' <summary>Writes "section|key=value" settings.</summary>
+    Private Sub Settings(ParamArray sLines() As String)
+        For Each s In sLines
+            GetS.WIni(sIni, s.Split("|"c)(0), s.Split("|"c)(1).Split("="c)(0), s.Substring(s.IndexOf("="c) + 1))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub F8F9F10F11_WanJiKaCmbTonLinkAndNewUnionPay_PayTheirCodesThroughTheirOwnLedgers()
+        Settings("WanJiKA|WanJiKA_1_md=0001", "WanJiKA|WanJiKA_AppId_1=" & Enc("wj", "Belsatra_WeiXinPay_P"), "WanJiKA|WanJiKA_Key_1=" & Enc("k", "Belsatra_WeiXinPay_K"),
+                 "cmbPay|cmb_md_1=0001", "cmbPay|cmb_mid_1=" & Enc("m", "CMB_AES_KEY_PLACEHOLDER"), "cmbPay|cmb_aid_1=" & Enc("a", "CMB_AES_KEY_PLACEHOLDER"), "cmbPay|cmb_PrivateKeyPem_1=" & Enc("p", "CMB_AES_KEY_PLACEHOLDER"),
+                 "WeiXinPay|使用通联支付接口=Y", "通联支付|不使用通联支付的门店=都使用", "通联支付|TLpay_md_1=0001", "通联支付|TLpay_cusid_1=55", "通联支付|TLpay_AppId_1=00",
+                 "通联支付|TLpay_Key_1=" & Enc("k", "TONLINK_AES_KEY_PLACEHOLDER"), "新版银联支付|YLPay_md_1=0001", "新版银联支付|YLPay_mchid_1=898", "新版银联支付|YLPay_Pos_0001=T01",
+                 "新版银联支付|YLPay_AppId_1=" & Enc("a", "YLPAY_AES_KEY_PLACEHOLDER"), "新版银联支付|YLPay_AppKey_1=" & Enc("k", "YLPAY_AES_KEY_PLACEHOLDER"))
+        For Each p In {({Code("87", 18), "WANJIKA", "WanJiKA_Class"}), ({Code("62355", 19), "CMBPAY", "CMB_Pay"}), ({Code("13", 18), "WXPAY", "TonLinkPay"}),
+                       ({Code("28", 18), "YLPAY_ALL", "YLPay"})}
+            If p(1) = "YLPAY_ALL" Then Settings("新版银联支付|启用全部银联支付=Y")
+            oSet.ClearMe()
+            Sell("00000002")
+            Using New Cashier(p(0))
+                oSet.JzFs("3PAY", "")
+            End Using
+            Dim o As PayStandIn.PayOrder = Order(p(2), Xsfk("out_trade_no", "fkid = '" & p(1) & "'"))
+            Assert.Equal({p(0), "6"}, {o.Code, o.Je.ToString("0")})
+        Next
+        Assert.Empty(oFix)
+    End Sub
 End Class
