@@ -288,4 +288,27 @@ Public Class PayJobTests
         Next
         Assert.Empty(oFix)
     End Sub
+
+    <Fact>
+    Public Sub F14F15_FacePayCharges_ThenTheShandongDeviceRefundsThatOrderOnAReturn()
+        With oSet.XsUse.Para
+            .FacePay_use.Value = "Y" : .FacePay_Com.Value = "COM3" : .Facepay_BaudRate.Value = "9600" : .Facepay_timeout.Value = "60"
+        End With
+        Dim sFace As String = Code("F", 12)
+        Sell("00000002")
+        Using New Cashier(sFace)
+            oSet.JzFs("YL_FACE", "")
+        End Using
+        Dim sOd As String = Xsfk("out_trade_no", "fkid = 'YL_FACE'")
+        Assert.Equal({sFace, "6"}, {Order("YL_Face_Pay", sOd).Code, Order("YL_Face_Pay", sOd).Je.ToString("0")})
+
+        oSet.ClearMe()
+        Sell("00000001")
+        oSet.SpTh()
+        Using New Cashier(sOd)
+            oSet.JzFs("SD_YL_PAY", "")
+        End Using
+        Assert.Equal(3.5D, Order("YL_Face_Pay", sOd).Refunded)
+        Assert.Equal(-3.5, Val(Xsfk("fkje", "fkid = 'YLPAY'")))
+    End Sub
 End Class
