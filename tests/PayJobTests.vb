@@ -115,6 +115,8 @@ Public Class PayJobTests
         Assert.Equal(o.Td, Xsfk("trade_no", "fkfs = '微信支付'"))
         Assert.Equal(7.0, Val(Xsfk("fkje", "fkid = 'WXPAY'")))
         Assert.Equal("1", oSet.AccXs.RunOneOne("select count(*) from xs, xsfk where xs.lsh = xsfk.lsh", "xs"))
+        oSet.JzFs("XJJZ", "")
+        Assert.Equal("使用【第三方支付】不能与其他支付一起使用!!", oFix.Single)
     End Sub
 
     ''' <summary>A WeChat order of nJe paid earlier at the gateway; its order number.</summary>
@@ -310,5 +312,20 @@ Public Class PayJobTests
         End Using
         Assert.Equal(3.5D, Order("YL_Face_Pay", sOd).Refunded)
         Assert.Equal(-3.5, Val(Xsfk("fkje", "fkid = 'YLPAY'")))
+    End Sub
+    <Fact>
+    Public Sub F22_DeleteTheChosenPaymentLine_ThenAll_ThenLeaveCheckoutMode()
+        Sell("00000002")
+        oSet.XsUse.Text = "2"
+        oSet.JzFs("USER1", "")
+        oSet.XsUse.Text = "1"
+        oSet.JzFs("ZPJZ", "")
+        oSet.NowXsfk = oSet.XsFkItems(0)
+        oSet.DeleteXsfk("")
+        Assert.Equal("ZPJZ", oSet.XsFkItems.Single.Xsfk.fkid.value)
+        oSet.DeleteAllXsfk("")
+        Assert.Equal(XsSetInfo.UiMode.JzMode, oSet.XsMode)
+        oSet.DeleteXsfk("")
+        Assert.Equal(XsSetInfo.UiMode.SaleMode, oSet.XsMode)
     End Sub
 End Class
