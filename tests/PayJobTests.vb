@@ -328,4 +328,17 @@ Public Class PayJobTests
         oSet.DeleteXsfk("")
         Assert.Equal(XsSetInfo.UiMode.SaleMode, oSet.XsMode)
     End Sub
+    <Fact>
+    Public Sub F12F13_WeChatThroughWft_AndAnEpayCodeThroughMiYa()
+        Settings("WeiXinPay|使用威富通支付接口=Y", "威富通|不使用威富通的门店=都使用", "威富通|Mch_id_Sc_0001=755", "EPAY|第三方接口类型=MIYA")
+        For Each p In {({Code("13", 18), "WFT_Class", "WXPAY"}), ({Code("51", 18), "MiYa_Pay", "MIYA"})}
+            oSet.ClearMe()
+            Sell("00000002")
+            Using New Cashier(p(0))
+                oSet.JzFs("3PAY", "")
+            End Using
+            Dim o As PayStandIn.PayOrder = Order(p(1), oSet.XsFkItems.Single.Xsfk.out_trade_no.value)
+            Assert.Equal({p(0), "6", p(2)}, {o.Code, o.Je.ToString("0"), oSet.XsFkItems.Single.Xsfk.fkid.value})
+        Next
+    End Sub
 End Class
