@@ -30,6 +30,9 @@ Friend Class Cashier
             If TypeOf f Is PayStandIn.frm_Note OrElse f.GetType.Name = "MessageBoxForm" Then
                 Notes.Add(If(f.Controls.OfType(Of Label).FirstOrDefault()?.Text, f.Text))
                 f.Close()
+            ElseIf TypeOf f Is frm_Get_VOU_Id Then
+                CType(f, frm_Get_VOU_Id).text_DId.Text = oAnswers.Dequeue()
+                CType(f, frm_Get_VOU_Id).OK_Button.PerformClick()
             ElseIf TypeOf f Is frm_Select3Pay Then
                 Key(f, f, New KeyEventArgs(Keys.D0 + CInt(oAnswers.Dequeue())))
             Else
@@ -340,5 +343,31 @@ Public Class PayJobTests
             Dim o As PayStandIn.PayOrder = Order(p(1), oSet.XsFkItems.Single.Xsfk.out_trade_no.value)
             Assert.Equal({p(0), "6", p(2)}, {o.Code, o.Je.ToString("0"), oSet.XsFkItems.Single.Xsfk.fkid.value})
         Next
+    End Sub
+    ''' <summary>Runs sSql on the head office's database (the stand-in's, in the work folder).</summary>
+    Private Function Server(sSql As String) As String
+        oSet.XsUse.Para.WcfSetupFile = Path.Combine(sWork, "WcfSetup.Ini")
+        Call New GetWcfDataSet.AccWcfData(oSet.XsUse.Para.WcfSetupFile).Dispose()
+        Using c As New Mono.Data.Sqlite.SqliteConnection("Data Source=" & Path.Combine(sWork, "AccWcfData.db3"))
+            c.Open()
+            Return CStr(New Mono.Data.Sqlite.SqliteCommand(sSql, c).ExecuteScalar())
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub F16F17F19_ScannedRedPacketPaysPart_ClearingGivesItBack_CheckoutMarksItUsed()
+        Server("insert into vou (id, vou_mode, je) values ('A1', '红包', 2); insert into vou_list (pid, id) values ('A1', 'V1')")
+        For i = 1 To 3
+            oSet.ClearMe()
+            Sell("00000002")
+            Using New Cashier("A1:V1")
+                oSet.VOU_Get()
+            End Using
+            If i = 1 Then Assert.Equal({"V:A1:V1", "L"}, {oSet.XsFkItems.Single.Xsfk.fkid.value, Server("select zt from vou_list")})
+            If i = 1 Then oSet.ClearMe() : Assert.Equal("Y", Server("select zt from vou_list"))
+            If i = 2 Then oSet.JzFs("XJJZ", "") : oSet.JzOk()
+        Next
+        Assert.Equal({"此活动券已经使用:A1:V1"}, oFix)
+        Assert.Equal(2.0, Val(Xsfk("fkje", "fkid = 'V:A1:V1'")))
     End Sub
 End Class

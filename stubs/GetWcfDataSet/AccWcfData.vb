@@ -149,8 +149,8 @@ Namespace GetWcfDataSet
 
         ''' <summary>
         ''' A member lookup, or by sMode one of the server's commands whose request text comes in s1:
-        ''' KarGo (activate), vouchers_get, VOU_PAY, VOU_PAY_PL (records in s5), AD_CANC_USE, AD_CANC_USE_PL
-        ''' (pid:id list in s5).
+        ''' KarGo (activate), vouchers_get, VOU_PAY, VOU_PAY_PL (records "pid:id:…" in s5), AD_CANC_USE, AD_CANC_USE_PL
+        ''' (pid:id list in s5), 3PAY.SEEK_OD_HAVE (xsny=…,od=… in s5). Vouchers are scanned and sent as "pid:id".
         ''' </summary>
         Public Function GetSeekZVip(ByVal sMode As String, ByVal s1 As String, ByVal s2 As String, ByVal s3 As String, ByVal s4 As String, ByVal s5 As String) As Byte()
             Try
@@ -158,9 +158,9 @@ Namespace GetWcfDataSet
                     Case "KarGo" : Return Text(KarGo(s1.Split(","c)))
                     Case "vouchers_get" : Return VouGet(s1.Split(","c))
                     Case "VOU_PAY" : Return Text(VouPay(s1.Split(","c), {s1.Split(","c)(4)}))
-                    Case "VOU_PAY_PL" : Return Text(VouPay(s1.Split(","c), s5.Split(","c).Select(Function(s) s.Split(":"c)(0)).ToArray))
-                    Case "AD_CANC_USE" : Return Text(VouCanc({s1.Split(","c)(4)}))
-                    Case "AD_CANC_USE_PL" : Return Text(VouCanc(s5.Split(","c).Select(Function(s) s.Substring(s.IndexOf(":"c) + 1)).ToArray))
+                    Case "VOU_PAY_PL" : Return Text(VouPay(s1.Split(","c), s5.Split(","c).Select(Function(s) s.Split(":"c)(1)).ToArray))
+                    Case "AD_CANC_USE" : Return Text(VouCanc({IdOf(s1.Split(","c)(4))}))
+                    Case "AD_CANC_USE_PL" : Return Text(VouCanc(s5.Split(","c).Select(AddressOf IdOf).ToArray, False))
                     Case "3PAY.SEEK_OD_HAVE" : Return OdHave(Regex.Match(s5, "xsny=([^,]*)").Groups(1).Value, Regex.Match(s5, ",od=(.*)$").Groups(1).Value)
                 End Select
                 Return MemberReply(s4, s5)
@@ -362,13 +362,18 @@ Namespace GetWcfDataSet
 
 #Region "vouchers and activation"
         ''' <summary>Request fields: 0 command, 1 store, 2 till, 3 cashier, 4 voucher/card, 5 business date … (10 sale total).</summary>
+        ''' <summary>The voucher's id in a code "pid:id" (the activity, then the voucher).</summary>
+        Private Shared Function IdOf(ByVal sCode As String) As String
+            Return sCode.Substring(sCode.IndexOf(":"c) + 1)
+        End Function
+
         Private Function VouGet(ByVal sReq() As String) As Byte()
-            Dim dList As DataTable = Query("select pid, id, p_id, fans_id, spno, new_price, order_sl, xs_info, zt, sc, skj from vou_list where id=@p0", "vou_list", sReq(4))
+            Dim dList As DataTable = Query("select pid, id, p_id, fans_id, spno, new_price, order_sl, xs_info, zt, sc, skj from vou_list where id=@p0", "vou_list", IdOf(sReq(4)))
             If dList.Rows.Count = 0 Then Return Text("没有找到此活动券:" & sReq(4))
             Dim oRow As DataRow = dList.Rows(0)
             If GetS.CVT(oRow("zt")) = "U" Then Return Text("此活动券已经使用:" & sReq(4))
             If GetS.CVT(oRow("zt")) = "L" AndAlso (GetS.CVT(oRow("sc")) <> sReq(1) OrElse GetS.CVT(oRow("skj")) <> sReq(2)) Then Return Text("此活动券正在其他收款机使用:" & sReq(4))
-            Exec("update vou_list set zt='L', sc=@p0, skj=@p1 where id=@p2", sReq(1), sReq(2), sReq(4))
+            Exec("update vou_list set zt='L', sc=@p0, skj=@p1 where id=@p2", sReq(1), sReq(2), IdOf(sReq(4)))
             For Each sCol As String In {"zt", "sc", "skj"}
                 dList.Columns.Remove(sCol)
             Next
@@ -392,10 +397,11 @@ Namespace GetWcfDataSet
             Return "OK:" & sIds.Length.ToString
         End Function
 
-        ''' <summary>Gives vouchers taken by a sale back: "OK", or why not.</summary>
-        Private Function VouCanc(ByVal sIds() As String) As String
+        ''' <summary>Gives vouchers taken by a sale back: "OK", or why not. The batch (bUsedIsErr False, sent
+        ''' whenever a till clears its sale, a checked-out one too) leaves used ones as they are.</summary>
+        Private Function VouCanc(ByVal sIds() As String, Optional ByVal bUsedIsErr As Boolean = True) As String
             For Each sId As String In sIds
-                If Query("select 1 from vou_list where id=@p0 and zt='U'", "T", sId).Rows.Count > 0 Then Return "活动券已经使用,不能撤销:" & sId
+                If bUsedIsErr AndAlso Query("select 1 from vou_list where id=@p0 and zt='U'", "T", sId).Rows.Count > 0 Then Return "活动券已经使用,不能撤销:" & sId
             Next
             For Each sId As String In sIds
                 Exec("update vou_list set zt='Y', sc='', skj='' where id=@p0 and zt='L'", sId)
