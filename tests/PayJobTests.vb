@@ -370,4 +370,16 @@ Public Class PayJobTests
         Assert.Equal({"此活动券已经使用:A1:V1"}, oFix)
         Assert.Equal(2.0, Val(Xsfk("fkje", "fkid = 'V:A1:V1'")))
     End Sub
+    <Fact>
+    Public Sub F18_FlashSaleVoucher_SellsItsItemAtTheSpecialPrice_AndPaysIt()
+        Server("insert into vou (id, vou_mode) values ('F1', '抢购'); insert into vou_list (pid, id, spno, new_price, order_sl) values ('F1', 'V2', '00000002', 4, 1)")
+        Using New Cashier("F1:V2")
+            oSet.VOU_Get()
+        End Using
+        Assert.Equal(4D, oSet.XsItems.Single.Xs.xsje.value)
+        oSet.JzFs("XJJZ", "")
+        oSet.JzOk()
+        Assert.Equal("U", Server("select zt from vou_list"))
+        Assert.Equal(4.0, Val(Xsfk("fkje", "fkid = 'V:F1:V2'")))
+    End Sub
 End Class
