@@ -75,6 +75,11 @@ Public Class PayJobTests
         GetS.WIni(sIni, "WeiXinPay", "WeiXinPay_MchId_1", Enc("1900", "Belsatra_WeiXinPay_Mch_id"))
     End Sub
 
+    Private Sub AliAndQQMerchants()
+        Settings("alipay|alipay_1_md=0001", "alipay|alipay_partner_1=" & Enc("2088", "Belsatra_AliPay_P"), "alipay|alipay_Key_1=" & Enc("k", "Belsatra_AliPay_K"),
+                 "QQPay|QQPay_1_md=0001", "QQPay|QQPay_AppId_1=qq", "QQPay|QQPay_Key_1=" & Enc("k", "Belsatra_WeiXinPay_K"), "QQPay|QQPay_MchId_1=" & Enc("1300", "Belsatra_WeiXinPay_Mch_id"))
+    End Sub
+
     Private Shared Function Enc(s As String, sKey As String) As String
         Dim k = Text.Encoding.UTF8.GetBytes(sKey), b = Text.Encoding.UTF8.GetBytes(s)
         Using a = Aes.Create(), h = SHA256.Create(), m = MD5.Create()
@@ -194,10 +199,7 @@ Public Class PayJobTests
 
     <Fact>
     Public Sub F6F7_AlipayAndQQCodes_PayThroughTheirOwnGateways()
-        For Each s In {"alipay_1_md=0001", "alipay_partner_1=" & Enc("2088", "Belsatra_AliPay_P"), "alipay_Key_1=" & Enc("k", "Belsatra_AliPay_K"),
-                       "QQPay_1_md=0001", "QQPay_AppId_1=qq", "QQPay_Key_1=" & Enc("k", "Belsatra_WeiXinPay_K"), "QQPay_MchId_1=" & Enc("1300", "Belsatra_WeiXinPay_Mch_id")}
-            GetS.WIni(sIni, If(s.StartsWith("QQ"), "QQPay", "alipay"), s.Split("="c)(0), s.Substring(s.IndexOf("="c) + 1))
-        Next
+        AliAndQQMerchants()
         For Each p In {({Code("28", 16), "ALIPAY", "alipay"}), ({Code("91", 18), "QQPAY", "qqpay"})}
             oSet.ClearMe()
             Sell("00000002")
@@ -381,5 +383,24 @@ Public Class PayJobTests
         oSet.JzOk()
         Assert.Equal("U", Server("select zt from vou_list"))
         Assert.Equal(4.0, Val(Xsfk("fkje", "fkid = 'V:F1:V2'")))
+    End Sub
+    <Fact>
+    Public Sub G1_ReturnSale_RefundsAnAlipayAndAQQOrder()
+        AliAndQQMerchants()
+        Dim sAli As String = Code("T", 20), sQQ As New QQPayClass.QQ_Order_Pay
+        AliPayClass.Tools.MakeOrder(Nothing, Code("26", 16), "", 5, sAli, "", "", "", "")
+        sQQ.orderInfo.total_fee = 500
+        sQQ.orderInfo.out_trade_no = Code("Q", 20)
+        Assert.Equal("OK", sQQ.PostQQ_Pay(Code("91", 18)))
+        For Each p In {({"1", sAli, "alipay", "ALIPAY"}), ({"3", sQQ.orderInfo.out_trade_no, "qqpay", "QQPAY"})}
+            oSet.ClearMe()
+            Sell("00000001")
+            oSet.SpTh()
+            Using New Cashier(p(0), p(1))
+                oSet.JzFs("3PAY", "")
+            End Using
+            Assert.Equal(3.5D, Order(p(2), p(1)).Refunded)
+            Assert.Equal(-3.5, Val(Xsfk("fkje", "fkid = '" & p(3) & "'")))
+        Next
     End Sub
 End Class
