@@ -376,6 +376,9 @@ Partial Class XsSetInfo
                         Case "YLPAY_ALL"
                             sId = "YLPAY_ALL"
                             sName = "银联支付NEW"
+                            P_NowJzMode = UCase(tmp_CodeType)
+                            xj = Hjje(HjMode.XS) - GetFkje()
+                            sText = xj.ToString
                             Err_msg = YL_PAY_ALL_GM(auth_code, xj, sText, tmp_ref_No, "")
                         Case "CMBPAY"
                             sId = "CMBPAY"

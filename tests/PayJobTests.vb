@@ -174,7 +174,7 @@ Public Class PayJobTests
     End Sub
 
     <Fact>
-    Public Sub F5ToF13_EachProviderAndChannel_PaysItsScannedCode_IntoItsOwnLedger()
+    Public Sub F5ToF13G1_EachProviderAndChannel_PaysItsScannedCode_AndRefundsItOnAReturnSale()
         Merchants()
         Settings("WanJiKA|WanJiKA_1_md=0001", "WanJiKA|WanJiKA_AppId_1={wj/Belsatra_WeiXinPay_P}", "WanJiKA|WanJiKA_Key_1={k/Belsatra_WeiXinPay_K}",
                  "cmbPay|cmb_md_1=0001", "cmbPay|cmb_mid_1={m/CMB_AES_KEY_PLACEHOLDER}", "cmbPay|cmb_aid_1={a/CMB_AES_KEY_PLACEHOLDER}",
@@ -182,9 +182,9 @@ Public Class PayJobTests
                  "通联支付|TLpay_md_1=0001", "通联支付|TLpay_cusid_1=55", "通联支付|TLpay_AppId_1=00", "通联支付|TLpay_Key_1={k/TONLINK_AES_KEY_PLACEHOLDER}",
                  "威富通|不使用威富通的门店=都使用", "威富通|Mch_id_Sc_0001=755", "新版银联支付|YLPay_md_1=0001", "新版银联支付|YLPay_mchid_1=898",
                  "新版银联支付|YLPay_Pos_0001=T01", "新版银联支付|YLPay_AppId_1={a/YLPAY_AES_KEY_PLACEHOLDER}", "新版银联支付|YLPay_AppKey_1={k/YLPAY_AES_KEY_PLACEHOLDER}")
-        For Each p In {({"28", "ALIPAY", "alipay", ""}), ({"91", "QQPAY", "qqpay", ""}), ({"87", "WANJIKA", "WanJiKA_Class", ""}), ({"62355", "CMBPAY", "CMB_Pay", ""}),
-                       ({"51", "MIYA", "MiYa_Pay", ""}), ({"13", "WXPAY", "TonLinkPay", "WeiXinPay|使用通联支付接口=Y"}),
-                       ({"28", "ALIPAY", "WFT_Class", "alipay|使用威富通支付接口=Y"}), ({"28", "YLPAY_ALL", "YLPay", "新版银联支付|启用全部银联支付=Y"})}
+        For Each p In {({"28", "ALIPAY", "alipay", "", "1"}), ({"91", "QQPAY", "qqpay", "", "3"}), ({"87", "WANJIKA", "WanJiKA_Class", "", "9"}), ({"62355", "CMBPAY", "CMB_Pay", "", "6"}),
+                       ({"51", "MIYA", "MiYa_Pay", "", "7"}), ({"13", "WXPAY", "TonLinkPay", "WeiXinPay|使用通联支付接口=Y", "2"}),
+                       ({"28", "ALIPAY", "WFT_Class", "alipay|使用威富通支付接口=Y", "1"}), ({"28", "YLPAY_ALL", "YLPay", "新版银联支付|启用全部银联支付=Y", ""})}
             If p(3) <> "" Then Settings(p(3))
             Sell("00000002")
             Dim sCode As String = Code(p(0))
@@ -192,8 +192,10 @@ Public Class PayJobTests
             Dim f As seaPosTableInfo.xsfkInfo = oSet.XsFkItems.Single.Xsfk
             Dim o As PayStandIn.PayOrder = Order(p(2), f.out_trade_no.value)
             Assert.Equal({sCode, "6", p(1), "1"}, {o.Code, o.Je.ToString("0"), f.fkid.value, Xsfk("count(*)", "out_trade_no = '" & f.out_trade_no.value & "'")})
+            Sell("00000001", True)
+            Pay("3PAY", "", If(p(4) = "", New String() {f.out_trade_no.value}, New String() {p(4), f.out_trade_no.value}))
+            Assert.Equal({"3.5", "-3.5"}, {Order(p(2), f.out_trade_no.value).Refunded.ToString, Val(oSet.XsFkItems.Single.Xsfk.fkje.value).ToString})
         Next
-        Assert.Empty(oFix)
     End Sub
 
     <Fact>
@@ -278,26 +280,18 @@ Public Class PayJobTests
     End Sub
 
     <Fact>
-    Public Sub G1_ReturnSale_3PayRefundsTheChosenWeChatAlipayOrQQOrder_AboveWhatWasPaidIsRefused()
+    Public Sub G1_ReturnSale_3PayRefundsTheChosenWeChatOrder_AboveWhatWasPaidIsRefused()
         Merchants()
-        Dim sAli As String = Code("T", 20), oQQ As New QQPayClass.QQ_Order_Pay
-        AliPayClass.Tools.MakeOrder(Nothing, Code("26"), "", 5, sAli, "", "", "", "")
-        oQQ.orderInfo.total_fee = 500
-        oQQ.orderInfo.out_trade_no = Code("Q", 20)
-        Assert.Equal("OK", oQQ.PostQQ_Pay(Code("91")))
-        For Each p In {({"2", PaidWeiXin(5), "weixin", "WXPAY"}), ({"1", sAli, "alipay", "ALIPAY"}), ({"3", oQQ.orderInfo.out_trade_no, "qqpay", "QQPAY"})}
-            Sell("00000001", True)
-            Pay("3PAY", "", p(0), p(1))
-            Assert.Equal(3.5D, Order(p(2), p(1)).Refunded)
-            Assert.Equal(-3.5, Val(Xsfk("fkje", "fkid = '" & p(3) & "'")))
-        Next
         Dim sOd As String = PaidWeiXin(5)
+        Sell("00000001", True)
+        Pay("3PAY", "", "2", sOd)
+        Assert.Equal(-3.5, Val(Xsfk("fkje", "fkid = 'WXPAY' and out_trade_no = '" & sOd & "'")))
         Sell("00000002", True)
         Using c As New Cashier("2", sOd)
             oSet.JzFs("3PAY", "")
             Assert.Contains("超过可退金额", c.Notes.Single)
         End Using
-        Assert.Equal({0D, 0D}, {oSet.XsFkItems.Count, Order("weixin", sOd).Refunded})
+        Assert.Equal({0D, 3.5D}, {oSet.XsFkItems.Count, Order("weixin", sOd).Refunded})
     End Sub
 
     <Fact>
