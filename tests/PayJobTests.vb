@@ -211,6 +211,24 @@ Public Class PayJobTests
     End Sub
 
     <Fact>
+    Public Sub F1F2_TenderRules_SubtotalFirst_AmountCap_CombinationLimits()
+        oSet.XsUse.Para.Xsxj.Value = "Y"
+        oSet.XsUse.Para.maxNumeric.Value = "100"
+        Settings("自定义结账组合限制|ZPJZ_可以组合的=USER", "自定义结账组合限制|XYK_不能组合的=XJ")
+        Sell("00000002")
+        Pay("XJJZ", "1")
+        Assert.Equal("结账前请先按【小计】", oSet.XsUse.DisplayText)
+        oSet.JZMore()
+        Pay("XJJZ", "120")
+        Assert.Equal("收款数据大于[100]", oSet.XsUse.DisplayText)
+        For Each sId In {"XJJZ", "ZPJZ", "XYK"}
+            Pay(sId, "1")
+        Next
+        Assert.Equal("XJJZ", oSet.XsFkItems.Single.Xsfk.fkid.value)
+        Assert.Equal(2, oFix.Where(Function(x) x = "支付方式不允许与其中现有方式之一一起使用.").Count)
+    End Sub
+
+    <Fact>
     Public Sub F3_UmsTerminal_ChargesWhatTheLineBooks_AfterCash_ChecksOut()
         oSet.XsUse.Para.Xyk_Interface.Value = "银联商务"
         Sell("00000002")
