@@ -313,17 +313,18 @@ Public Class PayJobTests
     End Sub
 
     <Fact>
-    Public Sub G2_Canc3Pay_RevokesTheWeChatOrder_LogsAndPrintsIt_OnlyOnce()
+    Public Sub G2_Canc3Pay_RevokesAWeChatOrAlipayOrder_LogsAndPrintsIt_OnlyOnce()
         Merchants()
-        Dim sOd As String = PaidWeiXin(4)
-        For i = 1 To 2
-            Using New Cashier("2", sOd)
+        Dim sOd As String = PaidWeiXin(4), sAli As String = Code("T", 20)
+        AliPayClass.Tools.MakeOrder(Nothing, Code("27"), "", 5, sAli, "", "", "", "")
+        For Each p In {({"2", sOd}), ({"1", sAli}), ({"2", sOd})}
+            Using New Cashier(p)
                 oSet.Canc_3Pay()
             End Using
         Next
-        Assert.True(Order("weixin", sOd).Revoked)
+        Assert.True(Order("weixin", sOd).Revoked And Order("alipay", sAli).Revoked)
         oSet.AccXs.SetMode(IAccSqliteInterFace.E_SetMode.Local_M)
-        Assert.Equal("WXPAY|OK:" & sOd, oSet.AccXs.RunOneOne("select group_concat(canc_ms) from xs_canc", "xs_canc"))
+        Assert.Equal("WXPAY|OK:" & sOd & ",ALIPAY|OK:" & sAli, oSet.AccXs.RunOneOne("select group_concat(canc_ms) from xs_canc", "xs_canc"))
         Assert.Contains("已撤销->OK:" & sOd, File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "EscOut", "Receipt.txt")))
         Assert.Equal("订单已经撤销!不允许多次撤销!!", oFix.Single)
     End Sub
