@@ -330,18 +330,20 @@ Public Class PayJobTests
     End Sub
 
     <Fact>
-    Public Sub G3G4_PaidButUnrecordedWeChatOrder_SettlesTheSale_UnlessUsedHereOrAtHeadOffice_OrOfAnotherAmount()
+    Public Sub G3G4_PaidButUnrecordedOrder_SettlesTheSale_UnlessUsedHereOrAtHeadOffice_OrOfAnotherAmount()
         Merchants()
-        Dim sOd As String = PaidWeiXin(3.5D), sOd2 As String = PaidWeiXin(3.5D)
+        Settings("alipay3|alipay3_md_1=0001", "alipay3|alipay3_Appid_1={a/<ALIPAY3_AES_KEY>}")
+        Dim sOd As String = PaidWeiXin(3.5D), sOd2 As String = PaidWeiXin(3.5D), sAli As String = Code("T", 20)
+        AliPayClass.Tools.MakeOrder(Nothing, Code("27"), "", 3.5D, sAli, "", "", "", "")
         Xsfk("count(*)", "1") ' the sales database is made first by its own DbFactory, as on a till in use
         Server("insert into xsfk values ('" & oSet.XsUse.Ny & "', '" & sOd2 & "')")
-        For Each sTry In {sOd, sOd, sOd2, PaidWeiXin(2)}
+        For Each p In {({"2", sOd}), ({"2", sOd}), ({"2", sOd2}), ({"2", PaidWeiXin(2)}), ({"1", sAli})}
             Sell("00000001")
-            Using New Cashier("2", sTry)
+            Using New Cashier(p)
                 oSet.check_3Pay_Cods_Have()
             End Using
         Next
-        Assert.Equal(sOd, Xsfk("out_trade_no", "fkid = 'WXPAY' and fkje = 3.5"))
+        Assert.Equal({sOd, sAli}, {Xsfk("out_trade_no", "fkid = 'WXPAY' and fkje = 3.5"), Xsfk("out_trade_no", "fkid = 'ALIPAY' and fkje = 3.5")})
         Assert.Equal({"输入的OD码,在[本地数据库]已经被使用!", "输入的OD码,在[公司服务器]已经被使用!", "支付的金额不一致"}, oFix)
     End Sub
 End Class
