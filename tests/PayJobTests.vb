@@ -181,8 +181,10 @@ Public Class PayJobTests
                  "cmbPay|cmb_PrivateKeyPem_1={p/CMB_AES_KEY_PLACEHOLDER}", "EPAY|第三方接口类型=MIYA", "通联支付|不使用通联支付的门店=都使用",
                  "通联支付|TLpay_md_1=0001", "通联支付|TLpay_cusid_1=55", "通联支付|TLpay_AppId_1=00", "通联支付|TLpay_Key_1={k/TONLINK_AES_KEY_PLACEHOLDER}",
                  "威富通|不使用威富通的门店=都使用", "威富通|Mch_id_Sc_0001=755", "新版银联支付|YLPay_md_1=0001", "新版银联支付|YLPay_mchid_1=898",
-                 "新版银联支付|YLPay_Pos_0001=T01", "新版银联支付|YLPay_AppId_1={a/YLPAY_AES_KEY_PLACEHOLDER}", "新版银联支付|YLPay_AppKey_1={k/YLPAY_AES_KEY_PLACEHOLDER}")
-        For Each p In {({"28", "ALIPAY", "alipay", "", "1"}), ({"91", "QQPAY", "qqpay", "", "3"}), ({"87", "WANJIKA", "WanJiKA_Class", "", "9"}), ({"62355", "CMBPAY", "CMB_Pay", "", "6"}),
+                 "新版银联支付|YLPay_Pos_0001=T01", "新版银联支付|YLPay_AppId_1={a/YLPAY_AES_KEY_PLACEHOLDER}", "新版银联支付|YLPay_AppKey_1={k/YLPAY_AES_KEY_PLACEHOLDER}",
+                 "alipay3|alipay3_md_1=0001", "alipay3|alipay3_Appid_1={a/<ALIPAY3_AES_KEY>}", "alipay3|alipay3_Sellerid_1={s/<ALIPAY3_AES_KEY>}",
+                 "alipay3|alipay3_PrivateKeyPem_1={p/<ALIPAY3_AES_KEY>}", "alipay|alipay_SID_1={s/Belsatra_AliPay_SID}")
+        For Each p In {({"28", "ALIPAY", "alipay", "", "1"}), ({"29", "ALIPAY", "alipay", "alipay|Ver=3.0", "1"}), ({"25", "ALIPAY", "alipay", "alipay|Ver=2.0", "1"}), ({"91", "QQPAY", "qqpay", "", "3"}), ({"87", "WANJIKA", "WanJiKA_Class", "", "9"}), ({"62355", "CMBPAY", "CMB_Pay", "", "6"}),
                        ({"51", "MIYA", "MiYa_Pay", "", "7"}), ({"13", "WXPAY", "TonLinkPay", "WeiXinPay|使用通联支付接口=Y", "2"}),
                        ({"28", "ALIPAY", "WFT_Class", "alipay|使用威富通支付接口=Y", "1"}), ({"28", "YLPAY_ALL", "YLPay", "新版银联支付|启用全部银联支付=Y", ""})}
             If p(3) <> "" Then Settings(p(3))
