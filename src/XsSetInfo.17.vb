@@ -681,9 +681,11 @@ Partial Class XsSetInfo
         If UCase(sId) = "XYK" Then
             Dim chinaums_status As String = ""
             ' For XYK, only this interface value charges a card terminal here, via Chain_UMS_PAY
-            ' with the balance. On failure, the err_msg of tmp_ref_No is shown and the call leaves.
+            ' with the balance, which the line books. On failure, the err_msg of tmp_ref_No is shown
+            ' and the call leaves.
             Select Case UCase(XsUse.Para.Xyk_Interface.Value)
                 Case "银联商务"
+                    sText = (xj - fkje).ToString
                     chinaums_status = Chain_UMS_PAY(xj - fkje, tmp_ref_No)
                     If chinaums_status <> "OK" Then
                         XsUse.DisplayText = "【5】支付失败!!->" + tmp_ref_No.err_msg

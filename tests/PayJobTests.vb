@@ -33,6 +33,9 @@ Friend Class Cashier
             ElseIf TypeOf f Is frm_Get_VOU_Id Then
                 CType(f, frm_Get_VOU_Id).text_DId.Text = oAnswers.Dequeue()
                 CType(f, frm_Get_VOU_Id).OK_Button.PerformClick()
+            ElseIf TypeOf f Is China_UMS.frm_Select_C_T Then
+                Dim s As String = oAnswers.Dequeue()
+                f.Controls.OfType(Of Button).First(Function(b) CStr(b.Tag) = s).PerformClick()
             ElseIf TypeOf f Is frm_Select3Pay Then
                 Key(f, New KeyEventArgs(Keys.D0 + CInt(oAnswers.Dequeue())))
             Else
@@ -231,7 +234,7 @@ Public Class PayJobTests
     End Sub
 
     <Fact>
-    Public Sub F3_UmsTerminal_ChargesWhatTheLineBooks_AfterCash_ChecksOut()
+    Public Sub F3G1_UmsTerminal_ChargesOrRefundsWhatTheLineBooks_AfterCash_ChecksOut()
         oSet.XsUse.Para.Xyk_Interface.Value = "银联商务"
         Sell("00000002")
         Pay("XJJZ", "2")
@@ -239,6 +242,9 @@ Public Class PayJobTests
         Pay("XYK", "", sCard)
         Dim o As PayStandIn.PayOrder = Order("China_UMS", Xsfk("out_trade_no", "fkid = 'XYK'"))
         Assert.Equal({sCard, "4", "4"}, {o.Code, o.Je.ToString("0"), Val(Xsfk("fkje", "fkfs = '银联商务'")).ToString})
+        Sell("00000001", True)
+        Pay("XYK", "", "T", o.Od)
+        Assert.Equal({"3.5", "-3.5"}, {Order("China_UMS", o.Od).Refunded.ToString, Val(Xsfk("fkje", "fkid = 'XYK' and fkje < 0")).ToString})
     End Sub
 
     <Fact>
