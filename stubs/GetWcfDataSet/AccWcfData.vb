@@ -361,12 +361,12 @@ Namespace GetWcfDataSet
 #End Region
 
 #Region "vouchers and activation"
-        ''' <summary>Request fields: 0 command, 1 store, 2 till, 3 cashier, 4 voucher/card, 5 business date … (10 sale total).</summary>
         ''' <summary>The voucher's id in a code "pid:id" (the activity, then the voucher).</summary>
         Private Shared Function IdOf(ByVal sCode As String) As String
             Return sCode.Substring(sCode.IndexOf(":"c) + 1)
         End Function
 
+        ''' <summary>Request fields: 0 command, 1 store, 2 till, 3 cashier, 4 voucher/card, 5 business date … (10 sale total).</summary>
         Private Function VouGet(ByVal sReq() As String) As Byte()
             Dim dList As DataTable = Query("select pid, id, p_id, fans_id, spno, new_price, order_sl, xs_info, zt, sc, skj from vou_list where id=@p0", "vou_list", IdOf(sReq(4)))
             If dList.Rows.Count = 0 Then Return Text("没有找到此活动券:" & sReq(4))
