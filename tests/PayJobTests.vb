@@ -8,8 +8,9 @@ Imports Xunit
 
 ''' <summary>
 ''' Answers the dialogs a payment opens, one answer each, as the cashier and the scanner do:
-''' a code typed plus Enter (scan dialogs), a digit key (frm_Select3Pay); messages (and message
-''' boxes, so that none blocks a run) are closed and their text kept in Notes.
+''' a code typed plus Enter or OK (scan and order dialogs), a digit key (frm_Select3Pay), C or T (the
+''' UMS terminal's cancel/refund choice); messages (and message boxes, so that none blocks a run) are
+''' closed and their text kept in Notes.
 ''' </summary>
 Friend Class Cashier
     Implements IDisposable
