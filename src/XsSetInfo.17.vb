@@ -376,6 +376,9 @@ Partial Class XsSetInfo
                         Case "YLPAY_ALL"
                             sId = "YLPAY_ALL"
                             sName = "银联支付NEW"
+                            P_NowJzMode = UCase(tmp_CodeType)
+                            xj = Hjje(HjMode.XS) - GetFkje()
+                            sText = xj.ToString
                             Err_msg = YL_PAY_ALL_GM(auth_code, xj, sText, tmp_ref_No, "")
                         Case "CMBPAY"
                             sId = "CMBPAY"
@@ -678,10 +681,12 @@ Partial Class XsSetInfo
         If UCase(sId) = "XYK" Then
             Dim chinaums_status As String = ""
             ' For XYK, only this interface value charges a card terminal here, via Chain_UMS_PAY
-            ' with xj. On failure, the err_msg of tmp_ref_No is shown and the call leaves.
+            ' with the balance, which the line books. On failure, the err_msg of tmp_ref_No is shown
+            ' and the call leaves.
             Select Case UCase(XsUse.Para.Xyk_Interface.Value)
                 Case "银联商务"
-                    chinaums_status = Chain_UMS_PAY(xj, tmp_ref_No)
+                    sText = (xj - fkje).ToString
+                    chinaums_status = Chain_UMS_PAY(xj - fkje, tmp_ref_No)
                     If chinaums_status <> "OK" Then
                         XsUse.DisplayText = "【5】支付失败!!->" + tmp_ref_No.err_msg
                         If XsFkItems.Count <= 0 Then

@@ -76,5 +76,5 @@ CREATE TABLE IF NOT EXISTS kargo (id TEXT PRIMARY KEY, zt TEXT NOT NULL DEFAULT 
 -- Controlled discounts (GetSeekZVip 折扣控制): store sc ('' = every store) may give discounts of mode zk_mode (the sale
 -- state's name, e.g. DPBFBZK).
 CREATE TABLE IF NOT EXISTS zk_kz (sc TEXT NOT NULL DEFAULT '', zk_mode TEXT NOT NULL);
--- Third-party payments the head office holds (GetSeekZVip 3PAY.SEEK_OD_HAVE): business date ny, order code od.
-CREATE TABLE IF NOT EXISTS pay_od (ny TEXT NOT NULL, od TEXT NOT NULL, sc TEXT NOT NULL DEFAULT '', je NUMERIC NOT NULL DEFAULT 0);
+-- Payment lines the tills have sent (ny business date, out_trade_no the gateway's order number), asked by 3PAY.SEEK_OD_HAVE.
+CREATE TABLE IF NOT EXISTS xsfk (ny TEXT NOT NULL DEFAULT '', out_trade_no TEXT NOT NULL DEFAULT '');

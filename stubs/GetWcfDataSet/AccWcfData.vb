@@ -150,9 +150,9 @@ Namespace GetWcfDataSet
 
         ''' <summary>
         ''' A member lookup, or by sMode one of the server's commands whose request text comes in s1:
-        ''' KarGo (activate), vouchers_get, VOU_PAY, VOU_PAY_PL (records in s5), AD_CANC_USE, AD_CANC_USE_PL
-        ''' (pid:id list in s5); 折扣控制 and 3PAY.SEEK_OD_HAVE (key=value lists in s4 and s5) answer an
-        ''' r_class (RClass).
+        ''' KarGo (activate), vouchers_get, VOU_PAY, VOU_PAY_PL (records "pid:id:…" in s5), AD_CANC_USE, AD_CANC_USE_PL
+        ''' (pid:id list in s5); 折扣控制 (key=value list in s4) answers an r_class (RClass), 3PAY.SEEK_OD_HAVE
+        ''' (xsny=…,od=… in s5) too. Vouchers are scanned and sent as "pid:id".
         ''' </summary>
         Public Function GetSeekZVip(ByVal sMode As String, ByVal s1 As String, ByVal s2 As String, ByVal s3 As String, ByVal s4 As String, ByVal s5 As String) As Byte()
             Try
@@ -160,16 +160,26 @@ Namespace GetWcfDataSet
                     Case "KarGo" : Return Text(KarGo(s1.Split(","c)))
                     Case "vouchers_get" : Return VouGet(s1.Split(","c))
                     Case "VOU_PAY" : Return Text(VouPay(s1.Split(","c), {s1.Split(","c)(4)}))
-                    Case "VOU_PAY_PL" : Return Text(VouPay(s1.Split(","c), s5.Split(","c).Select(Function(s) s.Split(":"c)(0)).ToArray))
-                    Case "AD_CANC_USE" : Return Text(VouCanc({s1.Split(","c)(4)}))
-                    Case "AD_CANC_USE_PL" : Return Text(VouCanc(s5.Split(","c).Select(Function(s) s.Substring(s.IndexOf(":"c) + 1)).ToArray))
+                    Case "VOU_PAY_PL" : Return Text(VouPay(s1.Split(","c), s5.Split(","c).Select(Function(s) s.Split(":"c)(1)).ToArray))
+                    Case "AD_CANC_USE" : Return Text(VouCanc({IdOf(s1.Split(","c)(4))}))
+                    Case "AD_CANC_USE_PL" : Return Text(VouCanc(s5.Split(","c).Select(AddressOf IdOf).ToArray, False))
                     Case "折扣控制" : Return ZkKz(Fields(s4))
-                    Case "3PAY.SEEK_OD_HAVE" : Return RClass("OK", "", If(Query("select 1 from pay_od where ny=@p0 and od=@p1", "T", Fields(s5)("xsny"), Fields(s5)("od")).Rows.Count > 0, "Have", "No_Have"))
+                    Case "3PAY.SEEK_OD_HAVE" : Return OdHave(Regex.Match(s5, "xsny=([^,]*)").Groups(1).Value, Regex.Match(s5, ",od=(.*)$").Groups(1).Value)
                 End Select
                 Return MemberReply(s4, s5)
             Catch ex As Exception
                 Return Nothing
             End Try
+        End Function
+
+        ''' <summary>Whether a payment order number of the business day sNy is on a payment the tills have sent
+        ''' (xsfk): an r_class, not packed, with r_v Have or No_Have.</summary>
+        Private Function OdHave(ByVal sNy As String, ByVal sOd As String) As Byte()
+            Dim n As Integer = Query("select 1 from xsfk where ny=@p0 and out_trade_no=@p1", "xsfk", sNy, sOd).Rows.Count
+            Using ms As New MemoryStream
+                Call New BinaryFormatter().Serialize(ms, New smartOneLight.r_class With {.r_code = "OK", .r_v = If(n > 0, "Have", "No_Have")})
+                Return ms.ToArray
+            End Using
         End Function
 
         ''' <summary>A ticket (vip_pq_lists) with its group: NO unknown, QN not valid.</summary>
@@ -401,14 +411,19 @@ Namespace GetWcfDataSet
 #End Region
 
 #Region "vouchers and activation"
+        ''' <summary>The voucher's id in a code "pid:id" (the activity, then the voucher).</summary>
+        Private Shared Function IdOf(ByVal sCode As String) As String
+            Return sCode.Substring(sCode.IndexOf(":"c) + 1)
+        End Function
+
         ''' <summary>Request fields: 0 command, 1 store, 2 till, 3 cashier, 4 voucher/card, 5 business date … (10 sale total).</summary>
         Private Function VouGet(ByVal sReq() As String) As Byte()
-            Dim dList As DataTable = Query("select pid, id, p_id, fans_id, spno, new_price, order_sl, xs_info, zt, sc, skj from vou_list where id=@p0", "vou_list", sReq(4))
+            Dim dList As DataTable = Query("select pid, id, p_id, fans_id, spno, new_price, order_sl, xs_info, zt, sc, skj from vou_list where id=@p0", "vou_list", IdOf(sReq(4)))
             If dList.Rows.Count = 0 Then Return Text("没有找到此活动券:" & sReq(4))
             Dim oRow As DataRow = dList.Rows(0)
             If GetS.CVT(oRow("zt")) = "U" Then Return Text("此活动券已经使用:" & sReq(4))
             If GetS.CVT(oRow("zt")) = "L" AndAlso (GetS.CVT(oRow("sc")) <> sReq(1) OrElse GetS.CVT(oRow("skj")) <> sReq(2)) Then Return Text("此活动券正在其他收款机使用:" & sReq(4))
-            Exec("update vou_list set zt='L', sc=@p0, skj=@p1 where id=@p2", sReq(1), sReq(2), sReq(4))
+            Exec("update vou_list set zt='L', sc=@p0, skj=@p1 where id=@p2", sReq(1), sReq(2), IdOf(sReq(4)))
             For Each sCol As String In {"zt", "sc", "skj"}
                 dList.Columns.Remove(sCol)
             Next
@@ -432,10 +447,11 @@ Namespace GetWcfDataSet
             Return "OK:" & sIds.Length.ToString
         End Function
 
-        ''' <summary>Gives vouchers taken by a sale back: "OK", or why not.</summary>
-        Private Function VouCanc(ByVal sIds() As String) As String
+        ''' <summary>Gives vouchers taken by a sale back: "OK", or why not. The batch (bUsedIsErr False, sent
+        ''' whenever a till clears its sale, a checked-out one too) leaves used ones as they are.</summary>
+        Private Function VouCanc(ByVal sIds() As String, Optional ByVal bUsedIsErr As Boolean = True) As String
             For Each sId As String In sIds
-                If Query("select 1 from vou_list where id=@p0 and zt='U'", "T", sId).Rows.Count > 0 Then Return "活动券已经使用,不能撤销:" & sId
+                If bUsedIsErr AndAlso Query("select 1 from vou_list where id=@p0 and zt='U'", "T", sId).Rows.Count > 0 Then Return "活动券已经使用,不能撤销:" & sId
             Next
             For Each sId As String In sIds
                 Exec("update vou_list set zt='Y', sc='', skj='' where id=@p0 and zt='L'", sId)
