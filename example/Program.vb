@@ -53,6 +53,8 @@ Public Module Program
         Dim oAccXs As New DbFactory.DbFactory(sWork, "XsNy.db", Path.Combine(sData, "AccXs.sql"))
         oAccXs.LocalFile = Path.Combine(sWork, "XsNy.db")
         oAccXs.SharedFile = Path.Combine(sWork, "XsShared.db")
+        oAccXs.SetMode(IAccSqliteInterFace.E_SetMode.XsNy)
+        oAccXs.CheckTableExist("xs") ' the sales store is made from its own schema before the main database reads it
         oAcc.LocalFile = oAccXs.LocalFile
         If Not oAcc.CheckDbisExists() Then oAcc.RunSqlIud(File.ReadAllText(Path.Combine(sExe, "items.sql")))
 
