@@ -339,9 +339,11 @@ Partial Public Class XsSetInfo
 
     ''' <summary>
     ''' Items are renumbered in xh as four-digit, 1-based, zero-padded strings. Row 7 gives "0007",
-    ''' and Right keeps only the last four digits, so row 12345 gives "2345".
+    ''' and Right keeps only the last four digits, so row 12345 gives "2345". Each item's Index (its
+    ''' key, and its number in partner links) is first set to its place in XsItems, as on loading.
     ''' </summary>
     Private Sub SaveXsItemsToFile(ByVal sFile As String)
+        For Each oItem As XsItemInfo In XsItems : oItem.Index = XsItems.IndexOf(oItem) : Next
         Dim Row As Integer = 1
         For Each oXsItem As XsItemInfo In XsItems
             oXsItem.Xs.xh.value = Microsoft.VisualBasic.Right("0000" & Row.ToString, 4)

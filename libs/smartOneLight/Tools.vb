@@ -30,14 +30,14 @@ Namespace smartOneLight
         End Function
 
         ''' <summary>
-        ''' Whether sNo is in the comma list sList of store (or other) numbers. "ALL" or "ALL_" in the
+        ''' Whether sNo is in the list sList of store (or other) numbers, split by "," or "|". "ALL" or "ALL_" in the
         ''' list takes every number; "a-b" takes the numbers from a to b; numbers compare by value, so
         ''' "3" and "0003" are the same; other entries compare as text without regard to case. An
         ''' empty list takes none.
         ''' </summary>
         Public Function CheckScInList(ByVal sList As String, ByVal sNo As String) As Boolean
             Dim sCheck As String = GetS.CVT(sNo).Trim()
-            For Each sItem As String In GetS.CVT(sList).Split(","c)
+            For Each sItem As String In GetS.CVT(sList).Split(","c, "|"c)
                 sItem = sItem.Trim()
                 If sItem = "" Then Continue For
                 If String.Equals(sItem, "ALL", StringComparison.OrdinalIgnoreCase) OrElse String.Equals(sItem, "ALL_", StringComparison.OrdinalIgnoreCase) Then Return True

@@ -1,0 +1,333 @@
+Imports System.IO
+Imports Xunit
+
+''' <summary>
+''' Jobs of selling, discounts, totals, checkout, suspend/restore, serial seek and reports, run
+''' through the example's till over a fresh folder (Cola 00000001 at 3.5, Chips 00000002 at 6).
+''' </summary>
+Public Class SaleJobTests
+    Private ReadOnly sWork As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
+    Private ReadOnly oSet As XsSetInfo
+    Private ReadOnly oFix As New List(Of String)
+
+    Public Sub New()
+        Directory.CreateDirectory(sWork)
+        oSet = Example.Program.MakeTill(sWork)
+        oSet.XsUse.Para.WcfParaSetupFile = Path.Combine(sWork, "parasetup.Ini")
+        oSet.GetPassword = Function(s) "pw"
+        AddHandler oSet.ShowVipFormFix, Sub(a, b, c, d) oFix.Add(b)
+    End Sub
+
+    Private Function Sell(ByVal sCode As String, Optional ByVal nSl As Decimal = 1) As String
+        oSet.XsUse.Xssl = nSl
+        oSet.XsUse.Text = sCode
+        Return oSet.AddSp()
+    End Function
+
+    Private Sub Key(ByVal sText As String, ByVal oJob As Action)
+        oSet.XsUse.Text = sText
+        oJob()
+    End Sub
+
+    Private Function Lines() As String
+        Return String.Join(" ", oSet.XsItems.Select(Function(x) CDec(x.Xs.xssl.value).ToString("0.###") & "x" & CDec(x.Xs.xsje.value).ToString("0.##")))
+    End Function
+
+    Private Function Total() As Decimal
+        Return oSet.Hjje(XsSetInfo.HjMode.XS)
+    End Function
+
+    Private Sub SetSp(ByVal sSet As String)
+        oSet.Acc.RunSqlIud("update sc0 set " & sSet)
+    End Sub
+
+    ' A2, A3: closing the day stores the new date and restarts the serial number for the next load.
+    <Fact>
+    Public Sub CloseDay_NextLoadHasTheDateAndSerialOne()
+        Dim sNy As String = Format(Date.Now, "yyyy-MM-dd")
+        oSet.XsUse.JzOk(sNy)
+        Dim oUse As New XsUseInfo With {.Para = oSet.XsUse.Para}
+        oUse.LoadSale()
+        Assert.Equal(sNy, oUse.Ny)
+        Assert.Equal(1.0, Val(oUse.Lsh))
+    End Sub
+
+    ' A4
+    <Fact>
+    Public Sub ClearMe_EmptiesLinesPaymentsAndDiscounts()
+        Sell("00000001")
+        Key("1", AddressOf oSet.XJJEZK)
+        Key("1", Sub() oSet.JzFs("XJJZ", ""))
+        oSet.ClearMe()
+        Assert.Empty(oSet.XsItems)
+        Assert.Empty(oSet.XsFkItems)
+        Assert.Empty(oSet.XjZkItems)
+        Assert.Equal(0, CInt(oSet.XsMode))
+    End Sub
+
+    ' B1: by barcode and by item code; an unknown code or a banned item adds nothing.
+    <Fact>
+    Public Sub AddSp_SellsByBarcodeOrCode_RefusesUnknownAndBanned()
+        Assert.Equal("OK", Sell("6900000000001"))
+        Assert.Equal("OK", Sell("00000002", 2))
+        Assert.Equal("1x3.5 2x12", Lines())
+        Assert.Equal(15.5D, Total())
+        Assert.NotEqual("OK", Sell("99999999"))
+        SetSp("ifxs = 'N'")
+        Assert.NotEqual("OK", Sell("00000001"))
+        Assert.Equal(2, oSet.XsItems.Count)
+    End Sub
+
+    ' B1: the sale-price checks against cost.
+    <Fact>
+    Public Sub AddSp_PriceBelowCostIsRefusedWhenSet()
+        SetSp("jhj = 4 where spno = '00000001'")
+        Assert.Equal("OK", Sell("00000001"))
+        oSet.XsUse.Para.xyJhjSale.Value = "Y"
+        Assert.NotEqual("OK", Sell("00000001"))
+        Assert.Equal("OK", Sell("00000002"))
+    End Sub
+
+    ' B2: a scale label carries the item code and the amount; the quantity follows from the price.
+    <Fact>
+    Public Sub AddSp_ScaleLabelGivesQuantityFromAmount()
+        oSet.XsUse.Para.Tlen.Value = "13"
+        oSet.XsUse.Para.Tsign.Value = "2"
+        Assert.Equal("OK", Sell("2000001007005"))
+        Assert.Equal("2x7", Lines())
+    End Sub
+
+    ' B3
+    <Fact>
+    Public Sub SetXssl_TakesTheTypedQuantity_BadInputGivesOne_StoreGroupRoundsUp()
+        Key("2.5", AddressOf oSet.XsUse.SetXssl)
+        Assert.Equal(2.5D, oSet.XsUse.Xssl)
+        Key("abc", AddressOf oSet.XsUse.SetXssl)
+        Assert.Equal(1D, oSet.XsUse.Xssl)
+        MicrocodeShared.MicrocodeStrIoClass.GetS.WIni(oSet.XsUse.Para.WcfParaSetupFile, "销售数量控制", "数量必须设置为整数的门店组", "0001|0002")
+        Key("2.5", AddressOf oSet.XsUse.SetXssl)
+        Assert.Equal(3D, oSet.XsUse.Xssl)
+    End Sub
+
+    ' B4: the first cancel undoes the line's last discount, the next removes the line.
+    <Fact>
+    Public Sub DeleteSp_UndoesTheLastStateThenRemovesTheLine()
+        Sell("00000001")
+        Sell("00000002")
+        Key("1", Sub() oSet.DpJeZk())
+        Assert.Equal(8.5D, Total())
+        oSet.DeleteSp("CHANGE")
+        Assert.Equal("1x3.5 1x6", Lines())
+        oSet.DeleteSp("CHANGE")
+        Assert.Equal("1x3.5", Lines())
+        Assert.Equal(3.5D, Total())
+    End Sub
+
+    <Fact>
+    Public Sub DeleteSp_WrongPasswordKeepsTheLine()
+        oSet.XsUse.Para.Scancel.Value = "secret"
+        Sell("00000001")
+        oSet.DeleteSp("CHANGE")
+        Assert.Equal("1x3.5", Lines())
+        oSet.GetPassword = Function(s) "secret"
+        oSet.DeleteSp("CHANGE")
+        Assert.Empty(oSet.XsItems)
+    End Sub
+
+    ' B5
+    <Fact>
+    Public Sub DeleteAllState_RemovesOnlyTheListedStates()
+        Sell("00000002")
+        Key("1", Sub() oSet.DpJeZk())
+        Key("90", Sub() oSet.DpBfbZk(0))
+        oSet.DeleteAllState(oSet.NowXs, "CHANGE", {XsItemState.DPBFBZK}, True)
+        Assert.Equal("1x5", Lines())
+        Assert.Equal(-1D, CDec(oSet.NowXs.Xs.zkje.value))
+    End Sub
+
+    ' B6
+    <Fact>
+    Public Sub SpTh_NegatesTheLineOnce()
+        Sell("00000002", 2)
+        oSet.SpTh()
+        Assert.Equal("-2x-12", Lines())
+        Assert.Equal("退货", oSet.NowXs.Xs.bz.value)
+        oSet.SpTh()
+        Assert.Equal("-2x-12", Lines())
+    End Sub
+
+    ' B7
+    <Fact>
+    Public Sub ZsSp_GivesTheLineFreeOnlyWhenTheItemAllowsIt()
+        Sell("00000002")
+        oSet.ZsSp()
+        Assert.Equal("1x6", Lines())
+        SetSp("ifzs = 'Y'")
+        Sell("00000002")
+        oSet.ZsSp()
+        Assert.Equal("1x6 1x0", Lines())
+        Assert.Equal(-6D, CDec(oSet.NowXs.Xs.zkje.value))
+    End Sub
+
+    ' B8, B9, B10, B11: price override, wholesale price, fixed amount, sell by amount.
+    <Fact>
+    Public Sub PriceJobs_SetTheLineFromTheTypedValueOrWholesalePrice()
+        SetSp("ifzdjg = 'Y', ifzdje = 'Y', pfj = 5")
+        Sell("00000002", 2)
+        Key("4", Sub() oSet.ZdJg())
+        Assert.Equal("2x8", Lines())
+        Sell("00000002", 2)
+        oSet.ZdPfJg()
+        Assert.Equal("2x8 2x10", Lines())
+        Sell("00000002", 2)
+        Key("7", AddressOf oSet.DpZdJe)
+        Assert.Equal("2x8 2x10 2x7", Lines())
+        Sell("00000002")
+        Key("18", AddressOf oSet.DpZdJeChgXssl)
+        Assert.Equal("2x8 2x10 2x7 3x18", Lines())
+    End Sub
+
+    <Fact>
+    Public Sub ZdJg_RefusedWhenTheItemForbidsIt()
+        SetSp("ifzdjg = 'N'")
+        Sell("00000002")
+        Key("4", Sub() oSet.ZdJg())
+        Assert.Equal("1x6", Lines())
+    End Sub
+
+    ' C1, C2: line discounts, on one line or all.
+    <Fact>
+    Public Sub LineDiscounts_PercentAndAmount_OneOrAll()
+        Sell("00000001")
+        Sell("00000002")
+        Key("90", Sub() oSet.DpBfbZk(0))
+        Assert.Equal("1x3.5 1x5.4", Lines())
+        Key("50", Sub() oSet.DpBfbZk(0, "ALL"))
+        Assert.Equal("1x1.75 1x2.7", Lines())
+        Key("0.5", Sub() oSet.DpJeZk("ALL"))
+        Assert.Equal("1x1.25 1x2.2", Lines())
+    End Sub
+
+    ' C3, C4, C5, C6: whole-order discounts and their removal.
+    <Fact>
+    Public Sub OrderDiscounts_PercentAmountRoundOff_RemoveLast()
+        Sell("00000001", 1.1D)
+        Sell("00000002")
+        Assert.Equal(9.85D, Total())
+        Key("1", AddressOf oSet.XJJEZK)
+        Assert.Equal(8.85D, Total())
+        oSet.XjQl()
+        Assert.Equal(8.8D, Total())
+        oSet.RemoveXjZk()
+        oSet.RemoveXjZk()
+        Key("90", AddressOf oSet.XjBfbZk)
+        Assert.Equal(8.86D, Total())
+        Key("100", AddressOf oSet.XJJEZK)
+        Assert.Equal(1, oSet.XjZkItems.Count)
+    End Sub
+
+    ' C7: the server check applies only to the controlled modes outside exempt stores.
+    <Fact>
+    Public Sub ZkControl_ExemptStoreAndOtherModesPass()
+        Sell("00000001")
+        Dim sIni As String = oSet.XsUse.Para.WcfParaSetupFile
+        MicrocodeShared.MicrocodeStrIoClass.GetS.WIni(sIni, "折扣控制", "是否启用折扣控制", "Y")
+        MicrocodeShared.MicrocodeStrIoClass.GetS.WIni(sIni, "折扣控制", "受控折扣方式", "DPBFBZK")
+        Assert.True(oSet.check_Zk_Can_Use("DPJEZK", "1", "", oSet.NowXs))
+        MicrocodeShared.MicrocodeStrIoClass.GetS.WIni(sIni, "折扣控制", "不使用折扣控制的门店", "0001")
+        Assert.True(oSet.check_Zk_Can_Use("DPBFBZK", "90", "", oSet.NowXs))
+    End Sub
+
+    ' E1, E2, H1: change, mode events, entering and leaving checkout.
+    <Fact>
+    Public Sub JzMore_TogglesCheckoutMode_ChangeIsPaidLessTotal()
+        Dim oModes As New List(Of Integer)
+        AddHandler oSet.XsModeChanged, Sub(o, s) oModes.Add(CInt(o))
+        Sell("00000002")
+        oSet.JZMore()
+        oSet.JZMore()
+        Assert.Equal({1, 0}, oModes)
+        oSet.JZMore()
+        Key("10", Sub() oSet.JzFs("XJJZ", ""))
+        oSet.JZMore()
+        Assert.Equal(1, CInt(oSet.XsMode))
+        Assert.Equal(4D, oSet.Hjje(XsSetInfo.HjMode.ZQ))
+    End Sub
+
+    ' E3
+    <Fact>
+    Public Sub Messages_ReachTheHostThroughEvents()
+        Dim sShown As String = ""
+        AddHandler oSet.XsUse.DisplayTextChanged, Sub(s, m) sShown = s
+        oSet.XsUse.DisplayText = "hello"
+        oSet.ShowFormFix("t", "fix", "Show", False)
+        Assert.Equal("hello", sShown)
+        Assert.Contains("fix", oFix)
+    End Sub
+
+    ' H2, H3, L1: a checked-out sale is written and found again by its serial number.
+    <Fact>
+    Public Sub JzOk_WritesTheSale_SeekLshFindsIt()
+        Dim oSeek As LshSeekClass = Nothing
+        AddHandler oSet.LshSeekForm, Sub(o) oSeek = o
+        Dim sLsh As String = oSet.XsUse.Lsh
+        Sell("00000002", 2)
+        Key("", Sub() oSet.JzFs("XJJZ", ""))
+        oSet.JzOk()
+        oSet.ClearMe()
+        Key(CStr(Val(sLsh)), Sub() oSet.SeekLsh())
+        Assert.Equal("00000002", oSeek.XsItems.Single.spno)
+        Assert.Contains("12", oSeek.XsFkshow.Single)
+    End Sub
+
+    ' H3: with XlMode other than 0 nothing is written.
+    <Fact>
+    Public Sub WriteXs_OtherXlModeWritesNothing()
+        oSet.XsUse.Para.XlMode.Value = "1"
+        Sell("00000002")
+        Assert.True(oSet.WriteXs())
+        oSet.AccXs.SetMode(IAccSqliteInterFace.E_SetMode.XsNy)
+        Assert.Equal(0.0, Val(oSet.AccXs.RunOneOne("select count(*) from xs", "xs")))
+    End Sub
+
+    ' H4
+    <Fact>
+    Public Sub OpenBox_OnlyWhenSet_ManualRefusedWhenOnlyAtCheckout()
+        ' The stand-in drawer hangs on the receipt printer.
+        Dim sOut As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "EscOut", "Receipt.txt")
+        Assert.Equal("", oSet.OpenBox())
+        Dim nOld As Long = If(File.Exists(sOut), New FileInfo(sOut).Length, 0)
+        oSet.XsUse.Para.Open.Value = "Y"
+        oSet.XsUse.Para.MustJzOpenBox.Value = "Y"
+        Assert.Equal("NO", oSet.OpenBox(True))
+        Assert.Equal("", oSet.OpenBox())
+        Assert.True(New FileInfo(sOut).Length > nOld)
+    End Sub
+
+    ' K1, K2: a suspended sale comes back with its lines, discounts and payments.
+    <Fact>
+    Public Sub SaveToFile_LoadFromFile_RestoresTheSale()
+        Sell("00000001")
+        Sell("00000002", 2)
+        Key("1", Sub() oSet.DpJeZk())
+        Key("90", AddressOf oSet.XjBfbZk)
+        Key("5", Sub() oSet.JzFs("XJJZ", ""))
+        Dim nTotal As Decimal = Total()
+        Dim sFile As String = Path.Combine(sWork, "hold", "sale.Ini")
+        Assert.True(oSet.SaveToFile(sFile))
+        oSet.ClearMe()
+        oSet.LoadFromFile(sFile, "LOAD")
+        Assert.Equal("1x3.5 2x11", Lines())
+        Assert.Equal(nTotal, Total())
+        Assert.Equal(5D, oSet.Hjje(XsSetInfo.HjMode.SK))
+    End Sub
+
+    ' M1
+    <Fact>
+    Public Sub DoReports_PassesTheTypedIdOn()
+        Dim sId As String = Nothing
+        AddHandler oSet.E_DoReports, Sub(s) sId = s
+        Key("R01", AddressOf oSet.DoReports)
+        Assert.Equal("R01", sId)
+    End Sub
+End Class
