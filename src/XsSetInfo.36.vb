@@ -240,13 +240,14 @@ Partial Public Class XsSetInfo
 
         ' With dIsOnly, discounts are matched by spno (the XsItemState name), so there is at
         ' most one of each kind. An existing one only has xsdj overwritten and raises "CHG";
-        ' its longmc and dw keep their old values.
+        ' its longmc and dw keep their old values, and the change ends with new totals.
         If dIsOnly = True Then
             '寻求是否已经存在相关折扣.
             For Each MyXjZkItem As XjZkItemInfo In XjZkItems
                 If UCase(MyXjZkItem.XjZk.spno.value) = UCase(sZkId.ToString) Then
                     MyXjZkItem.XjZk.xsdj.value = Val(nValue)
                     XjZkEndChange("CHG", MyXjZkItem)
+                    Me.EndChange("CHANGE")
                     Exit Sub
                 End If
             Next

@@ -216,8 +216,11 @@ Public Class SaleJobTests
         Assert.Equal(9.85D, Total())
         Key("1", AddressOf oSet.XJJEZK)
         Assert.Equal(8.85D, Total())
+        ' A second amount replaces the first.
+        Key("2", AddressOf oSet.XJJEZK)
+        Assert.Equal(7.85D, Total())
         oSet.XjQl()
-        Assert.Equal(8.8D, Total())
+        Assert.Equal(7.8D, Total())
         oSet.RemoveXjZk()
         oSet.RemoveXjZk()
         Key("90", AddressOf oSet.XjBfbZk)
@@ -329,5 +332,17 @@ Public Class SaleJobTests
         AddHandler oSet.E_DoReports, Sub(s) sId = s
         Key("R01", AddressOf oSet.DoReports)
         Assert.Equal("R01", sId)
+    End Sub
+
+    ' M2: the head office's top-ups of this store and kind, for the till (SKJ) or also its cashier (SKY).
+    <Fact>
+    Public Sub GetFilldataTable_SelectsByTillOrCashier()
+        oSet.XsUse.Para.WcfSetupFile = Path.Combine(sWork, "WcfSetup.Ini")
+        Assert.Empty(oSet.getFilldataTable("2026-01-02", "SKJ", "JE", "01", "001").Rows)
+        Dim oServer As New DbFactory.DbFactory(sWork, "AccWcfData.db3")
+        oServer.RunSqlIud("insert into bccard(No1, ny, xz, bcje, blr, czy, onlyid) values ('0001', '2026-01-02', 'JE', 50, '01', '001', 'a')," &
+                          "('0001', '2026-01-02', 'JE', 20, '01', '002', 'b'), ('0002', '2026-01-02', 'JE', 9, '01', '001', 'c'), ('0001', '2026-01-02', 'JF', 9, '01', '001', 'd')")
+        Assert.Equal(2, oSet.getFilldataTable("2026-01-02", "SKJ", "JE", "01", "001").Rows.Count)
+        Assert.Equal(50.0, Val(oSet.getFilldataTable("2026-01-02", "SKY", "JE", "01", "001").Rows.Cast(Of DataRow).Single()("bcje")))
     End Sub
 End Class
