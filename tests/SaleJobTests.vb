@@ -78,6 +78,14 @@ Public Class SaleJobTests
         Assert.Equal(2, oSet.XsItems.Count)
     End Sub
 
+    ' B1: a bundle code sells its count of the item, with the bundle's price change.
+    <Fact>
+    Public Sub AddSp_BundleCodeSellsItsCountWithItsPriceChange()
+        oSet.Acc.RunSqlIud("insert into tmz(bz, spno, dysl, yhje) values ('PACK6', '00000002', 6, -3)")
+        Assert.Equal("OK", Sell("PACK6", 2))
+        Assert.Equal("12x66", Lines())
+    End Sub
+
     ' B1: the sale-price checks against cost.
     <Fact>
     Public Sub AddSp_PriceBelowCostIsRefusedWhenSet()
