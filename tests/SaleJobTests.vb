@@ -315,6 +315,21 @@ Public Class SaleJobTests
         Assert.True(New FileInfo(sOut).Length > nOld)
     End Sub
 
+    ' H4: with a drawer port named and Open.12 beside the program, its bytes go to the port.
+    <Fact>
+    Public Sub OpenBox_SendsOpen12ToTheDrawerPort()
+        Dim sPort As String = Path.Combine(sWork, "port"), sTemplate As String = Path.Combine(sWork, "box.txt")
+        Dim sOpen12 As String = AppDomain.CurrentDomain.SetupInformation.ApplicationBase + "Open.12"
+        File.WriteAllText(sTemplate, "[Setup]" & vbLf & "OpenBoxPort=" & sPort)
+        File.WriteAllBytes(sOpen12, New Byte() {27, 112, 0})
+        oSet.EscPrint = New Esc_Print.PrintClass
+        oSet.EscPrint.LoadPrintAidFile(Esc_Print.PrintClass.E_device.Printer, "Box", sTemplate, "", "", oSet.XsUse.Para)
+        oSet.XsUse.Para.Open.Value = "Y"
+        oSet.OpenBox()
+        File.Delete(sOpen12)
+        Assert.Equal(New Byte() {27, 112, 0}, File.ReadAllBytes(sPort))
+    End Sub
+
     ' K1, K2: a suspended sale comes back with its lines, discounts and payments.
     <Fact>
     Public Sub SaveToFile_LoadFromFile_RestoresTheSale()
