@@ -44,11 +44,11 @@ Public Class SaleJobTests
     ' A2, A3: closing the day stores the new date and restarts the serial number for the next load.
     <Fact>
     Public Sub CloseDay_NextLoadHasTheDateAndSerialOne()
-        Dim sNy As String = Format(Date.Now, "yyyy-MM-dd")
-        oSet.XsUse.JzOk(sNy)
+        oSet.XsUse.JzOk("2026-01-02")
         Dim oUse As New XsUseInfo With {.Para = oSet.XsUse.Para}
         oUse.LoadSale()
-        Assert.Equal(sNy, oUse.Ny)
+        oSet.XsUse.JzOk(Format(Date.Now, "yyyy-MM-dd"))
+        Assert.Equal("2026-01-02", oUse.Ny)
         Assert.Equal(1.0, Val(oUse.Lsh))
     End Sub
 
@@ -263,6 +263,23 @@ Public Class SaleJobTests
         oSet.JZMore()
         Assert.Equal(1, CInt(oSet.XsMode))
         Assert.Equal(4D, oSet.Hjje(XsSetInfo.HjMode.ZQ))
+    End Sub
+
+    ' E2: with Ifshow on, each change shows the new total on the customer display.
+    <Fact>
+    Public Sub EndChange_ShowsTheTotalOnTheCustomerDisplay()
+        Dim sName As String = "Disp" & Guid.NewGuid().ToString("N"), sTemplate As String = Path.Combine(sWork, "disp.txt")
+        File.WriteAllText(sTemplate, "[Hj]" & vbLf & "Hj {|0.00|@Xsje}")
+        oSet.EscDisPlay = New Esc_Print.PrintClass With {.ReplFieldValue = AddressOf oSet.ReplFieldValue, .GetForNum = AddressOf oSet.GetForNum}
+        oSet.EscDisPlay.LoadPrintAidFile(Esc_Print.PrintClass.E_device.Printer, sName, sTemplate, "", "", oSet.XsUse.Para)
+        oSet.XsUse.Para.Ifshow.Value = "Y"
+        Sell("00000002", 2)
+        Dim sOut As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "EscOut", sName & ".txt")
+        For i As Integer = 1 To 40
+            If File.Exists(sOut) Then Exit For
+            Threading.Thread.Sleep(50)
+        Next
+        Assert.StartsWith("Hj 12.00", File.ReadAllText(sOut))
     End Sub
 
     ' E3
