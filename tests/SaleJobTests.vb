@@ -300,12 +300,14 @@ Public Class SaleJobTests
         AddHandler oSet.LshSeekForm, Sub(o) oSeek = o
         Dim sLsh As String = oSet.XsUse.Lsh
         Sell("00000002", 2)
+        Key("1", Sub() oSet.DpJeZk())
         Key("", Sub() oSet.JzFs("XJJZ", ""))
         oSet.JzOk()
         oSet.ClearMe()
         Key(CStr(Val(sLsh)), Sub() oSet.SeekLsh())
         Assert.Equal("00000002", oSeek.XsItems.Single.spno)
-        Assert.Contains("12", oSeek.XsFkshow.Single)
+        Assert.Single(oSeek.XsItems.Single.CxShow)
+        Assert.Contains("11", oSeek.XsFkshow.Single)
     End Sub
 
     ' H3: with XlMode other than 0 nothing is written.
