@@ -203,6 +203,20 @@ Public Class SaleJobTests
         Assert.Equal("1x6", Lines())
     End Sub
 
+    ' B12: a package line (as a member package adds it) is swapped for another item at the price
+    ' given, then back at the package's own price.
+    <Fact>
+    Public Sub PackageLine_SwapsToAnotherItemAtThePackagePrice()
+        Dim oLy As New LyClass With {.spno = "00000001", .isHaveSon = "Y", .jg = 3, .defaultjg = 3}
+        oLy.setVipItem(New VipTableInfo.Yw_ListsInfo)
+        Assert.Equal("OK", oSet.AddSp("套餐", False, False, oLy, Nothing, True, True))
+        Assert.Equal("1x3", Lines())
+        oSet.NowXs.FireChangeSp(New List(Of String) From {"00000002", "4", "", ""})
+        Assert.Equal("00000002 1x4", oSet.NowXs.Xs.spno.value & " " & Lines())
+        oSet.NowXs.FireChangeSp(New List(Of String) From {"00000001", "", "", "DEFAULT"})
+        Assert.Equal("00000001 1x3", oSet.NowXs.Xs.spno.value & " " & Lines())
+    End Sub
+
     ' C1, C2: line discounts, on one line or all.
     <Fact>
     Public Sub LineDiscounts_PercentAndAmount_OneOrAll()
