@@ -16,22 +16,29 @@ Public Module Program
             Return 2
         End If
         Dim sWork As String = Path.GetFullPath(args(0))
-        If AppDomain.CurrentDomain.FriendlyName <> "till" Then
-            ' The engine keeps Sale.Ini one folder above the program: run with <work>/bin as its folder.
-            Dim sBin As String = Path.Combine(sWork, "bin") & Path.DirectorySeparatorChar
-            Directory.CreateDirectory(sBin)
-            Dim oSetup As New AppDomainSetup With {.ApplicationBase = sBin}
-            Return AppDomain.CreateDomain("till", Nothing, oSetup).ExecuteAssembly(Assembly.GetExecutingAssembly.Location, args)
-        End If
+        If AppDomain.CurrentDomain.FriendlyName <> "till" Then Return TillDomain(sWork).ExecuteAssembly(Assembly.GetExecutingAssembly.Location, args)
         Dim oSet As XsSetInfo = MakeTill(sWork)
         For Each sCode As String In args.Skip(1)
             Dim sQty As String = "", sSp As String = ""
             If sCode.Contains("*") Then sQty = sCode.Split("*"c)(0) : sSp = sCode.Split("*"c)(1) Else sQty = "1" : sSp = sCode
-            oSet.XsUse.Xssl = CDec(Val(sQty))
+            oSet.XsUse.Text = sQty ' the quantity is keyed in as the till does: text, then SetXssl's rules
+            oSet.XsUse.SetXssl()
             oSet.XsUse.Text = sSp
             Console.WriteLine("AddSp " & sCode & ": " & oSet.AddSp())
         Next
         Return Checkout(oSet, sWork)
+    End Function
+
+    ''' <summary>
+    ''' The till's domain. The engine keeps Sale.Ini one folder above the program, so its base is
+    ''' &lt;work&gt;/bin; the program's own assemblies (and the forms' resource reader) are found in the
+    ''' program's folder through PrivateBinPath (Mono takes a folder outside the base).
+    ''' </summary>
+    Public Function TillDomain(ByVal sWork As String) As AppDomain
+        Dim sBin As String = Path.Combine(sWork, "bin") & Path.DirectorySeparatorChar
+        Directory.CreateDirectory(sBin)
+        Dim oSetup As New AppDomainSetup With {.ApplicationBase = sBin, .PrivateBinPath = Path.GetDirectoryName(Assembly.GetExecutingAssembly.Location)}
+        Return AppDomain.CreateDomain("till", Nothing, oSetup)
     End Function
 
     ''' <summary>Everything a sale needs, over the folder sWork (created from the shipped schema when new).</summary>
