@@ -86,7 +86,7 @@ Partial Public Class XsSetInfo
             Me.RightMode = _RightMode.Para
             If dclearXS Then
                 RaiseEvent _ClearMe("ALL")
-                RaiseEvent EEndChange("CHANGE")
+                Me.EndChange("CHANGE")
             End If
             ' Vouchers are cancelled last, after all sale lists are empty.
             If Not Vou_Item Is Nothing Then

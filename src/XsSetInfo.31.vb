@@ -466,7 +466,8 @@ Partial Public Class XsSetInfo
         Next
     End Sub
     ''' <summary>
-    ''' Stamps every item with the ny, jqh, sky and lsh values from XsUse, and sets wl to "G".
+    ''' Stamps every item with the ny, jqh, sky and lsh values from XsUse, and sets wl to "G";
+    ''' the whole-order discounts get the same ny, jqh, sky and lsh.
     ''' </summary>
     Public Sub SyncHfSj()
         For Each oXsItem As XsItemInfo In XsItems
@@ -475,6 +476,12 @@ Partial Public Class XsSetInfo
             oXsItem.Xs.sky.value = XsUse.Sky
             oXsItem.Xs.lsh.value = XsUse.Lsh
             oXsItem.Xs.wl.value = "G"
+        Next
+        For Each oXjZkItem As XjZkItemInfo In XjZkItems
+            oXjZkItem.XjZk.ny.value = XsUse.Ny
+            oXjZkItem.XjZk.jqh.value = XsUse.Jqh
+            oXjZkItem.XjZk.sky.value = XsUse.Sky
+            oXjZkItem.XjZk.lsh.value = XsUse.Lsh
         Next
     End Sub
 

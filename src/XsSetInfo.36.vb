@@ -239,13 +239,15 @@ Partial Public Class XsSetInfo
         Me.XjZkBeginChange()
 
         ' With dIsOnly, discounts are matched by spno (the XsItemState name), so there is at
-        ' most one of each kind. An existing one only has xsdj overwritten and raises "CHG";
-        ' its longmc and dw keep their old values, and the change ends with new totals.
+        ' most one of each kind. An existing one has xsdj overwritten and its amount cleared, so
+        ' SetXjzkValue works it out again, and raises "CHG"; its longmc and dw keep their old
+        ' values, and the change ends with new totals.
         If dIsOnly = True Then
             '寻求是否已经存在相关折扣.
             For Each MyXjZkItem As XjZkItemInfo In XjZkItems
                 If UCase(MyXjZkItem.XjZk.spno.value) = UCase(sZkId.ToString) Then
                     MyXjZkItem.XjZk.xsdj.value = Val(nValue)
+                    MyXjZkItem.XjZk.zkje.value = 0
                     XjZkEndChange("CHG", MyXjZkItem)
                     Me.EndChange("CHANGE")
                     Exit Sub

@@ -268,6 +268,7 @@ Partial Public Class XsSetInfo
                 dZk = Math.Round(dZk, 2, MidpointRounding.AwayFromZero)
                 oXsInfo.Xs.xsdj.value = dZk
                 oXsInfo.Xs.dcsm2.value = "*百分比售价:" & dZk.ToString
+                dZk = dZk - oXsInfo.Xs.lsj.value
             End If
             If dJeMode = "JIX" Then
                 dZk = dJe

@@ -58,7 +58,10 @@ Public Class SaleJobTests
         Sell("00000001")
         Key("1", AddressOf oSet.XJJEZK)
         Key("1", Sub() oSet.JzFs("XJJZ", ""))
+        Dim nSeen As Decimal = -1
+        AddHandler oSet.EEndChange, Sub(s) nSeen = oSet.Hjje(XsSetInfo.HjMode.XS) + oSet.Hjje(XsSetInfo.HjMode.SK)
         oSet.ClearMe()
+        Assert.Equal(0D, nSeen)
         Assert.Empty(oSet.XsItems)
         Assert.Empty(oSet.XsFkItems)
         Assert.Empty(oSet.XjZkItems)
@@ -247,8 +250,20 @@ Public Class SaleJobTests
         oSet.RemoveXjZk()
         Key("90", AddressOf oSet.XjBfbZk)
         Assert.Equal(8.86D, Total())
+        ' A new rate replaces the old one and is worked out again.
+        Key("80", AddressOf oSet.XjBfbZk)
+        Key("50", AddressOf oSet.XjBfbZk)
+        Assert.Equal(4.92D, Total())
         Key("100", AddressOf oSet.XJJEZK)
         Assert.Equal(1, oSet.XjZkItems.Count)
+    End Sub
+
+    ' D3: a timed percent price books the new price less the retail price.
+    <Fact>
+    Public Sub CstTime_PercentPriceBooksTheChange()
+        oSet.cstTimeTab.Rows.Add("T1", "00000002", "", "2000-01-01", "2099-12-31", "", "", "00:00:00", "23:59:59", "SPNO", "", "", "", "", 0.8D, 0, "", "BFB")
+        Sell("00000002", 2)
+        Assert.Equal("2x9.6", Lines())
     End Sub
 
     ' C7: the server check applies only to the controlled modes outside exempt stores.
@@ -379,6 +394,13 @@ Public Class SaleJobTests
         Assert.Equal("1x3.5 2x11", Lines())
         Assert.Equal(nTotal, Total())
         Assert.Equal(5D, oSet.Hjje(XsSetInfo.HjMode.SK))
+        ' Resumed under another serial number, every row is written under the new one.
+        oSet.XsUse.Lsh = "7"
+        oSet.SyncHfSj()
+        Key("100", Sub() oSet.JzFs("XJJZ", ""))
+        oSet.JzOk()
+        oSet.AccXs.SetMode(IAccSqliteInterFace.E_SetMode.XsNy)
+        Assert.Equal({"000007"}, oSet.AccXs.GetDataTable("select distinct lsh from xs", "xs").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString))
     End Sub
 
     ' M1
