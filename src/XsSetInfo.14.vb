@@ -28,8 +28,8 @@ Partial Public Class XsSetInfo
         sSql = Replace(sSql, "{canc_ms}", Replace(sCanc_ms, "'", "''"))
         ' ctime takes only the local clock time of day, with no date part.
         sSql = Replace(sSql, "{ctime}", Format(Date.Now, "HH:mm:ss"))
-        ' The server date and time columns get the literal tokens @CHGDATE@ and @CHGTIME@, not
-        ' values from this machine.
+        ' The server date and time columns get the tokens @CHGDATE@ and @CHGTIME@, not values
+        ' from this machine: the data layer puts the store's own date and time in their place.
         sSql = Replace(sSql, "{server_date}", "@CHGDATE@")
         sSql = Replace(sSql, "{server_time}", "@CHGTIME@")
         sSql = Replace(sSql, "{canc_ms}", Replace(sCanc_ms, "'", "''"))

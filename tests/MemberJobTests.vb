@@ -84,6 +84,12 @@ Public Class MemberJobTests
         oSrv.RunSqlIud("insert into yw_lists(pid, id, type, valuefield, valuemain) values('G', 'J', '积分.消费', 1, '2')")
         Sell("00000002")
         oSet.ScanVip("XS", "C1")
+        Dim nJe, nJf As Decimal
+        Assert.False(oSet.isVipJf(nJe, nJf)) ' VipUseJFTs is off by default
+        GetS.WIni(Path.Combine(sWork, "Para.Ini"), "Para", "VipUseJFTs", "True")
+        oSet.XsUse.Para.VipUseJFTs = Example.Program.MakeTill(sWork).XsUse.Para.VipUseJFTs ' as the example loads it
+        Assert.True(oSet.isVipJf(nJe, nJf))
+        Assert.Equal({1D, 2D}, {nJe, nJf})
         oSet.GetVipJf()
         Example.Program.Checkout(oSet, sWork)
         Assert.Equal(112D, Card("jf"))
@@ -157,8 +163,7 @@ Public Class MemberJobTests
 
     <Fact>
     Public Sub F21_J3_ICPayment_WrittenOnTheCardAtCheckout()
-        oSet.Acc.RunSqlIud("update sc0 set ifdel = 'N'")
-        Sell("00000001")
+        Sell("00000001") ' an item as the README puts it in (ifdel takes its default)
         oSet.JZMore()
         oSet.ICCard_Sale_Jz()
         Dim oFk As XsfkItemInfo = Assert.Single(oSet.XsFkItems)

@@ -132,7 +132,9 @@ Public Class MiscJobTests
         Assert.Throws(Of FormatException)(Sub() oSet.Make_Xs_Canc("删除商品", "Chips", "abc"))
         For Each eMode In {IAccSqliteInterFace.E_SetMode.Local_M, IAccSqliteInterFace.E_SetMode.Cloud_M}
             oSet.AccXs.SetMode(eMode)
-            Assert.Equal("0001|01|删除商品|Cola 330ml|1234.5|@CHGDATE@", String.Join("|", oSet.AccXs.GetDataTable("select sc, jqh, canc_mode, canc_ms, je, server_date from xs_canc", "t").Rows.Cast(Of DataRow).Single.ItemArray))
+            Dim oRow As DataRow = oSet.AccXs.GetDataTable("select sc, jqh, canc_mode, canc_ms, je, server_date, server_time from xs_canc", "t").Rows.Cast(Of DataRow).Single
+            Assert.Equal("0001|01|删除商品|Cola 330ml|1234.5|" & Format(Date.Now, "yyyy-MM-dd"), String.Join("|", oRow.ItemArray.Take(6)))
+            Assert.Matches("^\d\d:\d\d:\d\d$", oRow(6).ToString) ' the store's own date and time
         Next
     End Sub
 

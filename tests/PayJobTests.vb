@@ -131,18 +131,17 @@ Public Class PayJobTests
         End Using
     End Sub
 
-    Private Function Xsfk(sField As String, sWhere As String) As String
+    ''' <summary>sField of the sales database's xsfk where sWhere holds, its values oPars as @p0 … .</summary>
+    Private Function Xsfk(sField As String, sWhere As String, ParamArray oPars() As Object) As String
         oSet.AccXs.SetMode(IAccSqliteInterFace.E_SetMode.XsNy)
-        Return oSet.AccXs.RunOneOne("select " & sField & " from xsfk where " & sWhere, "xsfk")
+        oSet.AccXs.CheckTableExist("xsfk")
+        Return Sql.Run(oSet.AccXs.LocalFile, "select " & sField & " from xsfk where " & sWhere, oPars)
     End Function
 
-    ''' <summary>Runs sSql on the head office's database (the stand-in's, in the work folder).</summary>
-    Private Function Server(sSql As String) As String
+    ''' <summary>Runs sSql on the head office's database (the stand-in's, in the work folder), its values oPars as @p0 … .</summary>
+    Private Function Server(sSql As String, ParamArray oPars() As Object) As String
         Call New GetWcfDataSet.AccWcfData(oSet.XsUse.Para.WcfSetupFile).Dispose()
-        Using c As New Mono.Data.Sqlite.SqliteConnection("Data Source=" & Path.Combine(sWork, "AccWcfData.db3"))
-            c.Open()
-            Return CStr(New Mono.Data.Sqlite.SqliteCommand(sSql, c).ExecuteScalar())
-        End Using
+        Return Sql.Run(Path.Combine(sWork, "AccWcfData.db3"), sSql, oPars)
     End Function
 
     <Fact>
@@ -152,8 +151,8 @@ Public Class PayJobTests
         Pay("XJJZ", "1")
         Dim sCode As String = Code("13")
         Pay("3PAY", "", sCode)
-        Dim o As PayStandIn.PayOrder = Order("weixin", Xsfk("out_trade_no", "fkid = 'WXPAY'"))
-        Assert.Equal({sCode, "2.50", o.Td}, {o.Code, o.Je.ToString("0.00"), Xsfk("trade_no", "fkfs = '微信支付' and fkje = 2.5")})
+        Dim o As PayStandIn.PayOrder = Order("weixin", Xsfk("out_trade_no", "fkid = @p0", "WXPAY"))
+        Assert.Equal({sCode, "2.50", o.Td}, {o.Code, o.Je.ToString("0.00"), Xsfk("trade_no", "fkfs = @p0 and fkje = @p1", "微信支付", 2.5)})
         Assert.Equal("2", oSet.AccXs.RunOneOne("select count(*) from xs, xsfk where xs.lsh = xsfk.lsh", "xs"))
         Pay("XJJZ", "")
         Assert.Equal("使用【第三方支付】不能与其他支付一起使用!!", oFix.Single)
@@ -177,8 +176,8 @@ Public Class PayJobTests
         Assert.Empty(oSet.XsFkItems)
     End Sub
 
-    <Fact>
-    Public Sub F5ToF13G1_EachProviderAndChannel_PaysItsScannedCode_AndRefundsItOnAReturnSale()
+    ''' <summary>Store 0001's merchants at every other gateway.</summary>
+    Private Sub Gateways()
         Merchants()
         Settings("WanJiKA|WanJiKA_1_md=0001", "WanJiKA|WanJiKA_AppId_1={wj/Belsatra_WeiXinPay_P}", "WanJiKA|WanJiKA_Key_1={k/Belsatra_WeiXinPay_K}",
                  "cmbPay|cmb_md_1=0001", "cmbPay|cmb_mid_1={m/CMB_AES_KEY_PLACEHOLDER}", "cmbPay|cmb_aid_1={a/CMB_AES_KEY_PLACEHOLDER}",
@@ -188,6 +187,11 @@ Public Class PayJobTests
                  "新版银联支付|YLPay_Pos_0001=T01", "新版银联支付|YLPay_AppId_1={a/YLPAY_AES_KEY_PLACEHOLDER}", "新版银联支付|YLPay_AppKey_1={k/YLPAY_AES_KEY_PLACEHOLDER}",
                  "alipay3|alipay3_md_1=0001", "alipay3|alipay3_Appid_1={a/<ALIPAY3_AES_KEY>}", "alipay3|alipay3_Sellerid_1={s/<ALIPAY3_AES_KEY>}",
                  "alipay3|alipay3_PrivateKeyPem_1={p/<ALIPAY3_AES_KEY>}", "alipay|alipay_SID_1={s/Belsatra_AliPay_SID}")
+    End Sub
+
+    <Fact>
+    Public Sub F5ToF13G1_EachProviderAndChannel_PaysItsScannedCode_AndRefundsItOnAReturnSale()
+        Gateways()
         For Each p In {({"28", "ALIPAY", "alipay", "", "1"}), ({"29", "ALIPAY", "alipay", "alipay|Ver=3.0", "1"}), ({"25", "ALIPAY", "alipay", "alipay|Ver=2.0", "1"}), ({"91", "QQPAY", "qqpay", "", "3"}), ({"87", "WANJIKA", "WanJiKA_Class", "", "9"}), ({"62355", "CMBPAY", "CMB_Pay", "", "6"}),
                        ({"51", "MIYA", "MiYa_Pay", "", "7"}), ({"13", "WXPAY", "TonLinkPay", "WeiXinPay|使用通联支付接口=Y", "2"}),
                        ({"28", "ALIPAY", "WFT_Class", "alipay|使用威富通支付接口=Y", "1"}), ({"28", "YLPAY_ALL", "YLPay", "新版银联支付|启用全部银联支付=Y", ""})}
@@ -197,7 +201,7 @@ Public Class PayJobTests
             Pay("3PAY", "", sCode)
             Dim f As seaPosTableInfo.xsfkInfo = oSet.XsFkItems.Single.Xsfk
             Dim o As PayStandIn.PayOrder = Order(p(2), f.out_trade_no.value)
-            Assert.Equal({sCode, "6", p(1), "1"}, {o.Code, o.Je.ToString("0"), f.fkid.value, Xsfk("count(*)", "out_trade_no = '" & f.out_trade_no.value & "'")})
+            Assert.Equal({sCode, "6", p(1), "1"}, {o.Code, o.Je.ToString("0"), f.fkid.value, Xsfk("count(*)", "out_trade_no = @p0", f.out_trade_no.value)})
             Sell("00000001", True)
             Pay("3PAY", "", If(p(4) = "", New String() {f.out_trade_no.value}, New String() {p(4), f.out_trade_no.value}))
             Assert.Equal({"3.5", "-3.5"}, {Order(p(2), f.out_trade_no.value).Refunded.ToString, Val(oSet.XsFkItems.Single.Xsfk.fkje.value).ToString})
@@ -213,7 +217,7 @@ Public Class PayJobTests
         Assert.Equal("使用的支付方式没有设置", oFix.Single)
         Pay("XJJZ", "10")
         oSet.JzOk()
-        Assert.Equal({"2", "10", "6"}, {Xsfk("fkje", "fkfs = 'Shop card'"), Xsfk("fkje", "fkid = 'XJJZ'"), Xsfk("zqje", "fkid = 'XJJZ'")}.Select(Function(x) Val(x).ToString))
+        Assert.Equal({"2", "10", "6"}, {Xsfk("fkje", "fkfs = @p0", "Shop card"), Xsfk("fkje", "fkid = @p0", "XJJZ"), Xsfk("zqje", "fkid = @p0", "XJJZ")}.Select(Function(x) Val(x).ToString))
     End Sub
 
     <Fact>
@@ -241,11 +245,11 @@ Public Class PayJobTests
         Pay("XJJZ", "2")
         Dim sCard As String = Code("6222", 16)
         Pay("XYK", "", sCard)
-        Dim o As PayStandIn.PayOrder = Order("China_UMS", Xsfk("out_trade_no", "fkid = 'XYK'"))
-        Assert.Equal({sCard, "4", "4"}, {o.Code, o.Je.ToString("0"), Val(Xsfk("fkje", "fkfs = '银联商务'")).ToString})
+        Dim o As PayStandIn.PayOrder = Order("China_UMS", Xsfk("out_trade_no", "fkid = @p0", "XYK"))
+        Assert.Equal({sCard, "4", "4"}, {o.Code, o.Je.ToString("0"), Val(Xsfk("fkje", "fkfs = @p0", "银联商务")).ToString})
         Sell("00000001", True)
         Pay("XYK", "", "T", o.Od)
-        Assert.Equal({"3.5", "-3.5"}, {Order("China_UMS", o.Od).Refunded.ToString, Val(Xsfk("fkje", "fkid = 'XYK' and fkje < 0")).ToString})
+        Assert.Equal({"3.5", "-3.5"}, {Order("China_UMS", o.Od).Refunded.ToString, Val(Xsfk("fkje", "fkid = @p0 and fkje < @p1", "XYK", 0)).ToString})
     End Sub
 
     <Fact>
@@ -256,17 +260,17 @@ Public Class PayJobTests
         Dim sFace As String = Code("F", 12)
         Sell("00000002")
         Pay("YL_FACE", "", sFace)
-        Dim sOd As String = Xsfk("out_trade_no", "fkid = 'YL_FACE'")
+        Dim sOd As String = Xsfk("out_trade_no", "fkid = @p0", "YL_FACE")
         Assert.Equal({sFace, "6"}, {Order("YL_Face_Pay", sOd).Code, Order("YL_Face_Pay", sOd).Je.ToString("0")})
         Sell("00000001", True)
         Pay("SD_YL_PAY", "", sOd)
         Assert.Equal(3.5D, Order("YL_Face_Pay", sOd).Refunded)
-        Assert.Equal(-3.5, Val(Xsfk("fkje", "fkid = 'YLPAY'")))
+        Assert.Equal(-3.5, Val(Xsfk("fkje", "fkid = @p0", "YLPAY")))
     End Sub
 
     <Fact>
     Public Sub F16F17F19_ScannedRedPacketPaysPart_ClearingGivesItBack_CheckoutMarksItUsed()
-        Server("insert into vou (id, vou_mode, je) values ('A1', '红包', 2); insert into vou_list (pid, id) values ('A1', 'V1')")
+        Server("insert into vou (id, vou_mode, je) values (@p0, @p1, @p3); insert into vou_list (pid, id) values (@p0, @p2)", "A1", "红包", "V1", 2)
         For i = 1 To 3
             Sell("00000002")
             Using New Cashier("A1:V1")
@@ -277,19 +281,19 @@ Public Class PayJobTests
             If i = 2 Then Pay("XJJZ", "") : oSet.JzOk()
         Next
         Assert.Equal({"此活动券已经使用:A1:V1"}, oFix)
-        Assert.Equal(2.0, Val(Xsfk("fkje", "fkid = 'V:A1:V1'")))
+        Assert.Equal(2.0, Val(Xsfk("fkje", "fkid = @p0", "V:A1:V1")))
     End Sub
 
     <Fact>
     Public Sub F18_FlashSaleVoucher_SellsItsItemAtTheSpecialPrice_AndPaysIt()
-        Server("insert into vou (id, vou_mode) values ('F1', '抢购'); insert into vou_list (pid, id, spno, new_price, order_sl) values ('F1', 'V2', '00000002', 4, 1)")
+        Server("insert into vou (id, vou_mode) values (@p0, @p1); insert into vou_list (pid, id, spno, new_price, order_sl) values (@p0, @p2, @p3, @p4, @p5)", "F1", "抢购", "V2", "00000002", 4, 1)
         Using New Cashier("F1:V2")
             oSet.VOU_Get()
         End Using
         Assert.Equal(4D, oSet.XsItems.Single.Xs.xsje.value)
         Pay("XJJZ", "")
         oSet.JzOk()
-        Assert.Equal({"U", "4"}, {Server("select zt from vou_list"), Val(Xsfk("fkje", "fkid = 'V:F1:V2'")).ToString})
+        Assert.Equal({"U", "4"}, {Server("select zt from vou_list"), Val(Xsfk("fkje", "fkid = @p0", "V:F1:V2")).ToString})
     End Sub
 
     <Fact>
@@ -312,7 +316,7 @@ Public Class PayJobTests
         Dim sOd As String = PaidWeiXin(5)
         Sell("00000001", True)
         Pay("3PAY", "", "2", sOd)
-        Assert.Equal(-3.5, Val(Xsfk("fkje", "fkid = 'WXPAY' and out_trade_no = '" & sOd & "'")))
+        Assert.Equal(-3.5, Val(Xsfk("fkje", "fkid = @p0 and out_trade_no = @p1", "WXPAY", sOd)))
         Sell("00000002", True)
         Using c As New Cashier("2", sOd)
             oSet.JzFs("3PAY", "")
@@ -345,14 +349,32 @@ Public Class PayJobTests
         Dim sOd As String = PaidWeiXin(3.5D), sOd2 As String = PaidWeiXin(3.5D), sAli As String = Code("T", 20)
         AliPayClass.Tools.MakeOrder(Nothing, Code("27"), "", 3.5D, sAli, "", "", "", "")
         Xsfk("count(*)", "1") ' the sales database is made first by its own DbFactory, as on a till in use
-        Server("insert into xsfk values ('" & oSet.XsUse.Ny & "', '" & sOd2 & "')")
+        Server("insert into xsfk values (@p0, @p1)", oSet.XsUse.Ny, sOd2)
         For Each p In {({"2", sOd}), ({"2", sOd}), ({"2", sOd2}), ({"2", PaidWeiXin(2)}), ({"1", sAli})}
             Sell("00000001")
             Using New Cashier(p)
                 oSet.check_3Pay_Cods_Have()
             End Using
         Next
-        Assert.Equal({sOd, sAli}, {Xsfk("out_trade_no", "fkid = 'WXPAY' and fkje = 3.5"), Xsfk("out_trade_no", "fkid = 'ALIPAY' and fkje = 3.5")})
+        Assert.Equal({sOd, sAli}, {Xsfk("out_trade_no", "fkid = @p0 and fkje = @p1", "WXPAY", 3.5), Xsfk("out_trade_no", "fkid = @p0 and fkje = @p1", "ALIPAY", 3.5)})
         Assert.Equal({"输入的OD码,在[本地数据库]已经被使用!", "输入的OD码,在[公司服务器]已经被使用!", "支付的金额不一致"}, oFix)
+    End Sub
+
+    ' G3: an order these gateways have refunded in full is not taken as this sale's payment (MiYa has no
+    ' branch in check_3Pay_Cods_Have).
+    <Fact>
+    Public Sub G3_AnOrderRefundedInFull_IsNotRecovered()
+        Gateways()
+        For Each p In {({"CMB_Pay", "", "6"}), ({"TonLinkPay", "WeiXinPay|使用通联支付接口=Y", "2"}), ({"WFT_Class", "alipay|使用威富通支付接口=Y", "1"}), ({"YLPay", "新版银联支付|启用全部银联支付=Y", ""})}
+            If p(1) <> "" Then Settings(p(1))
+            Dim sOd As String = Code("T", 20), o As PayStandIn.PayOrder = Nothing, oLedger As New PayStandIn.PayLedger(p(0))
+            Assert.Null(oLedger.Pay(sOd, Code("28"), PayStandIn.PayLedger.sScanCode, 6, "T", "", o))
+            Assert.Null(oLedger.Refund(sOd, 6, o))
+            Sell("00000002")
+            Using New Cashier({p(2), sOd}.Where(Function(x) x <> "").ToArray)
+                oSet.check_3Pay_Cods_Have()
+            End Using
+            Assert.Equal({1, 0}, {oSet.XsItems.Count, oSet.XsFkItems.Count}) ' the sale is still open, unpaid
+        Next
     End Sub
 End Class

@@ -37,8 +37,8 @@ Public Class SaleJobTests
         Return oSet.Hjje(XsSetInfo.HjMode.XS)
     End Function
 
-    Private Sub SetSp(ByVal sSet As String)
-        oSet.Acc.RunSqlIud("update sc0 set " & sSet)
+    Private Sub SetSp(ByVal sSet As String, ParamArray oPars() As Object)
+        Sql.Run(Path.Combine(sWork, "Acc.db"), "update sc0 set " & sSet, oPars)
     End Sub
 
     ' A2, A3: closing the day stores the new date and restarts the serial number for the next load.
@@ -76,7 +76,7 @@ Public Class SaleJobTests
         Assert.Equal("1x3.5 2x12", Lines())
         Assert.Equal(15.5D, Total())
         Assert.NotEqual("OK", Sell("99999999"))
-        SetSp("ifxs = 'N'")
+        SetSp("ifxs = @p0", "N")
         Assert.NotEqual("OK", Sell("00000001"))
         Assert.Equal(2, oSet.XsItems.Count)
     End Sub
@@ -92,7 +92,7 @@ Public Class SaleJobTests
     ' B1: the sale-price checks against cost.
     <Fact>
     Public Sub AddSp_PriceBelowCostIsRefusedWhenSet()
-        SetSp("jhj = 4 where spno = '00000001'")
+        SetSp("jhj = @p0 where spno = @p1", 4, "00000001")
         Assert.Equal("OK", Sell("00000001"))
         oSet.XsUse.Para.xyJhjSale.Value = "Y"
         Assert.NotEqual("OK", Sell("00000001"))
@@ -173,7 +173,7 @@ Public Class SaleJobTests
         Sell("00000002")
         oSet.ZsSp()
         Assert.Equal("1x6", Lines())
-        SetSp("ifzs = 'Y'")
+        SetSp("ifzs = @p0", "Y")
         Sell("00000002")
         oSet.ZsSp()
         Assert.Equal("1x6 1x0", Lines())
@@ -183,7 +183,7 @@ Public Class SaleJobTests
     ' B8, B9, B10, B11: price override, wholesale price, fixed amount, sell by amount.
     <Fact>
     Public Sub PriceJobs_SetTheLineFromTheTypedValueOrWholesalePrice()
-        SetSp("ifzdjg = 'Y', ifzdje = 'Y', pfj = 5")
+        SetSp("ifzdjg = @p0, ifzdje = @p0, pfj = @p1", "Y", 5)
         Sell("00000002", 2)
         Key("4", Sub() oSet.ZdJg())
         Assert.Equal("2x8", Lines())
@@ -200,7 +200,7 @@ Public Class SaleJobTests
 
     <Fact>
     Public Sub ZdJg_RefusedWhenTheItemForbidsIt()
-        SetSp("ifzdjg = 'N'")
+        SetSp("ifzdjg = @p0", "N")
         Sell("00000002")
         Key("4", Sub() oSet.ZdJg())
         Assert.Equal("1x6", Lines())

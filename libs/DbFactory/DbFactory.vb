@@ -8,7 +8,8 @@ Namespace DbFactory
     ''' LocalFile or SharedFile means the file in Path. A store that does not exist yet is created
     ''' from the SQL in SchemaFile when it is first opened, if SchemaFile is set. Calls between
     ''' Open and Close share one connection while the mode stays on the opened store; other calls
-    ''' open and close their own. Errors are thrown to the caller.
+    ''' open and close their own. Errors are thrown to the caller. The store puts its own date and time
+    ''' in place of the tokens '@CHGDATE@' and '@CHGTIME@' in the SQL it runs.
     ''' </summary>
     Public Class DbFactory
 
@@ -106,11 +107,16 @@ Namespace DbFactory
 
         Public Sub RunSqlIud(ByVal sSql As String)
             Use(Function(oC)
-                    Using oCmd As New SqliteCommand(sSql, oC)
+                    Using oCmd As New SqliteCommand(StoreTime(sSql), oC)
                         Return oCmd.ExecuteNonQuery()
                     End Using
                 End Function)
         End Sub
+
+        ''' <summary>The server date and time tokens become the store's own date and time.</summary>
+        Private Shared Function StoreTime(ByVal sSql As String) As String
+            Return sSql.Replace("'@CHGDATE@'", "date('now','localtime')").Replace("'@CHGTIME@'", "time('now','localtime')")
+        End Function
 
         Public Function CheckTableExist(ByVal sTable As String) As Boolean
             Return Use(Function(oC)
@@ -137,7 +143,7 @@ Namespace DbFactory
                            Using oTr As SqliteTransaction = oC.BeginTransaction()
                                Try
                                    For Each oRow As DataRow In oTab.Rows
-                                       Using oCmd As New SqliteCommand(oRow("runsql").ToString, oC, oTr)
+                                       Using oCmd As New SqliteCommand(StoreTime(oRow("runsql").ToString), oC, oTr)
                                            oCmd.ExecuteNonQuery()
                                        End Using
                                    Next

@@ -3,7 +3,7 @@ Imports System.IO
 Namespace ParaInfoClass
 
     ''' <summary>One setting: its text is in Value. The engine finds settings by reflection and
-    ''' uses only properties whose type is exactly ParaItem, so no subclass of it is made.</summary>
+    ''' uses only properties whose type is exactly ParaItem for its templates.</summary>
     Public Class ParaItem
         Public Property Value As String = ""
 
@@ -16,11 +16,32 @@ Namespace ParaInfoClass
     End Class
 
     ''' <summary>
+    ''' A setting the engine reads straight as Boolean. A loader that sets it as a ParaItem gives its
+    ''' text ("True"/"False"); read through this type, Value is that text as a Boolean.
+    ''' </summary>
+    Public Class ParaBoolItem
+        Inherits ParaItem
+
+        Public Sub New(ByVal sValue As String)
+            MyBase.New(sValue)
+        End Sub
+
+        Public Shadows Property Value As Boolean
+            Get
+                Return CBool(MyBase.Value)
+            End Get
+            Set(ByVal bValue As Boolean)
+                MyBase.Value = bValue.ToString
+            End Set
+        End Property
+    End Class
+
+    ''' <summary>
     ''' The till's settings (XsUseInfo.Para). Each default is the value of a plain cash sale on one
     ''' till: no printer, display, drawer, scale, card reader or outside payment; every sale check
     ''' off ("N"); no passwords. The caller may set each one. Yes/no settings read through isTrue
     ''' take Y/N; VipThCanUse, VipUseJFTs and vipScanMode are read straight as Boolean, so they take
-    ''' True/False. Every property holds a value (never Nothing), because the engine walks them all
+    ''' True/False (ParaBoolItem). Every property holds a value (never Nothing), because the engine walks them all
     ''' by reflection. Paths default to files and folders under the program's own folder.
     ''' </summary>
     Public Class ParaInfo
@@ -114,8 +135,8 @@ Namespace ParaInfoClass
         Public Property User8 As New ParaItem("")
         Public Property User9 As New ParaItem("")
         Public Property VipScanStyle As New ParaItem("")
-        Public Property VipThCanUse As New ParaItem("False")
-        Public Property VipUseJFTs As New ParaItem("False")
-        Public Property vipScanMode As New ParaItem("False")
+        Public Property VipThCanUse As New ParaBoolItem("False")
+        Public Property VipUseJFTs As New ParaBoolItem("False")
+        Public Property vipScanMode As New ParaBoolItem("False")
     End Class
 End Namespace

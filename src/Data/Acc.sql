@@ -19,7 +19,7 @@ CREATE TABLE sc0 (
   zkc NUMERIC DEFAULT 0, ifxs TEXT, ifzy TEXT, ifsx TEXT, ifzz TEXT, ifyc TEXT, ifxjkxs TEXT,
   ifjf TEXT, ifcxjf TEXT, ifdb TEXT, bz1 TEXT, je1 NUMERIC DEFAULT 0, bz2 TEXT,
   je2 NUMERIC DEFAULT 0, ifdbcx TEXT, ifjjcx TEXT, bzbz1 TEXT, bzbz2 TEXT, ifdjw TEXT, onlyid TEXT,
-  ifdel TEXT, ifdz TEXT, zkccb NUMERIC DEFAULT 0, ifzs TEXT, ifglkc TEXT, ifdsljj TEXT, ifjexs TEXT,
+  ifdel TEXT DEFAULT 'N', ifdz TEXT, zkccb NUMERIC DEFAULT 0, ifzs TEXT, ifglkc TEXT, ifdsljj TEXT, ifjexs TEXT,
   ifzdje TEXT, ifzdjg TEXT, cd TEXT, pp TEXT, fdl NUMERIC DEFAULT 0, fdje NUMERIC DEFAULT 0,
   tcl NUMERIC DEFAULT 0, ifycl TEXT, iftt TEXT, chgmode TEXT, chgtime TEXT, chgdate TEXT,
   PRIMARY KEY (no1, spno));

@@ -374,17 +374,17 @@ Namespace GetWcfDataSet
                     For Each oRow As DataRow In dTab.Rows
                         Dim sGroup As String = GetS.CVT(oRow("viptype")).Split("."c)(0)
                         Dim nJe As Decimal = GetS.CNT(oRow("je")), nJe1 As Decimal = GetS.CNT(oRow("je1"))
-                        Dim sSet As String = ""
+                        Dim sSet As String = "", nBy As Decimal = 0
                         Select Case UCase(GetS.CVT(oRow("mode")))
-                            Case "XS" : If sGroup = "积分" Then sSet = "jf=jf+" & nJe1.ToString(Globalization.CultureInfo.InvariantCulture)
-                            Case "JZ" : If sGroup = "积分" Then sSet = "jf=jf+" & nJe1.ToString(Globalization.CultureInfo.InvariantCulture) Else sSet = "syje=syje-" & nJe.ToString(Globalization.CultureInfo.InvariantCulture)
-                            Case "LY" : sSet = "sycs=sycs-1"
+                            Case "XS" : If sGroup = "积分" Then sSet = "jf=jf+@p1" : nBy = nJe1
+                            Case "JZ" : If sGroup = "积分" Then sSet = "jf=jf+@p1" : nBy = nJe1 Else sSet = "syje=syje-@p1" : nBy = nJe
+                            Case "LY" : sSet = "sycs=sycs-@p1" : nBy = 1
                         End Select
                         Dim sVip As String = GetS.CVT(oRow("vipid"))
                         If sTickets.Contains(sVip) Then
                             If sUsed.Add(sVip) AndAlso Exec("update vip_pq_lists set zt='N' where id=@p0 and zt='Y'", sVip) = 0 Then Return Text("NO")
                         ElseIf sSet <> "" Then
-                            Exec("update card set " & sSet & " where id=@p0", sVip)
+                            Exec("update card set " & sSet & " where id=@p0", sVip, nBy)
                         End If
                         Exec("insert into vip_jz_sub values(@p0,@p1,@p2,@p3,@p4,@p5,@p6,@p7,@p8,@p9,@p10,@p11,@p12,@p13)", sOnlyId, sSc, sSkj, sSky, sNy, sLsh,
                              oRow("mode"), oRow("tag"), oRow("pid"), oRow("ywlistid"), oRow("vipid"), oRow("viptype"), nJe, nJe1)
