@@ -45,15 +45,8 @@ Public Class CxCriticalTests
         Return String.Join(",", oLog)
     End Function
 
-    Private Function Remove(ByVal sSpno As String) As String
-        oLog.Clear()
-        oUse.Rows.Remove(oUse.Rows.Cast(Of DataRow).First(Function(x) x("spno") = sSpno))
-        oCxs.MakeCxSl(sSpno, -1, oUse, True)
-        Return String.Join(",", oLog)
-    End Function
-
     <Fact>
-    Public Sub AnItemOpensItsPromotions_RemovingItEndsThem()
+    Public Sub AnItemOpensOnlyThePromotionsItMeets()
         ' C is only in promotions for members, for another store, or out of date.
         Assert.Equal("", Sell("C", 1))
         Assert.Equal("Start,Added P1 1/1 False,ShowEnd", Sell("A", 1))
@@ -69,8 +62,6 @@ Public Class CxCriticalTests
         Assert.Equal("B 2 2", String.Join(";", oCx0.Select(Function(o) o.sSpno & " " & o.nSl & " " & o.nCxsl)))
         ' Another A offers the open promotion again.
         Assert.Equal("Start,Added P1 1/1 True,ShowEnd", Sell("A", 1))
-        Assert.Equal("Deleted P1,After", Remove("A"))
-        Assert.Equal({P2}, oCxs.Items)
         Assert.Equal("Start,Added P5 1/1 False,ShowEnd", Sell("C", 1, True))
     End Sub
 

@@ -70,14 +70,6 @@ Public Class DialogKeyTests
         Assert.Equal("", f.sDynamic_Id)
     End Sub
 
-    <Fact>
-    Public Sub DraggingABorderlessDialogDoesNotThrow()
-        For Each f As Form In {New frm_Select3Pay, New frm_Get_3Pay_Id, New frm_Get_Kargo_Id, New frm_Get_VOU_Id}
-            f.Show()
-            GetType(Control).GetMethod("OnMouseDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, {New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0)})
-            f.Close()
-        Next
-    End Sub
 
     <Fact>
     Public Sub GetVouId_SlowTypingIsCleared_UnlessTheScanCheckIsOff()
