@@ -41,8 +41,8 @@ Namespace ParaInfoClass
     ''' till: no printer, display, drawer, scale, card reader or outside payment; every sale check
     ''' off ("N"); no passwords. The caller may set each one. Yes/no settings read through isTrue
     ''' take Y/N; VipThCanUse, VipUseJFTs and vipScanMode are read straight as Boolean, so they take
-    ''' True/False (ParaBoolItem). Every property holds a value (never Nothing), because the engine walks them all
-    ''' by reflection. Paths default to files and folders under the program's own folder.
+    ''' True/False (ParaBoolItem). Every property holds a value (never Nothing), because the engine
+    ''' walks them all by reflection. Paths default to files and folders under the program's own folder.
     ''' </summary>
     Public Class ParaInfo
         Private Shared ReadOnly sBase As String = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("\"c, "/"c)

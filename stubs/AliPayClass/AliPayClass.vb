@@ -138,7 +138,7 @@ Namespace AliPayClass
                     .out_trade_no = o.Od
                     .trade_no = o.Td
                     .buyer_user_id = o.Buyer
-                    .trade_status = If(o.Revoked OrElse o.Refunded >= o.Je, "TRADE_CLOSED", "TRADE_SUCCESS")
+                    .trade_status = If(o.Closed, "TRADE_CLOSED", "TRADE_SUCCESS")
                     sTrade_no = o.Td
                     sBuyer_id = o.Buyer
                 End If

@@ -44,7 +44,7 @@ Namespace Alipay_Class_V2
             trade_no = o.Td
             buyer_user_id = o.Buyer
             total_amount = o.Je.ToString("0.00", CultureInfo.InvariantCulture)
-            trade_status = If(o.Revoked OrElse o.Refunded >= o.Je, "TRADE_CLOSED", "TRADE_SUCCESS")
+            trade_status = If(o.Closed, "TRADE_CLOSED", "TRADE_SUCCESS")
             send_pay_date = o.PayTime.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture)
         End Sub
     End Class

@@ -95,7 +95,7 @@ Namespace CMB_Pay
             Dim o As PayOrder = Nothing
             If oLedger.Seek(If(sOd = "", oPay_Para.merOrderNo, sOd), o) IsNot Nothing Then
                 p_Seek_Return = New CMB_Seek_Return("ORDER_NOT_EXIST", "订单不存在", Nothing)
-            ElseIf o.Revoked OrElse o.Refunded >= o.Je Then
+            ElseIf o.Closed Then
                 p_Seek_Return = New CMB_Seek_Return("ORDER_CLOSED", "订单已关闭", o)
             Else
                 p_Seek_Return = New CMB_Seek_Return("SUCCESS", "支付成功", o)

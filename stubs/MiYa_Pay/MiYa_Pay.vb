@@ -96,7 +96,7 @@ Namespace MiYa_Pay
                 Case Else
                     If oLedger.Seek(a(1), o) IsNot Nothing Then
                         sRet = "100006|NOTPAY|订单不存在"
-                    ElseIf o.Revoked OrElse o.Refunded >= o.Je Then
+                    ElseIf o.Closed Then
                         sRet = "100007|CLOSED|订单已关闭"
                     Else
                         sRet = Answer("PAID", o)

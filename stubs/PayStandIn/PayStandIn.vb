@@ -17,6 +17,11 @@ Namespace PayStandIn
         Public Revoked As Boolean
         Public PayTime As Date
 
+        ''' <summary>Revoked, or refunded in full: the order no longer pays anything.</summary>
+        Public Function Closed() As Boolean
+            Return Revoked OrElse Refunded >= Je
+        End Function
+
         ''' <summary>The amount in fen.</summary>
         Public Function Fen() As Long
             Return CLng(Je * 100)

@@ -77,7 +77,7 @@ Namespace TonLinkPay
         Public Function seek(ByVal sOd As String, ByVal bShow As Boolean) As TonLink_Return
             Dim o As PayOrder = Nothing
             If oLedger.Seek(sOd, o) IsNot Nothing Then Return New TonLink_Return("3888", "订单不存在", Nothing)
-            If o.Revoked OrElse o.Refunded >= o.Je Then Return New TonLink_Return("3999", "订单已撤销或已退款", o)
+            If o.Closed Then Return New TonLink_Return("3999", "订单已撤销或已退款", o)
             Return New TonLink_Return("0000", "", o)
         End Function
 

@@ -89,7 +89,7 @@ Namespace WFT_Class
             Dim o As PayOrder = Nothing
             If oLedger.Seek(If(sOd = "", out_trade_no, sOd), o) IsNot Nothing Then
                 p_Seek_Return = New WFT_Pay_Return("ORDERNOTEXIST", "订单不存在", Nothing, True)
-            ElseIf o.Revoked OrElse o.Refunded >= o.Je Then
+            ElseIf o.Closed Then
                 p_Seek_Return = New WFT_Pay_Return("ORDERCLOSED", "订单已关闭", o, True)
             Else
                 p_Seek_Return = New WFT_Pay_Return("", "", o, True)

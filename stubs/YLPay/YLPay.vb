@@ -90,7 +90,7 @@ Namespace YLPay
         Public Function Seek(ByVal sKind As String, ByVal sOd As String) As YL_Return
             Dim o As PayOrder = Nothing
             If oLedger.Seek(sOd, o) IsNot Nothing Then Return New YL_Return("05", "订单不存在", Nothing)
-            If o.Revoked OrElse o.Refunded >= o.Je Then Return New YL_Return("06", "订单已撤销或已退款", o)
+            If o.Closed Then Return New YL_Return("06", "订单已撤销或已退款", o)
             Return New YL_Return("00", "支付成功", o)
         End Function
 
