@@ -306,7 +306,7 @@ Partial Public Class XsSetInfo
                 Case XsItemState.XJBFBZK
                     '百分比折扣  计算方式  1.看是否有设置折扣金额.如果有将使用折扣金额计算=>上次已经累计计算的折扣
                     If Val(MyXjZk.XjZk.zkje.value.ToString()) <> 0 Then
-                        yYjzk = CDec(MyXjZk.XjZk.zkje.value)
+                        yYjzk += CDec(MyXjZk.XjZk.zkje.value)
                         Continue For
                     End If
 
@@ -315,8 +315,7 @@ Partial Public Class XsSetInfo
                     Dim ff As String = MyXjZk.XjZk.dw.value
 
                     ' The amount is the part not paid. For a base of 200 and a rate of 90:
-                    ' 200*(1-0.9)=20, stored as -20 unless the sign is "加". This case does not
-                    ' add to yYjzk.
+                    ' 200*(1-0.9)=20, stored as -20 unless the sign is "加".
                     nowZkje = (Me.Hjje(XsSetInfo.HjMode.OLDXSHJ) + yYjzk) * (1 - bfb / 100)
                     nowZkje = Math.Round(nowZkje, 2, MidpointRounding.AwayFromZero)
                     If ff <> "加" Then
@@ -325,6 +324,7 @@ Partial Public Class XsSetInfo
 
                     MyXjZk.XjZk.zkje.value = nowZkje
                     MyXjZk.XjZk.xsje.value = nowZkje
+                    yYjzk += nowZkje
 
                 Case XsItemState.XJQL
                     '小计去零

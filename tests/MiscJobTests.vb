@@ -45,7 +45,7 @@ Public Class MiscJobTests
 
     <Fact>
     Public Sub Receipt_ListsLinesCashDiscountAndTheStoresExtraBlock()
-        File.WriteAllText(oSet.XsUse.Para.WcfParaSetupFile, "[扩展打印]" & vbLf & "print_EXT=1-3" & vbLf & "print_EXT_1=Store {xsUse.Sc}" & vbLf & "print_EXT_2=Bye" & vbLf & "print_NO=5")
+        File.WriteAllText(oSet.XsUse.Para.WcfParaSetupFile, "[扩展打印]" & vbLf & "print_EXT=1-3" & vbLf & "print_EXT_1=Store {xsUse.Sc} till {Para.Skjno}" & vbLf & "print_EXT_2=Bye" & vbLf & "print_NO=5")
         Dim sFile As String = Template("[Print]", "{FOR XS}", "{@XS.longmc} {@XS.xsje|0.00} {@XS.nosuch||?}", "{NEXT}",
                                        "{FOR XJZK}", "{@XJZK.longmc} {@XJZK.xsje|0.00}", "{NEXT}", "Total {|0.00|@Xsje}", "{@PRINT.EXT}", "<{@PRINT.NO}>")
         UsePrinter(sFile)
@@ -53,7 +53,7 @@ Public Class MiscJobTests
         oSet.XsUse.Text = "1"
         oSet.XJJEZK()
         oSet.PrintData()
-        Assert.Equal("Cola 330ml 3.50 ?(Err)|Chips 100g 6.00 ?(Err)|小计金额折扣减(-1) -1.00|Total 8.50|Store 0001|Bye|<>|----|", Printed(sFile))
+        Assert.Equal("Cola 330ml 3.50 ?(Err)|Chips 100g 6.00 ?(Err)|小计金额折扣减(-1) -1.00|Total 8.50|Store 0001 till 01|Bye|<>|----|", Printed(sFile))
     End Sub
 
     <Fact>

@@ -258,6 +258,25 @@ Public Class SaleJobTests
         Assert.Equal(1, oSet.XjZkItems.Count)
     End Sub
 
+    ' C3, C5: a round-off after a percent discount rounds what that discount left, whether the
+    ' percent was worked out after another discount or re-entered before the round-off.
+    <Fact>
+    Public Sub OrderDiscounts_RoundOffAfterAPercentCountsIt()
+        Sell("00000002", 6)
+        Key("5.05", AddressOf oSet.XJJEZK)
+        Key("90", AddressOf oSet.XjBfbZk)
+        oSet.XjQl()
+        Assert.Equal(27.8D, Total())
+        oSet.ClearMe()
+        Sell("00000001", 3)
+        Sell("00000002", 1.5D)
+        Key("90", AddressOf oSet.XjBfbZk)
+        oSet.XjQl()
+        Key("85", AddressOf oSet.XjBfbZk)
+        Assert.Equal(16.5D, Total())
+        Assert.Equal(-0.07D, CDec(oSet.XjZkItems.Last.XjZk.zkje.value))
+    End Sub
+
     ' D3: a timed percent price books the new price less the retail price.
     <Fact>
     Public Sub CstTime_PercentPriceBooksTheChange()

@@ -13,6 +13,11 @@ Namespace ParaInfoClass
         Public Sub New(ByVal sValue As String)
             Value = sValue
         End Sub
+
+        ' A template that prints the setting ({Para.Name}) prints its text.
+        Public Overrides Function ToString() As String
+            Return Value
+        End Function
     End Class
 
     ''' <summary>
