@@ -221,7 +221,7 @@ Public Class GlobalSaleS
     Public Function Compare(ByVal x As Object, ByVal y As Object) As Integer
         Dim oitemx As GlobalSaleItem = CType(x, GlobalSaleItem)
         Dim oitemy As GlobalSaleItem = CType(y, GlobalSaleItem)
-        Return Val(oitemy.OldValue) - Val(oitemx.OldValue)
+        Return Val(oitemy.OldValue).CompareTo(Val(oitemx.OldValue))
     End Function
 
     ''' <summary>
