@@ -407,7 +407,7 @@ Public Module IxdeTroTools
         For Each s1 As String In st
             If Not s1 Is Nothing Then
                 If s1.Trim <> "" Then
-                    sV = GetItemValue(obj, s1)
+                    sV = GetItemValue(obj, s1.Trim)
                     If Not sV Is Nothing Then
                         sV = ReplacePara(sV)
                         s &= s1.Trim & "=" & sV & ","
