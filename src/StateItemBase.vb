@@ -21,7 +21,7 @@ Public Class StateItemBase
     Private _chgMode As String = "N"
     Public Property ChgMod As String
         Get
-            Return _chgMode
+            Return _chgMod
         End Get
         Set(value As String)
             _chgMod = value
