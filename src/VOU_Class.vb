@@ -101,7 +101,7 @@ Public Class VOU_Class
     ''' entry in turn.
     ''' </summary>
     Public Sub Canc_Vou_Data_PL(sVou_List As String)
-        Dim sArr() As String = sVou_List.Split(","c)
+        Dim sArr() As String = sVou_List.Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries)
         For Each itm As String In sArr
             Me.Canc_Vou_Data(itm)
         Next
@@ -432,6 +432,7 @@ Public Class VOU_Class
             Return ""
         End If
         Dim dFind_Row() As DataRow = Me.dSet_Vou.Tables(1).Select("id='" & sId & "' and pid='" & sPid & "'")
+        If dFind_Row.Length <= 0 Then Return ""
         Return dFind_Row(0).Item("xs_info").ToString
 
 
@@ -521,7 +522,7 @@ Public Class VOU_Class
             Return ""
         End If
 
-        Dim dFind_Row() As DataRow = Me.dSet_Vou.Tables(1).Select("id='" & sVou_id & "' and p_id='" & sP_id & "'")
+        Dim dFind_Row() As DataRow = Me.dSet_Vou.Tables(1).Select("id='" & sVou_id & "' and pid='" & sP_id & "'")
         If dFind_Row.Length <= 0 Then
             Return ""
         End If
