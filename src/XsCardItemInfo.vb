@@ -221,6 +221,7 @@ Imports VipTableInfo
         Next dTable
         ' The DataSet passed in is disposed here, so the caller must not use it after this call.
         VipDataSet.Dispose()
+        Return True
     End Function
 
 End Class
