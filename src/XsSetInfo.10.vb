@@ -53,6 +53,7 @@ Partial Public Class XsSetInfo
         oXpointList.CovertToMe(oCx1SelectEd)
         For Each ss As XpointSpnoList In oXpointList.Items
             i = 1
+            oItem.Clear()
             ' The highest position configured for this code sets the cycle length. A unit is only
             ' at a cycle end when i equals it.
             nRepeat = CInt(oXpointList.GetMaxSl(ss.sSpno))
@@ -328,9 +329,8 @@ Partial Public Class XsSetInfo
                 nLastPart = nLastPart + (0 - nme)
             End If
             i = i + 1
-            ' The per-line share is then multiplied by the partner's used quantity before it is
-            ' added to the amount.
-            nme = nUseSl * nme
+            ' The per-line share already reflects the line's amount, so it is added to the amount
+            ' as it is.
             nDyy = xsje + nme
             oLsXsItem.Xs.xsje.value = nDyy
             Dim nCxState As New XsCxState
@@ -380,7 +380,7 @@ Partial Public Class XsSetInfo
                     nCanUseSl = GetSpCanuseSl(s)
                     ' With isonce "Y", the cap is GetBs × cxsl × selectspz for the whole
                     ' promotion, minus the quantity already taken from earlier lines.
-                    If nCanUseSl >= xs0nX * dyCxsl * oCx.Cst0.selectspz.value Then
+                    If nCanUseSl + nDyUse >= xs0nX * dyCxsl * oCx.Cst0.selectspz.value Then
                         nCanUseSl = xs0nX * dyCxsl * oCx.Cst0.selectspz.value - nDyUse
                         dDyHasSp = True
                     End If

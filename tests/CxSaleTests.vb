@@ -54,7 +54,7 @@ Public Class CxSaleTests
     <Fact>
     Public Sub ItemsInAPromotionGetItsPriceOrGift_OthersDoNot()
         Sell("O", "A", "B", "B", "N", "N", "Z", "X", "Y*2", "Q", "Q", "M", "M")
-        Assert.Equal("O10 A8 B10 B10 G0 N10 N6 Z5 X10 Y16 Q7 Q7 M10 M5", Amounts())
+        Assert.Equal("O10 A8 B10 B10 G0 N10 N6 Z5 X10 Y18 Q7 Q7 M10 M5", Amounts())
     End Sub
 
     <Fact>
