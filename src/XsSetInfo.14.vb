@@ -197,7 +197,7 @@ Partial Public Class XsSetInfo
         End Try
     End Sub
     Public Shared Sub WriteString(ByVal sText As String)
-        If (sText <> "...") Then Return
+        If String.IsNullOrEmpty(sText) Then Return
 
         Dim sFile As String = ""
         Dim sr As StreamWriter = Nothing
