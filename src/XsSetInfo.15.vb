@@ -657,11 +657,12 @@ Partial Public Class XsSetInfo
         ' then assigns that value to the property of the same name, but only if the property is
         ' writable. Exceptions are logged through WriteError and shown in a message box.
         Dim curSaveTop As New SaveTop
-        Dim fs As New FileStream("c:\teste.xml", FileMode.Open)
+        Dim fs As FileStream = Nothing
 
         Dim xmlser As New XmlSerializer(curSaveTop.GetType(), "MyObj1")
         Dim tt3 As New SerializeAnyFreakingObject(Of Object)
         Try
+            fs = New FileStream("c:\teste.xml", FileMode.Open)
             curSaveTop = CType(xmlser.Deserialize(fs), SaveTop)
             fs.Close()
             fs.Dispose()
