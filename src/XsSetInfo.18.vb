@@ -279,7 +279,9 @@ Partial Public Class XsSetInfo
             Dim Winds As New China_UMS.frm_Select_C_T
             Winds.Je = nXsJe
             Winds.ShowDialog()
-            Select Case Winds.sPayType
+            Dim sSelType As String = Winds.sPayType
+            Winds.Dispose()
+            Select Case sSelType
                 Case ""
                     ' Closing the dialog without a choice returns this message before
                     ' oChian_Return is assigned, so callers must check the text before using
@@ -340,6 +342,7 @@ Partial Public Class XsSetInfo
         fLogin.ShowDialog()
         sGmid = ""
         sGmid = fLogin.sDynamic_Id
+        fLogin.Dispose()
         If sGmid = "" Then
             Return ""
         Else
