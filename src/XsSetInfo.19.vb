@@ -225,6 +225,7 @@ Partial Public Class XsSetInfo
             frm.WOP = oQQPay
             frm.ShowDialog()
             sOK = frm.sReturn
+            frm.Dispose()
             ' The reply is read again after the dialog closes, so the caller gets the state left
             ' by the dialog rather than the first reply.
             oQQReturn = oQQPay.oReturn_Pay
@@ -430,6 +431,7 @@ Partial Public Class XsSetInfo
         frm.Je = 0 - nXsJe
         frm.ShowDialog()
         sDynamic_Id = frm.sDynamic_Id
+        frm.Dispose()
         If sDynamic_Id = "" Then
             TonLinkPay.TonLink_Tools.showMessage("没有扫描退货码!", TonLinkPay.frm_TL_Message.Message_Icon.Error, "系统提示", ContentAlignment.MiddleCenter)
             Return "ERR:没有扫描退货码!"
