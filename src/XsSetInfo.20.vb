@@ -19,6 +19,7 @@ Partial Public Class XsSetInfo : Implements IDisposable
         oForm.Je = -nXsJe
         oForm.ShowDialog()
         sDynamic_Id = oForm.sDynamic_Id
+        oForm.Dispose()
         ' An empty scan stops before any refund parameter is set. This path alone returns its
         ' message with an "ERR:" prefix.
         If sDynamic_Id = "" Then
