@@ -479,8 +479,8 @@ Partial Public Class XsSetInfo
             ox = New WeiXin_YH_goods_detail_Info
             ox.goods_name = "其他商品"
             ' Carries the list value of every item beyond the itemized ones. For example, with a
-            ' list total of 500 and 480 already itemized, the price is 20.
-            ox.price = nTotalJe - nTotalYh
+            ' list total of 500 and 480 already itemized, the price is 2000 (fen).
+            ox.price = (nTotalJe - nTotalYh) * 100
             ox.quantity = 1
             oList.Add(ox)
         End If
