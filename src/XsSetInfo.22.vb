@@ -188,7 +188,7 @@ Partial Public Class XsSetInfo
         If nXsJe < 0 Then
             RaiseEvent ShowVipForm("支付宝退款V3", "正在访问支付宝服务器(V3)...", "", False)
             s3Pay = StartBackAliPay_V3(nXsJe, oAliReturn)
-            RaiseEvent ShowVipForm("支付宝退款V3", "正在访问支付宝服务器(V3)...", "", False)
+            RaiseEvent ShowVipForm("支付宝退款V3", "正在访问支付宝服务器(V3)...", "", True)
             bBackAliPay = True
         Else
             Try
@@ -212,11 +212,11 @@ Partial Public Class XsSetInfo
             ShowFormFix("支付宝V3", s3Pay, "", False)
             Return s3Pay
         End If
-        ' Reached only when s3Pay is "OK", so the message is shown but the value returned is still
-        ' "OK".
+        ' Reached only when s3Pay is "OK"; a missing response object is shown and returned as
+        ' "ERR".
         If oAliReturn Is Nothing Then
             ShowFormFix("支付宝V3", "支付宝支付错误,可能网络原因,可能其他原因", "", False)
-            Return s3Pay
+            Return "ERR"
         End If
         ' For refunds the caller's sText receives the signed amount, e.g. -12.50 becomes "-12.50".
         If bBackAliPay Then sText = nXsJe.ToString
