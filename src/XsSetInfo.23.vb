@@ -137,6 +137,7 @@ Partial Public Class XsSetInfo
         nDynId.Je = 0 - nXsJe
         nDynId.ShowDialog()
         sOld_od = nDynId.sDynamic_Id
+        nDynId.Dispose()
         ' An empty code means the dialog closed without a scan, so no request is sent.
         If sOld_od = "" Then
             WeiXinTools.showMessage("没有扫描退货码!", WeiXinPayClass.frm_Message.Message_Icon.NOMARL, "系统提示", ContentAlignment.MiddleCenter)
@@ -334,6 +335,7 @@ Partial Public Class XsSetInfo
 
         sILimit_Val = Val(RIni(XsUse.Para.WcfParaSetupFile, "威富通", "电子小票明细个数", "50"))
         If sILimit_Val <= 0 Or sILimit_Val > 50 Then sILimit_Val = 50
+        nILimit = CInt(sILimit_Val)
 
         nYsJeAll = Hjje(HjMode.XS)
         For Each xx1 As XsItemInfo In XsItems
@@ -613,7 +615,7 @@ Partial Public Class XsSetInfo
         If nXsJe < 0 Then
             RaiseEvent ShowVipForm("支付宝退款V2", "正在访问支付宝服务器(V2)...", "", False)
             sAliReturn = StartBackAliPay_V2(nXsJe, oAliReturn)
-            RaiseEvent ShowVipForm("支付宝退款V2", "正在访问支付宝服务器(V2)...", "", False)
+            RaiseEvent ShowVipForm("支付宝退款V2", "正在访问支付宝服务器(V2)...", "", True)
             bIsBack = True
         Else
             Try
@@ -638,7 +640,7 @@ Partial Public Class XsSetInfo
         ' operator.
         If oAliReturn Is Nothing Then
             ShowFormFix("支付宝V2", "支付宝支付错误,可能网络原因,可能其他原因", "", False)
-            Return sAliReturn
+            Return "ERR"
         Else
             ' On a successful refund sText gets the signed amount, e.g. "-12.50".
             If bIsBack = True Then
