@@ -77,7 +77,7 @@ Partial Public Class XsSetInfo
         ' payment error.
         If oAliReturn Is Nothing Then
             ShowFormFix("支付宝", "支付宝支付错误,可能网络原因,可能其他原因", "", False)
-            Return sResult
+            Return "支付宝支付错误,可能网络原因,可能其他原因"
         End If
         If bShowJe Then
             sText = nXsJe.ToString()
@@ -468,13 +468,6 @@ Partial Public Class XsSetInfo
 
         Dim oAliPay_V2 As New Alipay_Class_V2.AliPay_Order_V2
 
-        oAliReturn = oAliPay_V2.Make_Order(AlipayList_V2, sOut_Order, sAllText, "", nJe, XsUse.Sc & XsUse.Para.alipay_no_bz.Value, XsUse.Jqh, XsUse.Sky, sOld_od, "", "", "92-")
-
-        If oAliReturn Is Nothing Then
-            ShowFormFix("支付宝V2", "支付时发成网络问题!请稍后再试，如果顾客手机显示支付,请联系财务!", "", False)
-            Return "支付时发成网络问题!请稍后再试，如果顾客手机显示支付,请联系财务!"
-        End If
-
         If sInfo.Contains("会员充值") Then
             AlipayList_V2.Clear()
 
@@ -487,6 +480,13 @@ Partial Public Class XsSetInfo
             A.quantity = "1"
             A.price = nJe.ToString
             AlipayList_V2.Add(A)
+        End If
+
+        oAliReturn = oAliPay_V2.Make_Order(AlipayList_V2, sOut_Order, sAllText, "", nJe, XsUse.Sc & XsUse.Para.alipay_no_bz.Value, XsUse.Jqh, XsUse.Sky, sOld_od, "", "", "92-")
+
+        If oAliReturn Is Nothing Then
+            ShowFormFix("支付宝V2", "支付时发成网络问题!请稍后再试，如果顾客手机显示支付,请联系财务!", "", False)
+            Return "支付时发成网络问题!请稍后再试，如果顾客手机显示支付,请联系财务!"
         End If
 
         ' On an error with no trade number, the error text is returned. When a trade number
@@ -650,8 +650,8 @@ Partial Public Class XsSetInfo
 
         If sSqlString = "OK" Then
             WriteAliPay("支付成功:OD:" & sOut_Order & _
-            " TD:" & oAliReturn.Reaponse.trade_no & _
-            " UD:" & oAliReturn.Reaponse.buyer_user_id & _
+            " TD:" & If(oAliReturn Is Nothing, "", oAliReturn.Reaponse.trade_no) & _
+            " UD:" & If(oAliReturn Is Nothing, "", oAliReturn.Reaponse.buyer_user_id) & _
             " Je:" & nJe.ToString & _
             " Op_ID:" & sAllText)
         End If
