@@ -336,8 +336,8 @@ Partial Public Class XsSetInfo
         Catch ex As Exception
             WriteError(ex, "")
             RaiseEvent ShowVipFormFix("本地查询OD码失败", ex.Message, "FIX", False)
-            ' On failure the exception message is returned in place of "Have"/"No_Have".
-            Return ex.Message
+            ' On failure "ERR" is returned in place of "Have"/"No_Have".
+            Return "ERR"
         Finally
             ' The table is disposed on every path, including the return inside Try.
             If D Is Nothing Then
