@@ -610,6 +610,7 @@ Partial Public Class XsSetInfo
         ' A Nothing result is reported as a server access error and returned as ERR, which the
         ' caller shows as a query failure.
         If oYL_Return Is Nothing Then
+            RaiseEvent ShowVipForm("查询【银联支付】状态", "正在查询【银联支付】 状态...", "", True)
             ShowFormFix("银联支付", "查询出现错误!服务器访问出错", "", False)
             Return "ERR"
         End If
