@@ -168,12 +168,12 @@ Partial Public Class XsSetInfo
             itemInfo.D_GetValues = AddressOf GetValues '设置了一个委托，在vip模式修改单价的时候，会调用
 
             If S.TmC Then
-                itemInfo.Xs.xsje.value = S.nXsje
+                oXs.xsje.value = S.nXsje
             End If
             If osetValue IsNot Nothing Then
                 ' An nJe of -1 means the scale gave no amount, so xsje is left as it is.
                 If osetValue.nJe <> -1 Then
-                    itemInfo.Xs.xsje.value = osetValue.nJe
+                    oXs.xsje.value = osetValue.nJe
                 End If
             End If
             '常见做法是，1打印时是微小面值进行打印，
