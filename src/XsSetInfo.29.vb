@@ -419,7 +419,7 @@ Partial Public Class XsSetInfo
         End If
         ' The adjustment is the set price minus the unit price, times the quantity. With unit
         ' price 10, set price 8 and quantity 3, it gives -6, which is added to the old amount and
-        ' written to NowXs.
+        ' written to the line.
         If oMState.Id = XsItemState.DPZDJG Then
             Dim nZdjg As Decimal = nSr
             Dim nSl As Decimal = oItem.Xs.xssl.value
@@ -428,8 +428,8 @@ Partial Public Class XsSetInfo
             Dim nZk As Decimal = oItem.Xs.zkje.value
             Dim nNewZkje As Decimal = 0
             nNewZkje = (nZdjg - nLsj) * nSl
-            NowXs.Xs.xsje.value = nOldJe + nNewZkje
-            sReturn = Me.SetMStateNewValue(oMState, oItem, nOldJe, 0, 0, 0, nNewZkje, 0, nLsj, nZdjg, dIsOnly, "", sMode, Nothing)
+            oItem.Xs.xsje.value = nOldJe + nNewZkje
+            sReturn = Me.SetMStateNewValue(oMState, oItem, nOldJe, nOldJe + nNewZkje, 0, 0, nNewZkje, 0, nLsj, nZdjg, dIsOnly, "", sMode, Nothing)
         End If
         '单品指定金额
         If oMState.Id = XsItemState.DPZDJE Then
@@ -453,7 +453,7 @@ Partial Public Class XsSetInfo
             sReturn = Me.SetMStateNewValue(oMState, oItem, nOldje, nZdje, nOldSl, nSl, 0, 0, 0, 0, dIsOnly, "", sMode, Nothing)
         End If
         ' Uses the product record's pfj as the unit price and sets the amount to pfj × quantity +
-        ' zkje on NowXs. No state item values are updated in this branch.
+        ' zkje on the line, then records the old and new values on the state item.
         If oMState.Id = XsItemState.DPZDPFJ Then
             Dim nZdjg As Decimal = oItem.Sc0.pfj.value
             Dim nSl As Decimal = oItem.Xs.xssl.value
@@ -462,8 +462,9 @@ Partial Public Class XsSetInfo
             Dim nZk As Decimal = oItem.Xs.zkje.value
             Dim nNewZkje As Decimal = 0
             nNewZkje = (nZdjg * nSl) + nZk
-            NowXs.Xs.xsdj.value = nZdjg
-            NowXs.Xs.xsje.value = nNewZkje
+            oItem.Xs.xsdj.value = nZdjg
+            oItem.Xs.xsje.value = nNewZkje
+            sReturn = Me.SetMStateNewValue(oMState, oItem, nOldJe, nNewZkje, 0, 0, nNewZkje - nOldJe, 0, nLsj, nZdjg, dIsOnly, "", sMode, Nothing)
         End If
     End Sub
 
@@ -485,12 +486,12 @@ Partial Public Class XsSetInfo
                 Me.ReSetState(oItem, MState, sFh, nZk, True, sMode)
                 Continue For
             End If
-            If MState.Id = XsItemState.DPJEZK Then
+            If MState.Id = XsItemState.DPJEZK Or MState.Id = XsItemState.VIPJG Or MState.Id = XsItemState.VIPLY Then
                 Dim nZk As Decimal = MState.Value
                 Dim sFh As String = ""
-                ' A positive Value is passed with "+". Otherwise its magnitude is passed with a
-                ' blank sign, and ReSetState negates it again: Value -5 becomes 5 here and -5
-                ' there.
+                ' VIPJG and VIPLY are fixed-amount adjustments too. A positive Value is passed with
+                ' "+". Otherwise its magnitude is passed with a blank sign, and ReSetState negates it
+                ' again: Value -5 becomes 5 here and -5 there.
                 If nZk > 0 Then sFh = "+" Else nZk = 0 - nZk
                 Me.ReSetState(oItem, MState, sFh, nZk, True, sMode)
                 Continue For
@@ -515,10 +516,9 @@ Partial Public Class XsSetInfo
                 Me.ReSetState(oItem, MState, sFh, nZk, True, sMode)
                 Continue For
             End If
-            ' These kinds pass newLsj with a blank sign. ReSetState treats VIPJG and VIPLY as
-            ' fixed-amount adjustments and DPZDPFJ as a repricing to pfj; IC_VIPJG has no branch
-            ' there.
-            If MState.Id = XsItemState.DPZDPFJ Or MState.Id = XsItemState.VIPJG Or MState.Id = XsItemState.IC_VIPJG Or MState.Id = XsItemState.VIPLY Then
+            ' These kinds pass newLsj with a blank sign. ReSetState treats DPZDPFJ as a repricing to
+            ' pfj; IC_VIPJG has no branch there.
+            If MState.Id = XsItemState.DPZDPFJ Or MState.Id = XsItemState.IC_VIPJG Then
                 Dim nZk As Decimal = MState.newLsj
                 Dim sFh As String = ""
                 Me.ReSetState(oItem, MState, sFh, nZk, True, sMode)

@@ -51,6 +51,10 @@ Public Class VipTests
         ' The exception names entry P only, so both lines earn points: Fix(28 / 10) * 2.
         Assert.Equal({"28:4"}, oSet.GetVipJf().ToArray())
         Assert.Equal(4D, oSet.XsUse.VipNowJf)
+        ' A whole-sale percentage rebuilds each line's states and keeps the member price.
+        oSet.XsUse.Text = "90"
+        oSet.DpBfbZk(0, "ALL")
+        Assert.Equal({7.2D, 18D}, Amounts(oSet))
     End Sub
 
     <Fact>
