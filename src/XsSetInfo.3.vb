@@ -77,6 +77,7 @@ Partial Public Class XsSetInfo
         End If
         Dim nUsejf As Decimal = New Decimal()
         Dim nUsesl As Decimal = New Decimal()
+        Dim ocl As GetWcfDataSet.AccWcfData = Nothing
         Try
             ' This False call is paired with the True call in Finally, so the pair runs on every
             ' exit, including early returns.
@@ -108,7 +109,7 @@ Partial Public Class XsSetInfo
             ' A fresh GUID is sent to the server as the check code and printed as the lookup code
             ' on the receipt.
             Dim sCheck As String = System.Guid.NewGuid.ToString
-            Dim ocl As New GetWcfDataSet.AccWcfData(XsUse.Para.WcfSetupFile)
+            ocl = New GetWcfDataSet.AccWcfData(XsUse.Para.WcfSetupFile)
 
             ' The server receives the rows as a compressed byte array, not as a DataTable.
             Dim G2() As Byte = Me.ZipDataTable(dTab)
@@ -180,6 +181,9 @@ Partial Public Class XsSetInfo
             Return ex.Message
         Finally
             RaiseEvent ShowVipForm("兑换", "提交会员兑换请求...(23秒后超时.)", "", True)
+            If ocl IsNot Nothing Then
+                ocl.Dispose()
+            End If
         End Try
     End Function
 
@@ -209,7 +213,9 @@ Partial Public Class XsSetInfo
         ox.CompanyID = XsUse.Para.ICCardQyId.Value
         ' The dialog blocks until it closes, and it fills Temp1 through ICMaker.TempIC_Property.
         ox.ShowDialog()
-        If ox.DialogResult <> DialogResult.OK Then
+        Dim eResult As DialogResult = ox.DialogResult
+        ox.Dispose()
+        If eResult <> DialogResult.OK Then
             Temp1 = Nothing
             Return Nothing
         Else
@@ -293,7 +299,7 @@ Partial Public Class XsSetInfo
         s(0) = "ICCARD"
         s(1) = "IC"
         s(2) = Temp1.vipInfo.vipId
-        If s(1) = "" Then Return
+        If Trim(s(2)) = "" Then Return
         RaiseEvent ShowSeekICVip("IC", "IC卡查询", Temp1, Me)
         Temp1 = Nothing
         Return
@@ -428,6 +434,7 @@ Partial Public Class XsSetInfo
             Return Nothing
         Finally
             RaiseEvent ShowVipForm("充值/积分", "正在登录充值/积分服务器...", "", True)
+            ocl.Dispose()
         End Try
 
 
