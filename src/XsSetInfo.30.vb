@@ -117,9 +117,9 @@ Partial Public Class XsSetInfo
 
         szk = XsUse.Text
 
-        ' The typed value must satisfy 0 < |value| <= 100. Abs lets "-10" through. Empty text
-        ' counts as 0 and is refused here.
-        If (Math.Abs(Val(szk)) > 0 And Math.Abs(Val(szk)) <= 100) = False Then
+        ' Without a supplied rate, the typed value must satisfy 0 < |value| <= 100. Abs lets
+        ' "-10" through. Empty text counts as 0 and is refused here.
+        If _Zk = 0 And (Math.Abs(Val(szk)) > 0 And Math.Abs(Val(szk)) <= 100) = False Then
             XsUse.Text = ""
             XsUse.DisplayText = "折扣额度超过界限[应在0-100之间]"
             Exit Sub
@@ -254,10 +254,11 @@ Partial Public Class XsSetInfo
 
         Dim sResult As String = "ADD"
 
-        ' These two begin calls are paired with StateEndeddEvent and EndChange at the end of the
-        ' function.
+        ' These two begin calls are paired with StateEndeddEvent and EndChange in the Finally at
+        ' the end of the function, so every return closes them.
         BeginChange(sMode)
         oItem.StateBeginAddEvent(sMode)
+        Try
 
 
         ' Records nSr against the unchanged current amount, together with sFh, and always reports
@@ -375,9 +376,9 @@ Partial Public Class XsSetInfo
             If XsUse.Para.isLite = False Then
                 If oItem.Sc0.ifjczk.value = "Y" Then
                     Dim dzk1 As Decimal
-                    ' The margin here always subtracts the size of dv0 from xsje. For example,
-                    ' xsje 50, dv0 -8, jhj 4 and xssl 10 give (42 - 40) / 10 = 0.2.
-                    dzk1 = (((oItem.Xs.xsje.value - Math.Abs(dv0)) - (oItem.Xs.jhj.value * oItem.Xs.xssl.value)) / oItem.Xs.xssl.value)
+                    ' The margin here uses the new amount nv. For example, xsje 50, dv0 -8, jhj 4
+                    ' and xssl 10 give (42 - 40) / 10 = 0.2.
+                    dzk1 = ((nv - (oItem.Xs.jhj.value * oItem.Xs.xssl.value)) / oItem.Xs.xssl.value)
                     If dzk1 < oItem.Sc0.mlldq.value Then
                         RaiseEvent ShowVipFormFix("毛利检测", "指定价格的毛利小于系统中指定的数值!!(" + oItem.Sc0.spno.value + " " + oItem.Sc0.longmc.value + ")", "", False)
                         Return "NO"
@@ -904,11 +905,13 @@ Partial Public Class XsSetInfo
                        , oLyclass)
         End If
 
-        ' Closes the event and change scopes opened at the top, in reverse order.
-        oItem.StateEndeddEvent(sMode)
-
-        Me.EndChange(sMode)
         Return sResult
+        Finally
+            ' Closes the event and change scopes opened at the top, in reverse order.
+            oItem.StateEndeddEvent(sMode)
+
+            Me.EndChange(sMode)
+        End Try
     End Function
 
 
