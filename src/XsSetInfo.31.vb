@@ -332,6 +332,7 @@ Partial Public Class XsSetInfo
         SaveXsItemsToMdb(dTableRun) '保存所有的销售
         SaveXsfkToMdb(dTableRun)
         SaveXjzkToMdb(dTableRun)
+        Return True
     End Function
     Private Sub GlobalSaleToFile(ByVal sFile As String, ByVal sMode As String)
         _GlobalSale.SaveToFile(sFile, sMode)
