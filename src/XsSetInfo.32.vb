@@ -320,7 +320,7 @@ next1:
 
         For Each p As System.Reflection.PropertyInfo In aP
             s = p.GetValue(oState, Nothing)
-            IxdeTroTools.SetItemValue(o, p.Name, s.ToString)
+            IxdeTroTools.SetItemValue(o, p.Name, Convert.ToString(s))
         Next
     End Sub
 #End Region
@@ -594,16 +594,16 @@ next1:
         For Each oXsItem In Me.XsItems
             If oXsItem.Xs.spno.value = sSpno Then ''不降价的总数
                 nSpSl += oXsItem.Xs.xssl.value
-            End If
-            ''需要扣除限购数量
-            For Each oXsCxState In oXsItem.CxList
-                nSpSl -= oXsCxState.UseSl
-                If oXsCxState.RepeatSl <> 0 Then
-                    If UCase(oXsCxState.Critical.GetCxMode("MODE")) = UCase(sId) Then
-                        nSpSl += oXsCxState.UseSl
+                ''需要扣除限购数量
+                For Each oXsCxState In oXsItem.CxList
+                    nSpSl -= oXsCxState.UseSl
+                    If oXsCxState.RepeatSl <> 0 Then
+                        If UCase(oXsCxState.Critical.GetCxMode("MODE")) = UCase(sId) Then
+                            nSpSl += oXsCxState.UseSl
+                        End If
                     End If
-                End If
-            Next
+                Next
+            End If
 
         Next
         Return nSpSl
