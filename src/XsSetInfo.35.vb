@@ -271,7 +271,7 @@ Partial Public Class XsSetInfo
         Next
         oXsItem.CxList.Clear()
         oXsItem.IsCanGlobalSale = False
-        NowXs.StateEndeddEvent(sMode)
+        oXsItem.StateEndeddEvent(sMode)
     End Sub
     ''' <summary>
     ''' Returns False without adding anything for a blank package id or a missing or empty
