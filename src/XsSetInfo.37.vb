@@ -198,6 +198,7 @@ Partial Public Class XsSetInfo
             ' If unzipping gives Nothing, loading is skipped and control still reaches the
             ' get_Return call below.
             ds = ZipDbClass.DSClass.UnZipDataSet(ReDayString)
+            If Vou_Item Is Nothing Then Vou_Item = New VOU_Class(Me)
             If ds IsNot Nothing Then
                 ' set_Vou_Data receives a copy, which lets the original DataSet be disposed
                 ' right away. A non-"OK" result is shown and returned.
@@ -210,7 +211,7 @@ Partial Public Class XsSetInfo
                 End If
             End If
             ReString = Vou_Item.get_Return()
-            Return ""
+            Return ReString
         End If
     End Function
 
