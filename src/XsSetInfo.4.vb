@@ -68,6 +68,9 @@ Partial Public Class XsSetInfo
         If oIC Is Nothing Then
             Return "没有检测到IC卡!!"
         End If
+        If oIC.is_Fill_Ok Then
+            Return "本卡本次已经充值成功!!已经重复操作!!"
+        End If
         Dim Rel As String = ""
         Dim ReValue As String = ""
         ' nFQ and nF are passed to Fill_IC_Card and printed as the before and after values. nFH
@@ -710,8 +713,8 @@ Partial Public Class XsSetInfo
 
     ''' <summary>
     ''' Opens the old-card conversion dialog with Update4442Ok as its callback and the same reader
-    ''' settings as scanning, with no card-type check first. Exceptions are caught without any
-    ''' message, and Finally still closes the wait message.
+    ''' settings as scanning, with no card-type check first. Exceptions are caught and shown
+    ''' through ShowErr, and Finally still closes the wait message.
     ''' </summary>
     Public Sub Old4442_Update()
         Try
@@ -725,6 +728,7 @@ Partial Public Class XsSetInfo
             RaiseEvent ShowVipForm("升级IC卡", "正在启动升级程序", "", True)
             frmAA.ShowDialog()
         Catch ex As Exception
+            UseTools.ShowErr(ex, "")
 
         Finally
             RaiseEvent ShowVipForm("升级IC卡", "正在启动升级程序", "", True)
