@@ -238,8 +238,8 @@ Partial Public Class XsSetInfo
 		ReplGlobalValue = ReplaceExp(ReplGlobalValue, "@zqje", Hjje(XsSetInfo.HjMode.ZQ).ToString)
 		ReplGlobalValue = ReplaceExp(ReplGlobalValue, "@NowDateTime", Format(Date.Now, "yyyy-MM-dd HH:mm:ss"))
 		ReplGlobalValue = ReplaceExp(ReplGlobalValue, "@NowTime", Format(Date.Now, "HH:mm:ss"))
-		ReplGlobalValue = ReplaceExp(ReplGlobalValue, "@NowDate", Format(Date.Now, "yyyy-MM-dd"))
 		ReplGlobalValue = ReplaceExp(ReplGlobalValue, "@NowDateLong", Format(Date.Now, "yyyy年MM月dd日 HH时mm分ss秒  dddd"))
+		ReplGlobalValue = ReplaceExp(ReplGlobalValue, "@NowDate", Format(Date.Now, "yyyy-MM-dd"))
 
 		' @DateUserFormat formats the current time with the caller's sFormat, so "yyyy/MM/dd"
 		' gives a date with slashes. With a blank sFormat the token is left untouched.
@@ -594,7 +594,7 @@ Partial Public Class XsSetInfo
 		Reflection.BindingFlags.Instance Or Reflection.BindingFlags.IgnoreCase)
 
 			ot = objOneProp.GetValue(obj, Nothing)
-			If ot.GetType IsNot GetType(ParaInfoClass.ParaItem) Then
+			If ot Is Nothing OrElse ot.GetType IsNot GetType(ParaInfoClass.ParaItem) Then
 				Continue For
 			End If
 			If ot Is Nothing Then
