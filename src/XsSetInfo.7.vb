@@ -157,10 +157,11 @@ Partial Public Class XsSetInfo
         End If
         If dJeMode = "BFB" Then
             ' BFB scales lsj: lsj 10 with je 0.8 gives 8.00, rounded half away from zero to two
-            ' places.
+            ' places, and books its difference from lsj, -2.
             dZk = oXsInfo.Xs.lsj.value * dJe
             dZk = Math.Round(dZk, 2, MidpointRounding.AwayFromZero)
             oXsInfo.Xs.dcsm2.value = "CST百分比售价:" & dZk.ToString
+            dZk = dZk - oXsInfo.Xs.lsj.value
         End If
         If dJeMode = "JIX" Then
             dZk = dJe
@@ -247,9 +248,11 @@ Partial Public Class XsSetInfo
         Dim dZk As Decimal = 0 '促售价折扣
         Dim dZkSm As String = "" '促售价 折扣说明
         oXsInfo.Xs.zksm.value = ""
-        ' The cost is adjusted before any price rule is checked. So a row whose threshold is later
-        ' not met has still changed this item's cost.
-        set_Xs_Item_Cb_Xx(oXsInfo, dRow)
+        ' For rules other than count, amount or Nth-item thresholds, the cost is adjusted here.
+        ' Threshold rules adjust the cost of each item in their group below.
+        If dOst1 <> "够数" And dOst1 <> "够金额" And dOst1 <> "第N个" Then
+            set_Xs_Item_Cb_Xx(oXsInfo, dRow)
+        End If
         If dOst1.Trim = "" Then
             ' For the plain rule, FIX, ADD and BFB also set the unit price xsdj directly, in
             ' addition to producing the discount that is booked below.

@@ -277,12 +277,15 @@ Public Class SaleJobTests
         Assert.Equal(-0.07D, CDec(oSet.XjZkItems.Last.XjZk.zkje.value))
     End Sub
 
-    ' D3: a timed percent price books the new price less the retail price.
+    ' D3: a timed percent price, plain or once a count is reached, books the new price less the
+    ' retail price.
     <Fact>
     Public Sub CstTime_PercentPriceBooksTheChange()
         oSet.cstTimeTab.Rows.Add("T1", "00000002", "", "2000-01-01", "2099-12-31", "", "", "00:00:00", "23:59:59", "SPNO", "", "", "", "", 0.8D, 0, "", "BFB")
+        oSet.cstTimeTab.Rows.Add("T2", "00000001", "", "2000-01-01", "2099-12-31", "", "", "00:00:00", "23:59:59", "SPNO", "够数", "", "", "2", 0.8D, 0, "", "BFB")
         Sell("00000002", 2)
-        Assert.Equal("2x9.6", Lines())
+        Sell("00000001", 2)
+        Assert.Equal("2x9.6 2x5.6", Lines())
     End Sub
 
     ' C7: the server check applies only to the controlled modes outside exempt stores.
