@@ -83,13 +83,14 @@ Partial Class XsSetInfo
             oXsInfo.Xs.xsdj.value += bCB
             oXsInfo.Xs.dcsm2.value = "*加减售价:" & bCB.ToString
         End If
-        ' BFB: lsj 10 with je 0.85 gives 8.50, which becomes both xsdj and the per-unit value
-        ' passed on.
+        ' BFB: lsj 10 with je 0.85 gives 8.50, which becomes xsdj; the per-unit value passed on
+        ' is its difference from lsj, -1.50.
         If sBaseJE = "BFB" Then
             adj_je = oXsInfo.Xs.lsj.value * bCB
             adj_je = Math.Round(adj_je, 2, MidpointRounding.AwayFromZero)
             oXsInfo.Xs.xsdj.value = adj_je
             oXsInfo.Xs.dcsm2.value = "*百分比售价:" & adj_je.ToString
+            adj_je = adj_je - oXsInfo.Xs.lsj.value
         End If
 
         If sBaseJE = "JIX" Then
@@ -234,6 +235,7 @@ Partial Class XsSetInfo
             adj_je = Math.Round(adj_je, 2, MidpointRounding.AwayFromZero)
             oXsInfo.Xs.xsdj.value = adj_je
             oXsInfo.Xs.dcsm2.value = "*百分比售价:" & adj_je.ToString
+            adj_je = adj_je - oXsInfo.Xs.lsj.value
         End If
 
         If sBaseJE = "JIX" Then
