@@ -112,8 +112,9 @@ Partial Public Class XsSetInfo
                                 ' Amount for the slice is the rule's amount per unit for that
                                 ' break point, looked up with the line's list price, times the
                                 ' slice quantity.
-                                spJgV = oXpointList.GetOtherJeBySpno(xsItem.Xs.spno.value, oXpointSlUseV.xPoint, xsItem.Xs.lsj.value) * oXpointSlUseV.nUsesl
+                                spJgV = oXpointList.GetOtherJeBySpno(xsItem.Xs.spno.value, oXpointSlUseV.xPoint, xsItem.Xs.lsj.value)
                                 If spJgV <> -1 Then
+                                    spJgV = spJgV * oXpointSlUseV.nUsesl
                                     ' The break point is passed both as the state's point quantity
                                     ' and as its index.
                                     Call AddAllXpointJeState(sLx, sMode, oCx, xsItem, xsListV, oXpointSlUseV.xPoint, oXpointSlUseV.xPoint, oXpointSlUseV.nUsesl, spJgV, sGudi) '符合促销才加促销支持
@@ -262,7 +263,7 @@ Partial Public Class XsSetInfo
                             Else
                                 spJgV = xsItemV.nCanUseSl * spJg
                             End If
-                            nFirstAllSl = nFirstAllSl - nUsedSl
+                            nFirstAllSl = Math.Max(nFirstAllSl - nUsedSl, 0D)
                         Else
                             ' With no full group, the rate is looked up by the running total
                             ' modulo the threshold.
