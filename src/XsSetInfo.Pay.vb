@@ -534,8 +534,10 @@ Partial Public Class XsSetInfo
             ' counts as failure.
             If oFrm_Canc_Pay.P_Return <> "OK" Then
                 ShowFormFix("支付宝", "撤销失败!请联系[财务部门]进行查询" & vbCrLf & oFrm_Canc_Pay.P_Return, "", False)
+                oFrm_Canc_Pay.Dispose()
                 Return "ERR"
             End If
+            oFrm_Canc_Pay.Dispose()
             Return "OK:" & sCancV2Id
         End If
 
