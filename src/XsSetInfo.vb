@@ -394,10 +394,10 @@ Imports China_UMS
                 XsUse.Xssl = 1
             Catch ex As Exception
                 ' A bad JSON reply, a missing column or an AddSp failure lands here. Items added
-                ' before the failing row stay in the sale, and the error is only logged, not
-                ' shown.
+                ' before the failing row stay in the sale, and the error is logged and shown.
                 Dim sErr As String = smartOneLight.Tools.get_Error_message(ex, "")
                 smartOneLight.Tools.Write_Log(sErr, p_log_Bz, 1024000, "APP")
+                smartOneLight.Tools.ShowErr(ex, "")
                 Exit Sub
             Finally
                 XsUse.Text = ""
