@@ -143,6 +143,7 @@ Partial Public Class XsSetInfo
         Dim PtObj As Object = Nothing
         Dim UserDs As DataSet = Nothing
         Dim myVip As New GetWcfDataSet.AccWcfData(XsUse.Para.WcfSetupFile)
+        Try
         Dim retValue As String = ""
         Dim nError As Boolean = False
         Dim bIsShowPay As Boolean = False
@@ -184,9 +185,11 @@ Partial Public Class XsSetInfo
         ' frm.pay_mode.
         frm.ShowDialog()
         If frm.DialogResult = Windows.Forms.DialogResult.No Then
+            frm.Dispose()
             Return "取消【充值/充积分/充次数】"
         End If
         sPay_mode = frm.pay_mode
+        frm.Dispose()
         ' Modes other than 3PAY need the cashier to confirm with Yes in a dialog that names the
         ' mode and defaults to NO.
         If UCase(sPay_mode) <> "3PAY" Then
@@ -402,6 +405,9 @@ Partial Public Class XsSetInfo
         End If
 
         Return ErrMsg
+        Finally
+            myVip.Dispose()
+        End Try
     End Function
 
     '会员积分兑换--单据
@@ -413,6 +419,8 @@ Partial Public Class XsSetInfo
         Dim mrc As String = ""
         RaiseEvent ShowVipForm("兑换", "提交积分兑换单据...(30秒后超时.)", "", False)
         mrc = myvip.VipSubJfDh(XsUse.Sc, XsUse.Skj, XsUse.Sky, XsUse.Ny, vipJfdhType, Nothing, Nothing)
+        RaiseEvent ShowVipForm("兑换", "提交积分兑换单据...(30秒后超时.)", "", True)
+        myvip.Dispose()
         Dim rClass As New smartOneLight.r_class
         ' r_class parses the reply into r_code, r_msg and named values. Anything other than an OK
         ' code shows the server message and returns it.
