@@ -70,16 +70,21 @@ Public Class M_SaleStateItem
         sTmp = Replace(sTmp, vbCr, "")
         sTmp = Replace(sTmp, vbTab, "")
         GetS.WIni(sFile, sSection, sIdKey, sTmp)
-        ' The companion section holds the index only when CxState is set; LoadFromFile reads a
-        ' missing key as -1 and then leaves CxState untouched.
+        ' The companion section holds the index when CxState is set and -1 otherwise; LoadFromFile
+        ' reads -1 or a missing key as no CxState and leaves CxState untouched.
         If Not CxState Is Nothing Then
             GetS.WIni(sFile, sSection & "_XsCxState", sIdKey, XsCxstateIndex.ToString)
+        Else
+            GetS.WIni(sFile, sSection & "_XsCxState", sIdKey, "-1")
         End If
 
     End Sub
     Public Sub SaveToFileAll(ByVal sFile As String, ByVal nIndex As Integer)
         Dim sTmp As String
         sTmp = IxdeTroTools.GetObjPropertyString(Me, New Type() {GetType(XsCxState)})
+        sTmp = Replace(sTmp, vbLf, "")
+        sTmp = Replace(sTmp, vbCr, "")
+        sTmp = Replace(sTmp, vbTab, "")
         ' Each item gets its own key in the shared XsStateItems section, for example XsState0
         ' for nIndex 0 and XsState3 for nIndex 3.
         GetS.WIni(sFile, "XsStateItems", "XsState" & nIndex.ToString, sTmp)
