@@ -7,8 +7,8 @@ Public Class frm_Get_VOU_Id
     Public Para As ParaInfoClass.ParaInfo = Nothing
     Public Delegate Sub DD_textClear()
     ''' <summary>
-    ''' The timer's Elapsed event runs off the UI thread, so speed clears the text box through this
-    ''' delegate with Me.Invoke.
+    ''' The timer raises its Elapsed event on the form's thread, and speed clears the text box
+    ''' through this delegate with Me.Invoke.
     ''' </summary>
     Public d_textClear As DD_textClear = New DD_textClear(AddressOf textClear) ' 保护控件用
     Dim dkey As Boolean = False
@@ -117,6 +117,7 @@ Public Class frm_Get_VOU_Id
     Private Sub frm_Get_VOU_Id_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         timer = New Timers.Timer
         timer.Interval = _CheckTime
+        timer.SynchronizingObject = Me
         ' Removing the handler before adding it keeps speed attached once per tick. The timer
         ' stays stopped until StartCheckScan decides.
         RemoveHandler timer.Elapsed, AddressOf speed
@@ -147,6 +148,7 @@ Public Class frm_Get_VOU_Id
     Private Sub speed(ByVal send As Object, ByVal e As System.Timers.ElapsedEventArgs)
         ' Stopping the timer while the handler runs prevents overlapping ticks. The first tick
         ' only starts the stopwatch.
+        If timer Is Nothing OrElse oWatch_Key Is Nothing Then Exit Sub
         timer.Stop()
         If oWatch_Key.IsRunning = False Then
             oWatch_Key.Start()
