@@ -70,7 +70,7 @@ Partial Public Class XsSetInfo
                     ' nUseBs 2, nSpCxSl 1, selectspz 3 gives a cap of 6. Line A with 4 usable is
                     ' under the cap, so it uses 4. Line B with 8 usable reaches the cap, so it
                     ' uses 6 − 4 = 2, and the loop then ends.
-                    If nUse >= oReturn.nUseBs * nSpCxSl * oCx.Cst0.selectspz.value Then
+                    If nUse >= oReturn.nUseBs * nSpCxSl * oCx.Cst0.selectspz.value - nOtherUseSl Then
                         nUse = oReturn.nUseBs * nSpCxSl * oCx.Cst0.selectspz.value - nOtherUseSl
                         dIfJustOne = True
                     End If
