@@ -1,7 +1,7 @@
 Imports MicrocodeShared.MicrocodeStrIoClass
 Imports Xunit
 
-''' <summary>The DataChanged.Ini counters of job H5, kept by WriteCount under Para.WcfSetupPath.</summary>
+''' <summary>The DataChanged.Ini counters, kept by WriteCount under Para.WcfSetupPath.</summary>
 Public Class DataChangedIniTests
 
     <Fact>

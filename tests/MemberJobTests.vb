@@ -4,9 +4,9 @@ Imports Xunit
 Imports MicrocodeShared.MicrocodeStrIoClass
 
 ''' <summary>
-''' Member (I) and IC card (J) jobs, F20/F21: a till from the example's setup over a fresh folder,
-''' its data server holding card C1 (Ann, group G, 50 on account, 100 points) and its reader the
-''' card IC1 (M1, company Q, 30 stored, 10 points), which lies on the reader.
+''' Member and IC card jobs, paying by card included: a till from the example's setup over a
+''' fresh folder, its data server holding card C1 (Ann, group G, 50 on account, 100 points) and
+''' its reader the card IC1 (M1, company Q, 30 stored, 10 points), which lies on the reader.
 ''' </summary>
 Public Class MemberJobTests
     Implements IDisposable
@@ -55,7 +55,7 @@ Public Class MemberJobTests
     End Sub
 
     <Fact>
-    Public Sub F20_PayingCardSettlesTheSale_ServerTakesTheBalanceOnlyWithThePassword()
+    Public Sub PayingCardSettlesTheSale_ServerTakesTheBalanceOnlyWithThePassword()
         oSrv.RunSqlIud("insert into yw_lists(pid, id, type) values('G', 'S', '支付.储值'); update card set kl = '7'")
         Sell("00000001")
         oSet.GetPassword = Function(s) "8"
@@ -68,7 +68,7 @@ Public Class MemberJobTests
     End Sub
 
     <Fact>
-    Public Sub I1_Package_LinesAtItsPrice_OneUseTakenAtCheckout()
+    Public Sub Package_LinesAtItsPrice_OneUseTakenAtCheckout()
         oSrv.RunSqlIud("insert into yw_lists(pid, id, type, valuemain) values('G', 'T', '套餐.午餐', 'T1'); update card set sycs = 3;" &
                        "insert into vip_spgroupmx(parentid, id, spno, jg) values('T1', 'R1', '00000002', 4)")
         oSet.ScanVip("XS", "C1")
@@ -80,7 +80,7 @@ Public Class MemberJobTests
     End Sub
 
     <Fact>
-    Public Sub I4_PointsPostedAtCheckout()
+    Public Sub PointsPostedAtCheckout()
         oSrv.RunSqlIud("insert into yw_lists(pid, id, type, valuefield, valuemain) values('G', 'J', '积分.消费', 1, '2')")
         Sell("00000002")
         oSet.ScanVip("XS", "C1")
@@ -96,7 +96,7 @@ Public Class MemberJobTests
     End Sub
 
     <Fact>
-    Public Sub I1_Ticket_MemberPrice_UsedUpAtCheckout()
+    Public Sub Ticket_MemberPrice_UsedUpAtCheckout()
         oSrv.RunSqlIud("insert into vip_pq_lists(id, pid) values('123', 'G'); insert into yw_lists(pid, id, type) values('G', 'P', '价格.会员价')")
         oSet.Acc.RunSqlIud("update sc0 set hyj = 3")
         Sell("00000001")
@@ -107,7 +107,7 @@ Public Class MemberJobTests
     End Sub
 
     <Fact>
-    Public Sub I4_AdvancedRules_ExceptionEarnsNothing_RuleDoubled()
+    Public Sub AdvancedRules_ExceptionEarnsNothing_RuleDoubled()
         oSrv.RunSqlIud("insert into yw_lists(pid, id, type) values('G', 'J', '积分.消费');" &
             "insert into vip_jf_use(pid, id, jf_type, jf_type_check, jfds, mdz_use) values('G', 'A', 'ALL', 'U', 3, '0001');" &
             "insert into vip_jf_lw(pid, id, jf_type, jf_type_check, bh_lists) values('G', 'L', 'SPNO', 'F', '00000001');" &
@@ -120,7 +120,7 @@ Public Class MemberJobTests
     End Sub
 
     <Fact>
-    Public Sub I2_SeekVip_ShowsTheMember_SaleUntouched()
+    Public Sub SeekVip_ShowsTheMember_SaleUntouched()
         oSrv.RunSqlIud("insert into yw_lists(pid, id, type) values('G', 'P', '价格.会员价')")
         Dim oSeen As XsCardItemInfo = Nothing
         AddHandler oSet.ShowSeekVip, Sub(a, b, o, s) oSeen = o
@@ -130,14 +130,14 @@ Public Class MemberJobTests
     End Sub
 
     <Fact>
-    Public Sub I6_VipChangePassword()
+    Public Sub VipChangePassword()
         Assert.True(oSet.VipChangePassword("C1", "42"))
         Assert.Equal("42", oSrv.RunOneOne("select kl from card", "card"))
         Assert.False(oSet.VipChangePassword("C9", "42"))
     End Sub
 
     <Fact>
-    Public Sub I5_Redeem_PointsOffTheCard()
+    Public Sub Redeem_PointsOffTheCard()
         oSrv.RunSqlIud("insert into vip_jfdh values('G1', 'Gift', 30, 5)")
         Dim ds As DataSet = oSet.VipJfdh("C1")
         Dim dTab As DataTable = ds.Tables("JFDH")
@@ -147,7 +147,7 @@ Public Class MemberJobTests
     End Sub
 
     <Fact>
-    Public Sub J1_ICCardSale_MemberPrice_DiscountFromItsTier()
+    Public Sub ICCardSale_MemberPrice_DiscountFromItsTier()
         oSet.Acc.RunSqlIud("update sc0 set hyj = 3 where spno = '00000001'")
         GetS.WIni(sCards, "IC1", "gm", "CHD")
         GetS.WIni(sCards, "IC1", "zk", "5:9")
@@ -162,7 +162,7 @@ Public Class MemberJobTests
     End Sub
 
     <Fact>
-    Public Sub F21_J3_ICPayment_WrittenOnTheCardAtCheckout()
+    Public Sub ICPayment_WrittenOnTheCardAtCheckout()
         Sell("00000001") ' an item as the README puts it in (ifdel takes its default)
         oSet.JZMore()
         oSet.ICCard_Sale_Jz()
@@ -177,7 +177,7 @@ Public Class MemberJobTests
     End Sub
 
     <Fact>
-    Public Sub J1_J2_WrongPasswordAndLostCardRefused_MemberRangeGoesToTheServer()
+    Public Sub WrongPasswordAndLostCardRefused_MemberRangeGoesToTheServer()
         oSet.XsUse.Para.ICCardPassword.Value = "x"
         oSet.ICCard_Sale()
         Assert.Equal("此IC卡:密码错误", oSet.XsUse.DisplayText)
@@ -195,7 +195,7 @@ Public Class MemberJobTests
     End Sub
 
     <Fact>
-    Public Sub J4_SeekICVip()
+    Public Sub SeekICVip()
         Dim oSeen As ICCard_APP.ICProperty = Nothing
         AddHandler oSet.ShowSeekICVip, Sub(a, b, o, s) oSeen = o
         oSet.SeekICVip()
@@ -203,21 +203,21 @@ Public Class MemberJobTests
     End Sub
 
     <Fact>
-    Public Sub I3_VipFill_ByCashOnceConfirmed()
+    Public Sub VipFill_ByCashOnceConfirmed()
         Answer(Sub(f) Key(f, "2"c), Sub(f) f.DialogResult = DialogResult.Yes)
         Assert.StartsWith("OK:50,20,70,", oSet.VipFill("JE", "C1", "Ann", "", "20", "", "", "138"))
         Assert.Equal(70D, Card("syje"))
     End Sub
 
     <Fact>
-    Public Sub I5_RedeemDocument_PointsOffOnce()
+    Public Sub RedeemDocument_PointsOffOnce()
         oSrv.RunSqlIud("insert into vip_jfdh_dj(id, vipid, spno, mc, jf) values('D1', 'C1', 'G1', 'Gift', 30)")
         Assert.Equal("OK", oSet.VipSubJfdh_Dj("D1"))
         Assert.Equal(70D, Card("jf"))
     End Sub
 
     <Fact>
-    Public Sub I7_ActivateKargo()
+    Public Sub ActivateKargo()
         oSrv.RunSqlIud("insert into kargo(id, ms) values('K123456789012345', 'Card {id} active')")
         Answer(Sub(f)
                    DirectCast(f, frm_Get_Kargo_Id).text_DId.Text = "K123456789012345"
@@ -228,7 +228,7 @@ Public Class MemberJobTests
     End Sub
 
     <Fact>
-    Public Sub J5_VipICFill_ServerThenCard()
+    Public Sub VipICFill_ServerThenCard()
         oSrv.RunSqlIud("insert into card(id, mc) values('IC1', 'Bob')")
         Dim oIC As New ICCard_APP.ICProperty
         Assert.True(oSet.ScanIC_Card(oIC))
@@ -243,7 +243,7 @@ Public Class MemberJobTests
     End Sub
 
     <Fact>
-    Public Sub J6_ICRedeem_CardGivenBackWhenTheServerRefuses()
+    Public Sub ICRedeem_CardGivenBackWhenTheServerRefuses()
         oSrv.RunSqlIud("insert into card(id, mc, jf) values('IC1', 'Bob', 5); insert into vip_jfdh values('G1', 'Gift', 6, 5)")
         Dim oIC As ICCard_APP.ICProperty = Nothing
         Dim dTab As DataTable = oSet.VipJfdh_IC("", oIC).Tables("JFDH")
@@ -257,7 +257,7 @@ Public Class MemberJobTests
     End Sub
 
     <Fact>
-    Public Sub J7_UpgradeOtherCompanysM1()
+    Public Sub UpgradeOtherCompanysM1()
         GetS.WIni(sCards, "IC1", "qyid", "Z")
         oSet.OtherM1_Update()
         Assert.Equal("Q U", GetS.RIni(sCards, "IC1", "qyid", "") & " " & GetS.RIni(sCards, "IC1", "up", ""))

@@ -56,7 +56,7 @@ Friend Class Cashier
     End Sub
 End Class
 
-''' <summary>Payments (F) and the cancel/refund jobs (G), through the example's till and the gateway stand-ins.</summary>
+''' <summary>Payments and the cancel/refund jobs, through the example's till and the gateway stand-ins.</summary>
 Public Class PayJobTests
     Private ReadOnly sWork As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
     Private ReadOnly oSet As XsSetInfo
@@ -114,7 +114,7 @@ Public Class PayJobTests
         Return o.orderInfo.out_trade_no
     End Function
 
-    ''' <summary>Clears the sale and sells one item, returned (B6) when bReturn.</summary>
+    ''' <summary>Clears the sale and sells one item, returned when bReturn.</summary>
     Private Sub Sell(sCode As String, Optional bReturn As Boolean = False)
         oSet.ClearMe()
         oSet.XsUse.Xssl = 1
@@ -145,7 +145,7 @@ Public Class PayJobTests
     End Function
 
     <Fact>
-    Public Sub F4F5_ScannedWeChatCode_PaysTheBalance_BooksTradeNo_ChecksOut_NoOtherTenderBeside()
+    Public Sub ScannedWeChatCode_PaysTheBalance_BooksTradeNo_ChecksOut_NoOtherTenderBeside()
         Merchants()
         Sell("00000001")
         Pay("XJJZ", "1")
@@ -159,7 +159,7 @@ Public Class PayJobTests
     End Sub
 
     <Fact>
-    Public Sub F4_CodePrefixPicksTheProvider_FromDefaultsOrIniRanges_NonNumericScanIsReported()
+    Public Sub CodePrefixPicksTheProvider_FromDefaultsOrIniRanges_NonNumericScanIsReported()
         Dim oWant As New Dictionary(Of String, String) From {{"62355", "CMBPAY"}, {"63", "YLPAY"}, {"13", "WXPAY"},
             {"28", "ALIPAY"}, {"87", "WANJIKA"}, {"91", "QQPAY"}, {"51", "EPAY"}, {"42", "JDPAY"}, {"70", ""}}
         For Each p In oWant
@@ -190,7 +190,7 @@ Public Class PayJobTests
     End Sub
 
     <Fact>
-    Public Sub F5ToF13G1_EachProviderAndChannel_PaysItsScannedCode_AndRefundsItOnAReturnSale()
+    Public Sub EachProviderAndChannel_PaysItsScannedCode_AndRefundsItOnAReturnSale()
         Gateways()
         For Each p In {({"28", "ALIPAY", "alipay", "", "1"}), ({"29", "ALIPAY", "alipay", "alipay|Ver=3.0", "1"}), ({"25", "ALIPAY", "alipay", "alipay|Ver=2.0", "1"}), ({"91", "QQPAY", "qqpay", "", "3"}), ({"87", "WANJIKA", "WanJiKA_Class", "", "9"}), ({"62355", "CMBPAY", "CMB_Pay", "", "6"}),
                        ({"51", "MIYA", "MiYa_Pay", "", "7"}), ({"13", "WXPAY", "TonLinkPay", "WeiXinPay|使用通联支付接口=Y", "2"}),
@@ -209,7 +209,7 @@ Public Class PayJobTests
     End Sub
 
     <Fact>
-    Public Sub F1F2_CashGivesChange_CustomTendersTakeTheirName_UnknownTenderIsRefused()
+    Public Sub CashGivesChange_CustomTendersTakeTheirName_UnknownTenderIsRefused()
         oSet.XsUse.Para.User1.Value = "Shop card"
         Sell("00000002")
         Pay("USER1", "2")
@@ -221,7 +221,7 @@ Public Class PayJobTests
     End Sub
 
     <Fact>
-    Public Sub F1F2_TenderRules_SubtotalFirst_AmountCap_CombinationLimits()
+    Public Sub TenderRules_SubtotalFirst_AmountCap_CombinationLimits()
         oSet.XsUse.Para.Xsxj.Value = "Y"
         oSet.XsUse.Para.maxNumeric.Value = "100"
         Settings("自定义结账组合限制|ZPJZ_可以组合的=USER", "自定义结账组合限制|XYK_不能组合的=XJ")
@@ -239,7 +239,7 @@ Public Class PayJobTests
     End Sub
 
     <Fact>
-    Public Sub F3G1_UmsTerminal_ChargesOrRefundsWhatTheLineBooks_AfterCash_ChecksOut()
+    Public Sub UmsTerminal_ChargesOrRefundsWhatTheLineBooks_AfterCash_ChecksOut()
         oSet.XsUse.Para.Xyk_Interface.Value = "银联商务"
         Sell("00000002")
         Pay("XJJZ", "2")
@@ -253,7 +253,7 @@ Public Class PayJobTests
     End Sub
 
     <Fact>
-    Public Sub F14F15_FacePayCharges_ThenTheShandongDeviceRefundsThatOrderOnAReturn()
+    Public Sub FacePayCharges_ThenTheShandongDeviceRefundsThatOrderOnAReturn()
         With oSet.XsUse.Para
             .FacePay_use.Value = "Y" : .FacePay_Com.Value = "COM3" : .Facepay_BaudRate.Value = "9600" : .Facepay_timeout.Value = "60"
         End With
@@ -269,7 +269,7 @@ Public Class PayJobTests
     End Sub
 
     <Fact>
-    Public Sub F16F17F19_ScannedRedPacketPaysPart_ClearingGivesItBack_CheckoutMarksItUsed()
+    Public Sub ScannedRedPacketPaysPart_ClearingGivesItBack_CheckoutMarksItUsed()
         Server("insert into vou (id, vou_mode, je) values (@p0, @p1, @p3); insert into vou_list (pid, id) values (@p0, @p2)", "A1", "红包", "V1", 2)
         For i = 1 To 3
             Sell("00000002")
@@ -285,7 +285,7 @@ Public Class PayJobTests
     End Sub
 
     <Fact>
-    Public Sub F18_FlashSaleVoucher_SellsItsItemAtTheSpecialPrice_AndPaysIt()
+    Public Sub FlashSaleVoucher_SellsItsItemAtTheSpecialPrice_AndPaysIt()
         Server("insert into vou (id, vou_mode) values (@p0, @p1); insert into vou_list (pid, id, spno, new_price, order_sl) values (@p0, @p2, @p3, @p4, @p5)", "F1", "抢购", "V2", "00000002", 4, 1)
         Using New Cashier("F1:V2")
             oSet.VOU_Get()
@@ -297,7 +297,7 @@ Public Class PayJobTests
     End Sub
 
     <Fact>
-    Public Sub F22_DeleteTheChosenPaymentLine_ThenAll_ThenLeaveCheckoutMode()
+    Public Sub DeleteTheChosenPaymentLine_ThenAll_ThenLeaveCheckoutMode()
         Sell("00000002")
         Pay("USER1", "2")
         Pay("ZPJZ", "1")
@@ -311,7 +311,7 @@ Public Class PayJobTests
     End Sub
 
     <Fact>
-    Public Sub G1_ReturnSale_3PayRefundsTheChosenWeChatOrder_AboveWhatWasPaidIsRefused()
+    Public Sub ReturnSale_3PayRefundsTheChosenWeChatOrder_AboveWhatWasPaidIsRefused()
         Merchants()
         Dim sOd As String = PaidWeiXin(5)
         Sell("00000001", True)
@@ -326,7 +326,7 @@ Public Class PayJobTests
     End Sub
 
     <Fact>
-    Public Sub G2_Canc3Pay_RevokesAWeChatOrAlipayOrder_LogsAndPrintsIt_OnlyOnce()
+    Public Sub Canc3Pay_RevokesAWeChatOrAlipayOrder_LogsAndPrintsIt_OnlyOnce()
         Merchants()
         Dim sOd As String = PaidWeiXin(4), sAli As String = Code("T", 20)
         AliPayClass.Tools.MakeOrder(Nothing, Code("27"), "", 5, sAli, "", "", "", "")
@@ -343,7 +343,7 @@ Public Class PayJobTests
     End Sub
 
     <Fact>
-    Public Sub G3G4_PaidButUnrecordedOrder_SettlesTheSale_UnlessUsedHereOrAtHeadOffice_OrOfAnotherAmount()
+    Public Sub PaidButUnrecordedOrder_SettlesTheSale_UnlessUsedHereOrAtHeadOffice_OrOfAnotherAmount()
         Merchants()
         Settings("alipay3|alipay3_md_1=0001", "alipay3|alipay3_Appid_1={a/<ALIPAY3_AES_KEY>}")
         Dim sOd As String = PaidWeiXin(3.5D), sOd2 As String = PaidWeiXin(3.5D), sAli As String = Code("T", 20)
@@ -360,10 +360,10 @@ Public Class PayJobTests
         Assert.Equal({"输入的OD码,在[本地数据库]已经被使用!", "输入的OD码,在[公司服务器]已经被使用!", "支付的金额不一致"}, oFix)
     End Sub
 
-    ' G3: an order these gateways have refunded in full is not taken as this sale's payment (MiYa has no
+    ' An order these gateways have refunded in full is not taken as this sale's payment (MiYa has no
     ' branch in check_3Pay_Cods_Have).
     <Fact>
-    Public Sub G3_AnOrderRefundedInFull_IsNotRecovered()
+    Public Sub AnOrderRefundedInFull_IsNotRecovered()
         Gateways()
         For Each p In {({"CMB_Pay", "", "6"}), ({"TonLinkPay", "WeiXinPay|使用通联支付接口=Y", "2"}), ({"WFT_Class", "alipay|使用威富通支付接口=Y", "1"}), ({"YLPay", "新版银联支付|启用全部银联支付=Y", ""})}
             If p(1) <> "" Then Settings(p(1))

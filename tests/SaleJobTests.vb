@@ -41,7 +41,7 @@ Public Class SaleJobTests
         Sql.Run(Path.Combine(sWork, "Acc.db"), "update sc0 set " & sSet, oPars)
     End Sub
 
-    ' A2, A3: closing the day stores the new date and restarts the serial number for the next load.
+    ' Closing the day stores the new date and restarts the serial number for the next load.
     <Fact>
     Public Sub CloseDay_NextLoadHasTheDateAndSerialOne()
         oSet.XsUse.JzOk("2026-01-02")
@@ -52,7 +52,6 @@ Public Class SaleJobTests
         Assert.Equal(1.0, Val(oUse.Lsh))
     End Sub
 
-    ' A4
     <Fact>
     Public Sub ClearMe_EmptiesLinesPaymentsAndDiscounts()
         Sell("00000001")
@@ -68,7 +67,7 @@ Public Class SaleJobTests
         Assert.Equal(0, CInt(oSet.XsMode))
     End Sub
 
-    ' B1: by barcode and by item code; an unknown code or a banned item adds nothing.
+    ' By barcode and by item code; an unknown code or a banned item adds nothing.
     <Fact>
     Public Sub AddSp_SellsByBarcodeOrCode_RefusesUnknownAndBanned()
         Assert.Equal("OK", Sell("6900000000001"))
@@ -81,7 +80,7 @@ Public Class SaleJobTests
         Assert.Equal(2, oSet.XsItems.Count)
     End Sub
 
-    ' B1: a bundle code sells its count of the item, with the bundle's price change.
+    ' A bundle code sells its count of the item, with the bundle's price change.
     <Fact>
     Public Sub AddSp_BundleCodeSellsItsCountWithItsPriceChange()
         oSet.Acc.RunSqlIud("insert into tmz(bz, spno, dysl, yhje) values ('PACK6', '00000002', 6, -3)")
@@ -89,7 +88,7 @@ Public Class SaleJobTests
         Assert.Equal("12x66", Lines())
     End Sub
 
-    ' B1: the sale-price checks against cost.
+    ' The sale-price checks against cost.
     <Fact>
     Public Sub AddSp_PriceBelowCostIsRefusedWhenSet()
         SetSp("jhj = @p0 where spno = @p1", 4, "00000001")
@@ -99,7 +98,7 @@ Public Class SaleJobTests
         Assert.Equal("OK", Sell("00000002"))
     End Sub
 
-    ' B2: a scale label carries the item code and the amount; the quantity follows from the price.
+    ' A scale label carries the item code and the amount; the quantity follows from the price.
     <Fact>
     Public Sub AddSp_ScaleLabelGivesQuantityFromAmount()
         oSet.XsUse.Para.Tlen.Value = "13"
@@ -108,7 +107,6 @@ Public Class SaleJobTests
         Assert.Equal("2x7", Lines())
     End Sub
 
-    ' B3
     <Fact>
     Public Sub SetXssl_TakesTheTypedQuantity_BadInputGivesOne_StoreGroupRoundsUp()
         Key("2.5", AddressOf oSet.XsUse.SetXssl)
@@ -120,7 +118,7 @@ Public Class SaleJobTests
         Assert.Equal(3D, oSet.XsUse.Xssl)
     End Sub
 
-    ' B4: the first cancel undoes the line's last discount, the next removes the line.
+    ' The first cancel undoes the line's last discount, the next removes the line.
     <Fact>
     Public Sub DeleteSp_UndoesTheLastStateThenRemovesTheLine()
         Sell("00000001")
@@ -145,7 +143,6 @@ Public Class SaleJobTests
         Assert.Empty(oSet.XsItems)
     End Sub
 
-    ' B5
     <Fact>
     Public Sub DeleteAllState_RemovesOnlyTheListedStates()
         Sell("00000002")
@@ -156,7 +153,6 @@ Public Class SaleJobTests
         Assert.Equal(-1D, CDec(oSet.NowXs.Xs.zkje.value))
     End Sub
 
-    ' B6
     <Fact>
     Public Sub SpTh_NegatesTheLineOnce()
         Sell("00000002", 2)
@@ -167,7 +163,6 @@ Public Class SaleJobTests
         Assert.Equal("-2x-12", Lines())
     End Sub
 
-    ' B7
     <Fact>
     Public Sub ZsSp_GivesTheLineFreeOnlyWhenTheItemAllowsIt()
         Sell("00000002")
@@ -180,7 +175,7 @@ Public Class SaleJobTests
         Assert.Equal(-6D, CDec(oSet.NowXs.Xs.zkje.value))
     End Sub
 
-    ' B8, B9, B10, B11: price override, wholesale price, fixed amount, sell by amount.
+    ' Price override, wholesale price, fixed amount, sell by amount.
     <Fact>
     Public Sub PriceJobs_SetTheLineFromTheTypedValueOrWholesalePrice()
         SetSp("ifzdjg = @p0, ifzdje = @p0, pfj = @p1", "Y", 5)
@@ -206,7 +201,7 @@ Public Class SaleJobTests
         Assert.Equal("1x6", Lines())
     End Sub
 
-    ' B12: a package line (as a member package adds it) is swapped for another item at the price
+    ' A package line (as a member package adds it) is swapped for another item at the price
     ' given, then back at the package's own price.
     <Fact>
     Public Sub PackageLine_SwapsToAnotherItemAtThePackagePrice()
@@ -220,7 +215,7 @@ Public Class SaleJobTests
         Assert.Equal("00000001 1x3", oSet.NowXs.Xs.spno.value & " " & Lines())
     End Sub
 
-    ' C1, C2: line discounts, on one line or all.
+    ' Line discounts, on one line or all.
     <Fact>
     Public Sub LineDiscounts_PercentAndAmount_OneOrAll()
         Sell("00000001")
@@ -233,7 +228,7 @@ Public Class SaleJobTests
         Assert.Equal("1x1.25 1x2.2", Lines())
     End Sub
 
-    ' C3, C4, C5, C6: whole-order discounts and their removal.
+    ' Whole-order discounts and their removal.
     <Fact>
     Public Sub OrderDiscounts_PercentAmountRoundOff_RemoveLast()
         Sell("00000001", 1.1D)
@@ -258,7 +253,7 @@ Public Class SaleJobTests
         Assert.Equal(1, oSet.XjZkItems.Count)
     End Sub
 
-    ' C3, C5: a round-off after a percent discount rounds what that discount left, whether the
+    ' A round-off after a percent discount rounds what that discount left, whether the
     ' percent was worked out after another discount or re-entered before the round-off.
     <Fact>
     Public Sub OrderDiscounts_RoundOffAfterAPercentCountsIt()
@@ -277,7 +272,7 @@ Public Class SaleJobTests
         Assert.Equal(-0.07D, CDec(oSet.XjZkItems.Last.XjZk.zkje.value))
     End Sub
 
-    ' D3: a timed percent price, plain or once a count is reached, books the new price less the
+    ' A timed percent price, plain or once a count is reached, books the new price less the
     ' retail price.
     <Fact>
     Public Sub CstTime_PercentPriceBooksTheChange()
@@ -288,7 +283,7 @@ Public Class SaleJobTests
         Assert.Equal("2x9.6 2x5.6", Lines())
     End Sub
 
-    ' C7: the server check applies only to the controlled modes outside exempt stores.
+    ' The server check applies only to the controlled modes outside exempt stores.
     <Fact>
     Public Sub ZkControl_ExemptStoreAndOtherModesPass()
         Sell("00000001")
@@ -300,7 +295,7 @@ Public Class SaleJobTests
         Assert.True(oSet.check_Zk_Can_Use("DPBFBZK", "90", "", oSet.NowXs))
     End Sub
 
-    ' E1, E2, H1: change, mode events, entering and leaving checkout.
+    ' Change, mode events, entering and leaving checkout.
     <Fact>
     Public Sub JzMore_TogglesCheckoutMode_ChangeIsPaidLessTotal()
         Dim oModes As New List(Of Integer)
@@ -316,7 +311,7 @@ Public Class SaleJobTests
         Assert.Equal(4D, oSet.Hjje(XsSetInfo.HjMode.ZQ))
     End Sub
 
-    ' E2: with Ifshow on, each change shows the new total on the customer display.
+    ' With Ifshow on, each change shows the new total on the customer display.
     <Fact>
     Public Sub EndChange_ShowsTheTotalOnTheCustomerDisplay()
         Dim sName As String = "Disp" & Guid.NewGuid().ToString("N"), sTemplate As String = Path.Combine(sWork, "disp.txt")
@@ -333,7 +328,6 @@ Public Class SaleJobTests
         Assert.StartsWith("Hj 12.00", File.ReadAllText(sOut))
     End Sub
 
-    ' E3
     <Fact>
     Public Sub Messages_ReachTheHostThroughEvents()
         Dim sShown As String = ""
@@ -344,7 +338,7 @@ Public Class SaleJobTests
         Assert.Contains("fix", oFix)
     End Sub
 
-    ' H2, H3, L1: a checked-out sale is written and found again by its serial number.
+    ' A checked-out sale is written and found again by its serial number.
     <Fact>
     Public Sub JzOk_WritesTheSale_SeekLshFindsIt()
         Dim oSeek As LshSeekClass = Nothing
@@ -361,7 +355,7 @@ Public Class SaleJobTests
         Assert.Contains("11", oSeek.XsFkshow.Single)
     End Sub
 
-    ' H3: with XlMode other than 0 nothing is written.
+    ' With XlMode other than 0 nothing is written.
     <Fact>
     Public Sub WriteXs_OtherXlModeWritesNothing()
         oSet.XsUse.Para.XlMode.Value = "1"
@@ -371,7 +365,6 @@ Public Class SaleJobTests
         Assert.Equal(0.0, Val(oSet.AccXs.RunOneOne("select count(*) from xs", "xs")))
     End Sub
 
-    ' H4
     <Fact>
     Public Sub OpenBox_OnlyWhenSet_ManualRefusedWhenOnlyAtCheckout()
         ' The stand-in drawer hangs on the receipt printer.
@@ -385,7 +378,7 @@ Public Class SaleJobTests
         Assert.True(New FileInfo(sOut).Length > nOld)
     End Sub
 
-    ' H4: with a drawer port named and Open.12 beside the program, its bytes go to the port.
+    ' With a drawer port named and Open.12 beside the program, its bytes go to the port.
     <Fact>
     Public Sub OpenBox_SendsOpen12ToTheDrawerPort()
         Dim sPort As String = Path.Combine(sWork, "port"), sTemplate As String = Path.Combine(sWork, "box.txt")
@@ -400,7 +393,7 @@ Public Class SaleJobTests
         Assert.Equal(New Byte() {27, 112, 0}, File.ReadAllBytes(sPort))
     End Sub
 
-    ' K1, K2: a suspended sale comes back with its lines, discounts and payments.
+    ' A suspended sale comes back with its lines, discounts and payments.
     <Fact>
     Public Sub SaveToFile_LoadFromFile_RestoresTheSale()
         Sell("00000001")

@@ -2,7 +2,7 @@ Imports System.IO
 Imports Xunit
 
 ''' <summary>
-''' Member business (jobs I1, I4): items A (00000001, category 0101, price 10, member price 8) and
+''' Member business: items A (00000001, category 0101, price 10, member price 8) and
 ''' B (00000002, category 02, 20 and 15) are sold, then card C1 of group G is scanned through the
 ''' data server stand-in.
 ''' </summary>
