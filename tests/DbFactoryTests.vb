@@ -19,7 +19,7 @@ Public Class DbFactoryTests
         Assert.True(Acc.CheckDbisExists())
         Acc.Open()
         Acc.SetMode(0)
-        ' The batch of XsSetInfo.29.vb ScanSp, for the bundle code BOX7 in store 0001.
+        ' The batch of XsSetInfo.ScanAndStates.vb ScanSp, for the bundle code BOX7 in store 0001.
         Dim sql As String = "select  sc from sky where sc='!@#!' limit 0,1;"
         sql &= "select * from sc0 where bz='BOX7' and no1='0001' limit 0,1;"
         sql &= "select  * from tmz where bz='BOX7' limit 0,1;"
