@@ -325,7 +325,6 @@ Partial Public Class XsSetInfo
                 ' The share is based on the line's amount before this loop changes it, because
                 ' each line is updated only after its own share is computed.
                 nme = CDec(Math.Round((oLsXsItem.Xs.xsje.value / nCanJg) * nJg, 1))
-                nme = nme
                 nLastPart = nLastPart + (0 - nme)
             End If
             i = i + 1
