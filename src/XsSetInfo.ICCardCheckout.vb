@@ -68,6 +68,8 @@ Partial Public Class XsSetInfo
         If oIC Is Nothing Then
             Return "没有检测到IC卡!!"
         End If
+        ' A card object already marked as filled returns before the server is asked, so a
+        ' repeated call records no second top-up there nor on the card.
         If oIC.is_Fill_Ok Then
             Return "本卡本次已经充值成功!!已经重复操作!!"
         End If
@@ -166,11 +168,6 @@ Partial Public Class XsSetInfo
 
         If sSeg = "OK:" Then
             nFH = Val(sJe)
-            ' If the card object is already marked as filled, the method returns before writing,
-            ' so a repeated call does not add the amount to the card a second time.
-            If oIC.is_Fill_Ok Then
-                Return "本卡本次已经充值成功!!已经重复操作!!"
-            End If
             ' At this point the server reply has not been parsed, so the slip prints an empty
             ' query code and the requested amount. Mode "FILL" picks the "no card detected or user
             ' cancelled" heading.

@@ -597,9 +597,6 @@ Partial Public Class XsSetInfo
 			If ot Is Nothing OrElse ot.GetType IsNot GetType(ParaInfoClass.ParaItem) Then
 				Continue For
 			End If
-			If ot Is Nothing Then
-				Exit Sub
-			End If
 			oitem = ot
 			If oitem Is Nothing Then
 				Continue For
