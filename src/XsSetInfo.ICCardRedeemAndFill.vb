@@ -65,10 +65,10 @@ Partial Public Class XsSetInfo
 
     ''' <summary>
     ''' Redeems points in a fixed order: confirm the same card is on the reader, deduct from the
-    ''' card, then send the compressed table to the server. If the server reply is not "OK" and the
-    ''' card deduction succeeded, the card is re-credited with the negated amounts. The amounts
-    ''' written come from dTab; nVfq, nUse and nVfh only feed the receipt. The result is "OK" or a
-    ''' message string.
+    ''' card, then send the compressed table to the server. If the server reply is not "OK", or the
+    ''' call throws, after the card deduction succeeded, the card is re-credited with the negated
+    ''' amounts. The amounts written come from dTab; nVfq, nUse and nVfh only feed the receipt. The
+    ''' result is "OK" or a message string.
     ''' </summary>
     Public Function VipSubJfdh_IC(ByVal oIc As ICCard_APP.ICProperty, ByVal nVfq As Decimal, ByVal nUse As Decimal, ByVal nVfh As Decimal, ByVal dTab As DataTable) As String
         ' A missing table is rejected before any card or server traffic.
@@ -78,6 +78,7 @@ Partial Public Class XsSetInfo
         Dim nUsejf As Decimal = New Decimal()
         Dim nUsesl As Decimal = New Decimal()
         Dim ocl As GetWcfDataSet.AccWcfData = Nothing
+        Dim bSubOk As Boolean = False
         Try
             ' This False call is paired with the True call in Finally, so the pair runs on every
             ' exit, including early returns.
@@ -105,6 +106,7 @@ Partial Public Class XsSetInfo
             If Sub_IC_Card(oIc, nUsesl, nUsejf) = False Then
                 Return "IC卡兑换失败!!"
             End If
+            bSubOk = True
 
             ' A fresh GUID is sent to the server as the check code and printed as the lookup code
             ' on the receipt.
@@ -177,6 +179,8 @@ Partial Public Class XsSetInfo
 
         Catch ex As Exception
             ShowErr(ex)
+            ' Points already taken off the card go back on it, as after a refusal.
+            If bSubOk AndAlso Sub_IC_Card(oIc, 0 - nUsesl, 0 - nUsejf) = False Then PrintSubError("", nVfq, nUse, "not", "兑换的积分已经扣除,请查询!")
             ' Exception text becomes the result, so callers see a non-"OK" string.
             Return ex.Message
         Finally

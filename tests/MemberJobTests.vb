@@ -254,6 +254,14 @@ Public Class MemberJobTests
         Assert.Equal("OK", oSet.VipSubJfdh_IC(oIC, 10, 6, 4, dTab))
         Assert.Equal("4", GetS.RIni(sCards, "IC1", "jf", ""))
         Assert.Equal(4D, CDec(Val(oSrv.RunOneOne("select jf from card where id = 'IC1'", "card"))))
+        ' The server cannot be reached once the card has given its points: they go back on the card.
+        Directory.CreateDirectory(Path.Combine(sWork, "down"))
+        File.WriteAllText(Path.Combine(sWork, "Down.Ini"), "[AccWcfData]" & vbLf & "DataFile=down")
+        oSet.XsUse.Para.WcfSetupFile = Path.Combine(sWork, "Down.Ini")
+        dTab.Rows(0)("usejf") = 1
+        Answer(Sub(f) f.Close())
+        Assert.NotEqual("OK", oSet.VipSubJfdh_IC(oIC, 4, 1, 3, dTab))
+        Assert.Equal("4", GetS.RIni(sCards, "IC1", "jf", ""))
     End Sub
 
     <Fact>
