@@ -282,6 +282,16 @@ Public Class PayJobTests
         Next
         Assert.Equal({"此活动券已经使用:A1:V1"}, oFix)
         Assert.Equal(2.0, Val(Xsfk("fkje", "fkid = @p0", "V:A1:V1")))
+        ' A spend of 5 on Chips: the excluded Cola was never counted, so it takes nothing off.
+        Server("insert into vou (id, vou_mode, je, tj_je) values (@p0, @p1, 1, 5); insert into vou_list (pid, id) values (@p0, @p2);" &
+               "insert into vou_tj (pid, mode, id) values (@p0, 'SPNO', '00000002'), (@p0, 'SYS.例外控制.SPNO', '00000001')", "A2", "红包", "V2")
+        Sell("00000001")
+        oSet.XsUse.Text = "00000002"
+        oSet.AddSp()
+        Using New Cashier("A2:V2")
+            oSet.VOU_Get()
+        End Using
+        Assert.Equal("V:A2:V2", oSet.XsFkItems.Single.Xsfk.fkid.value)
     End Sub
 
     <Fact>
