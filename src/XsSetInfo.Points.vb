@@ -181,9 +181,9 @@ Partial Public Class XsSetInfo
         End If
     End Function
     ''' <summary>
-    ''' Unlike is_in_Use, bIn starts True, so "ALL_" passes the gate. A non-empty mdz_lw overrides
-    ''' mdz_use in both directions. For example, with mdz_use "S01" and mdz_lw "S09", no1 "S02" is
-    ''' first cleared by mdz_use and then set back to True by mdz_lw.
+    ''' Unlike is_in_Use, bIn starts True, so "ALL_" passes the gate. A store that mdz_use leaves
+    ''' out stays out; mdz_lw is read only for a store still in. For example, with mdz_use "S01" and
+    ''' mdz_lw "S09", no1 "S02" is cleared by mdz_use and the rule does not apply.
     ''' </summary>
     Private Function is_in_lw(ByVal dRow As DataRow, ByVal oSpInfo As sc0Info) As Boolean
         Dim bIn As Boolean = True
@@ -196,7 +196,7 @@ Partial Public Class XsSetInfo
                     bIn = False
                 End If
             End If
-            If dRow("mdz_lw").ToString <> "" Then
+            If bIn AndAlso dRow("mdz_lw").ToString <> "" Then
                 If CheckScInList(dRow("mdz_lw").ToString, oSpInfo.no1.value) Then
                     bIn = False
                 Else

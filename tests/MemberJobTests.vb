@@ -111,6 +111,7 @@ Public Class MemberJobTests
         oSrv.RunSqlIud("insert into yw_lists(pid, id, type) values('G', 'J', '积分.消费');" &
             "insert into vip_jf_use(pid, id, jf_type, jf_type_check, jfds, mdz_use) values('G', 'A', 'ALL', 'U', 3, '0001');" &
             "insert into vip_jf_lw(pid, id, jf_type, jf_type_check, bh_lists) values('G', 'L', 'SPNO', 'F', '00000001');" &
+            "insert into vip_jf_lw(pid, id, jf_type, jf_type_check, bh_lists, mdz_use, mdz_lw) values('G', 'M', 'SPNO', 'F', '00000002', 'S01', 'S09');" &
             "insert into vip_jf_fb(pid, id, jffb) values('G', 'A', 2)")
         Sell("00000001")
         Sell("00000002")
