@@ -190,14 +190,14 @@ Partial Public Class XsSetInfo
     Public Function IC_Card_JZ_OK() As Boolean
         ' Returns True when there is no card, meaning nothing needs writing back.
         If Xs_IC_Card Is Nothing Then Return True
-        ' XfJe is reset and then taken from the payment line that carries an IC_Card_Property. If
-        ' several lines carry one, the last one's amount wins.
-        Xs_IC_Card.XfJe = 0
         ' Once the card has been written for this sale, further calls return True without opening
-        ' the reader again.
+        ' the reader again, and XfJe keeps the amount written.
         If Xs_IC_Card.is_XF_OK = True Then
             Return True
         End If
+        ' XfJe is reset and then taken from the payment line that carries an IC_Card_Property. If
+        ' several lines carry one, the last one's amount wins.
+        Xs_IC_Card.XfJe = 0
         For Each oItemTmp As XsfkItemInfo In XsFkItems
             If oItemTmp.IC_Card_Property IsNot Nothing Then Xs_IC_Card.XfJe = oItemTmp.Xsfk.fkje.value
         Next

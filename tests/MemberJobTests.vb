@@ -170,11 +170,14 @@ Public Class MemberJobTests
         Dim oFk As XsfkItemInfo = Assert.Single(oSet.XsFkItems)
         Assert.Equal("IC卡支付 3.5", oFk.Xsfk.fkfs.value & " " & oFk.Xsfk.fkje.value)
         oSet.JsIC_JF(oSet.Xs_IC_Card)
+        ' Written once; checkout's own call finds it written and keeps the amount paid.
+        Assert.True(oSet.IC_Card_JZ_OK())
         oSet.JzOk()
         Assert.Equal("26.5", GetS.RIni(sCards, "IC1", "syje", ""))
         Assert.Equal("13", GetS.RIni(sCards, "IC1", "jf", ""))
         Dim oXs As New DbFactory.DbFactory(sWork, "XsNy.db")
         Assert.Equal("2", oXs.RunOneOne("select count(*) from XsVipSub_u where vipid = 'IC1'", "t"))
+        Assert.Equal("3.5", oXs.RunOneOne("select je from XsVipSub_u where viptype = '支付.IC'", "t"))
     End Sub
 
     <Fact>
