@@ -606,8 +606,8 @@ Partial Public Class XsSetInfo
             nRowId = 0
             For Each xsitem In XsItems
                 ' Sale lines are kept only when their flno2 appears in the comma-separated sSend
-                ' list.
-                If StringHelper.InList(sSend, xsitem.Sc0.flno2.value, ",") = False Then Continue For
+                ' list, or all of them when sSend is "ALL" or "全部", as the send check allows.
+                If sSend <> "ALL" And sSend <> "全部" And StringHelper.InList(sSend, xsitem.Sc0.flno2.value, ",") = False Then Continue For
                 nRowId += 1
                 drow = dtab.NewRow
                 xsitem.Xs.Convert(xsitem.Xs, drow)

@@ -72,6 +72,8 @@ Public Class MiscJobTests
         Dim sText As String = Template("[Print]", "{FOR XS}", "{@XS.longmc} x{@XS.xssl|0}", "{NEXT}")
         Dim sFrx As String = Path.Combine(sWork, Guid.NewGuid().ToString("N") & ".frx")
         File.WriteAllText(Path.ChangeExtension(sFrx, ".config"), "[tables]" & vbLf & "XS_Fields=spno=Code,xssl=Qty,{ROWID}=No")
+        Dim sAll As String = Path.Combine(sWork, "All" & Path.GetFileName(sFrx))
+        File.Copy(Path.ChangeExtension(sFrx, ".config"), Path.ChangeExtension(sAll, ".config"))
         Dim sIdle As String = Template("[Print]", "idle")
         ' Where the engine looks: one folder above the program's (the runner's base has no trailing separator).
         Dim oList As New PrintList With {.saveFile = Path.GetFullPath(AppDomain.CurrentDomain.SetupInformation.ApplicationBase & "..\PrintList.Xml")}
@@ -79,6 +81,7 @@ Public Class MiscJobTests
         oList.items.Add(New PrinterItem With {.printerName = Path.GetFileNameWithoutExtension(sFrx), .printerTemplate = sFrx, .BmId = "K2"})
         oList.items.Add(New PrinterItem With {.printerName = Path.GetFileNameWithoutExtension(sIdle), .printerTemplate = sIdle, .BmId = "K3"})
         oList.items.Add(New PrinterItem With {.printerName = Path.GetFileNameWithoutExtension(sIdle), .printerTemplate = sIdle, .BmId = "ALL", .isEnabled = False})
+        oList.items.Add(New PrinterItem With {.printerName = Path.GetFileNameWithoutExtension(sAll), .printerTemplate = sAll, .BmId = "ALL"})
         Assert.True(oList.SaveToFile())
         oSet.XsUse.Para.usePrintAid.Value = "Y"
         Try
@@ -95,6 +98,7 @@ Public Class MiscJobTests
         Assert.Equal("Kitchen|Cola 330ml x1|----|", Printed(sText))
         Assert.Equal("[Table_XS]|spno=00000002" & vbTab & "xssl=1" & vbTab & "{ROWID}=1|----|", Printed(sFrx))
         Assert.Equal("", Printed(sIdle))
+        Assert.Equal("[Table_XS]|spno=00000001" & vbTab & "xssl=1" & vbTab & "{ROWID}=1|spno=00000002" & vbTab & "xssl=1" & vbTab & "{ROWID}=2|spno=00000001" & vbTab & "xssl=1" & vbTab & "{ROWID}=3|----|", Printed(sAll))
     End Sub
 
     <Fact>
