@@ -431,12 +431,11 @@ Partial Public Class XsSetInfo
 
 
         ' When Open.12 exists, the batch's Type command redirects that file's bytes to the drawer
-        ' port. Both launches below hide the window and block until the batch exits.
+        ' port. The batch runs once, its window hidden, and the call blocks until it exits.
         If My.Computer.FileSystem.FileExists(sOpenFile_Open) = True Then
             ' Where no batch file can run (Unix), the bytes go to the port as Type sends them.
             If Environment.OSVersion.Platform = PlatformID.Unix Then IO.File.WriteAllBytes(sPrintPort, IO.File.ReadAllBytes(sOpenFile_Open)) : Return ""
             WriteOpenBoxBatFile(sOpenFile, New String() {"Type  " & sOpenFile_Open & ">" & sPrintPort})
-            Shell(sOpenFile, AppWinStyle.Hide, True, -1)
             Dim oProcess As New Process()
             Dim psi As New ProcessStartInfo()
             psi.WindowStyle = ProcessWindowStyle.Hidden
