@@ -573,7 +573,7 @@ Partial Public Class XsSetInfo
                 '代金券ID:代金券名称:代金券金额:代金券唯一编号,
                 xs_info = MyFk.Xsfk.fkxx.value + ":" + MyFk.Xsfk.fkje.ToString + ":" + MyFk.Xsfk.onlyid.ToString
 
-                xs_info += ":{xsje}:{yhje}:{payje}:{sp_count}:{vou_count}:{vou_ms}：{xs_info}"
+                xs_info += ":{xsje}:{yhje}:{payje}:{sp_count}:{vou_count}:{vou_ms}"
 
                 sum_yhje += MyFk.Xsfk.fkje.value   '加入到优惠金额.因为代金券有十几种.所以无法从xums的表里面获取.只能在列表里面获取.
                 sPar = sPar & xs_info & ","
