@@ -599,13 +599,15 @@ Partial Public Class XsSetInfo
 
         ' Removes the trailing comma so the records form one comma-separated list.
         sPar = sPar.TrimEnd(",")
+        ' The header carries the last record as sent, with the totals filled in.
+        xs_info = Mid(sPar, InStrRev(sPar, ",") + 1)
 
         Dim MyWcfData As New GetWcfDataSet.AccWcfData(Me.XsUse.Para.WcfSetupFile)
 
         Me.XsUse.DisplayText = "正在进行【活动】支付..."
 
         ' The header fields are joined by commas in a fixed order: shop, till, cashier,
-        ' voucher info, period, date, time, client info, "0", receipt serial number and
+        ' last voucher record, period, date, time, client info, "0", receipt serial number and
         ' operator.
         sPost = "VOU_PAY_PL" & "," & Me.XsUse.Sc & "," & Me.XsUse.Skj & "," & Me.XsUse.Sky & ","
         sPost = sPost & xs_info & "," & Me.XsUse.Ny & "," & Format(Date.Now, "yyyy-MM-dd") & "," & Format(Date.Now, "HH:mm:ss") & ","
