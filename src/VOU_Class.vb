@@ -196,7 +196,7 @@ Public Class VOU_Class
                 ' An excluded item is taken off again only when it was added. For example, with
                 ' no inclusion rows, items of 30 and 20 where the 20 is excluded give 30 + 20 − 20
                 ' = 30.
-                If dFind_Row_No.Length > 0 And Me.check_in_Vou_Mode(itm, dFind_Row_No) And Me.check_in_Vou_Mode(itm, dFind_Row_Main) Then
+                If dFind_Row_No.Length > 0 And Me.check_in_Vou_Mode(itm, dFind_Row_No) AndAlso Me.check_in_Vou_Mode(itm, dFind_Row_Main) Then
                     dHj -= itm.Xs.xsje.value
                 End If
             Next
